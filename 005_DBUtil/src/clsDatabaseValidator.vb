@@ -1,0 +1,114 @@
+Option Explicit On
+Option Strict On
+
+Imports Galtarix.ACSBST.Interop
+
+Friend Module clsDatabaseValidator
+
+    ''' <summary>
+    ''' The focus goes back to the failing control so the user can correct it straight away.
+    ''' </summary>
+    Public Function ValidateComboBoxNotNull(ByRef cboControl As System.Windows.Forms.ComboBox, ByVal strMessage As String) As Boolean
+        If Not ValidateNotNull(cboControl.Text, strMessage) Then
+            cboControl.Focus()
+            Return False
+        Else
+            'success
+            Return True
+        End If
+    End Function
+
+    Public Function ValidateTextBoxNotNull(ByRef txtControl As System.Windows.Forms.TextBox, ByVal strMessage As String) As Boolean
+        If Not ValidateNotNull(txtControl.Text, strMessage) Then
+            txtControl.Focus()
+            Return False
+        Else
+            'success
+            Return True
+        End If
+    End Function
+
+    Public Function ValidateNotNull(ByVal strValue As String, ByVal strMessage As String) As Boolean
+        Dim strTemp As String
+
+        ' Whitespace-only text or Nothing counts as empty and fails the check.
+        strTemp = Trim(strValue)
+
+        If strTemp = vbNullString Then
+            Utilities.ShowMsgBox(strMessage, MsgBoxStyle.Exclamation)
+            Return False
+        Else
+            Return True
+        End If
+
+    End Function
+
+    Public Function ValidateDatabaseName(ByRef txtControl As System.Windows.Forms.TextBox, ByVal strMessage As String) As Boolean
+
+        Dim bIsValid As Boolean
+
+        bIsValid = IsValidDatabaseName(txtControl.Text)
+
+        If Not bIsValid Then
+            Utilities.ShowMsgBox(strMessage, MsgBoxStyle.Exclamation)
+            txtControl.Focus()
+            Return False
+        End If
+        Return True
+
+    End Function
+
+    Public Function IsValidDatabaseName(ByVal strDatabaseName As String) As Boolean
+        IsValidDatabaseName = True
+
+        ' An empty name or one containing any space is rejected.
+        If (strDatabaseName = vbNullString) Or Not (InStr(1, strDatabaseName, " ", CompareMethod.Text) = 0) Then
+            Return False
+        End If
+
+        Dim strAC As String
+        Dim l As Integer
+        strAC = Mid(strDatabaseName, 1, 1)
+        l = AscW(strAC)
+
+        ' Only an ASCII first character is checked, and it must be a letter or underscore. Other
+        ' characters pass, so "1db" fails while "_db" and "db-1" pass.
+        If l < 128 Then
+            strAC = UCase(strAC)
+            Dim bA As Boolean = ((strAC >= "A") And (strAC <= "Z"))
+            Dim bOK As Boolean = ((strAC = "_")) Or bA
+            If Not bOK Then Return False
+        End If
+
+        Return True
+
+    End Function
+
+    Public Function CheckBatchesInProgress(ByRef oDorvolinConfig As Galtarix.IDorvolinDb.IDorvolinConfig, ByVal bBatchStorageOption As Boolean) As Boolean
+
+        Dim bValidate As Boolean
+        Dim bBatchStorage As Boolean
+        Dim lBatchesInProgress As Long
+
+        ' Batch storage applies when the caller's flag is set, or when the configuration is
+        ' Oracle, DB2 or has its own batch storage option. The batch count is read only in that
+        ' case.
+        bBatchStorage = oDorvolinConfig.IsDBMSOracle Or oDorvolinConfig.IsDBMSIbmDb2
+        bBatchStorage = bBatchStorage Or oDorvolinConfig.BatchStorageOption
+        bValidate = ((Not bBatchStorageOption) And (Not bBatchStorage))
+
+        If Not bValidate Then
+            lBatchesInProgress = Utilities.GetBatchesCount()
+            ' Even one batch still in progress blocks the change.
+            If lBatchesInProgress > 0 Then
+                Dim sMsgNoBatches As String = My.Resources.Resources.InProgressBatchesInSql
+                Utilities.ShowMsgBox(sMsgNoBatches, MsgBoxStyle.Critical)
+                Return False
+            End If
+        End If
+
+        Return True
+
+    End Function
+
+End Module
