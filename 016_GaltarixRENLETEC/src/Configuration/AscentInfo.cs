@@ -659,6 +659,8 @@ namespace Galtarix.RENLETEC.Configuration
       /// <returns>Short name path</returns> 
       private static string GetShortPath(string strPath)
       {
+         // kernel32 exists only on Windows: elsewhere the path stays as it is
+         if (Environment.OSVersion.Platform != PlatformID.Win32NT) return strPath;
          StringBuilder strShortPath = new StringBuilder(1024);
          GetShortPathName(strPath, strShortPath, strShortPath.Capacity);
          return strShortPath.ToString();
