@@ -173,11 +173,11 @@ namespace Galtarix.RENLETEC.ACLicSrv
 
                     // client config
                     strLicenseFolder = Configuration.AscentInfo.LocalPath;
-                    strLicenseFolder = strLicenseFolder.Substring(0, strLicenseFolder.LastIndexOf('\\'));
+                    strLicenseFolder = strLicenseFolder.Substring(0, strLicenseFolder.LastIndexOf(Path.DirectorySeparatorChar));
                     
                     // adjust path for new CaptureAdmin location
                     var nPos = strLicenseFolder.LastIndexOf("ServLib");
-                    var nLastBackslashPos = strLicenseFolder.LastIndexOf('\\');
+                    var nLastBackslashPos = strLicenseFolder.LastIndexOf(Path.DirectorySeparatorChar);
                     if (nPos == nLastBackslashPos + 1)
                     {
                         strLicenseFolder = strLicenseFolder.Substring(0, nLastBackslashPos);

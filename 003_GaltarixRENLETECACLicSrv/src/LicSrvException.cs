@@ -97,7 +97,7 @@ namespace Galtarix.RENLETEC.ACLicSrv
 					// text in it
 
 					oNewException = new LicSrvException(oSource, ACLicImpErrEnumTag.ACLIC_SERV_ERR_SERVERDOTNETERROR, 
-						LicClientErrResponseEnum.ThrowIfNoAvailableServers, nError.ToString() + " " + oComException.Message);
+						LicClientErrResponseEnum.ThrowIfNoAvailableServers, oComException.ErrorCode.ToString() + " " + oComException.Message);
 				}
 			}
 			else

@@ -58,7 +58,8 @@ namespace Galtarix.ACService
             set
             {
                 _serviceStatus.currentState = (int)value;
-                SetServiceStatus(ServiceHandle, ref _serviceStatus);
+                if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+                    SetServiceStatus(ServiceHandle, ref _serviceStatus);
             }
         }
         #endregion

@@ -3,7 +3,6 @@ using System.Collections;
 using System.Collections.Specialized;
 
 using Galtarix.RENLETEC.Log;
-using Galtarix.RENLETEC.VBObjs;
 using Galtarix.RENLETEC.Error;
 using Galtarix.RENLETEC.Configuration;
 using Microsoft.Win32;
@@ -37,12 +36,12 @@ namespace Galtarix.ACService
         {
             IAscentCaptureService oScvX = x as IAscentCaptureService;
             IAscentCaptureService oScvY = y as IAscentCaptureService;
-            if (x == null)
+            if (oScvX == null)
             {
                 throw new System.ArgumentException("First parameter of ServiceDependencyComparer.Compare must be a valid IAscentCaptureService", "x");
             }
 
-            if (y == null)
+            if (oScvY == null)
             {
                 throw new System.ArgumentException("Second parameter of ServiceDependencyComparer.Compare must be a valid IAscentCaptureService", "y");
             }
@@ -95,6 +94,7 @@ namespace Galtarix.ACService
 
         #region Initializations
         private static IAscentCaptureService[] m_oServices;
+        private static bool m_bValidationRegistered = false;
 
         private int m_nTcpPort;
         private int m_nHttpPort;
@@ -130,7 +130,12 @@ namespace Galtarix.ACService
             m_oServices = GetServices();
 
             RegisterChannel();
-            RemotingConfiguration.RegisterWellKnownServiceType(typeof(ResourcesValidation), "ACService", WellKnownObjectMode.SingleCall);
+            if (!m_bValidationRegistered)
+            {
+                // a well-known service type stays registered for the life of the process, also over Stop
+                RemotingConfiguration.RegisterWellKnownServiceType(typeof(ResourcesValidation), "ACService", WellKnownObjectMode.SingleCall);
+                m_bValidationRegistered = true;
+            }
 
             if (m_oServices != null && m_oServices.Length > 0)
             {
@@ -376,7 +381,7 @@ namespace Galtarix.ACService
             string strCallingAssemblyPath = Assembly.GetExecutingAssembly().Location.ToString();
 
             // Determine which directory has the assemblies, and load the object assembly
-            strCallingAssemblyPath = strCallingAssemblyPath.Substring(0, strCallingAssemblyPath.LastIndexOf('\\'));
+            strCallingAssemblyPath = Path.GetDirectoryName(strCallingAssemblyPath);
 
             Assembly oAssembly = Assembly.LoadFrom(Path.Combine(strCallingAssemblyPath, strAssemblyName));
             object oObject = oAssembly.CreateInstance(strClass);

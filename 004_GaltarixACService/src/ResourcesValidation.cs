@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 
 using Galtarix.RENLETEC.Log;
-using Galtarix.RENLETEC.VBObjs;
 using Galtarix.RENLETEC.Error;
 using Galtarix.RENLETEC.Configuration;
 using Microsoft.Win32;
