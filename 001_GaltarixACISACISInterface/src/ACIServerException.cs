@@ -88,6 +88,16 @@ namespace Galtarix.ACIS.ACISInterface
 
 			m_strStack = oException.StackTrace;
 		}
+
+		/// <summary>
+		/// Exception ctor for a message without arguments.
+		/// </summary>
+		/// <param name="oException">Exception to base our exception on.</param>
+		/// <param name="strMessage">Exception message.</param>
+		public ACIServerException(Exception oException, string strMessage) :
+			this (oException, strMessage, null)
+		{
+		}
 		
 	}
 }

@@ -426,6 +426,11 @@ namespace Galtarix.ACConfiguration
 
 		private void WriteXmlFile(string strData)
 		{	// Write an xml file
+			// Check the XML before the file is touched
+			XmlDocument oXmlConfig = new XmlDocument();
+			oXmlConfig.XmlResolver = null;
+			oXmlConfig.LoadXml(strData);
+
 			XmlTextWriter oWriter = new XmlTextWriter(
 				new FileStream(this.m_strServerXmlFile, FileMode.Truncate,
 							   FileAccess.ReadWrite, FileShare.Read), 
@@ -433,9 +438,6 @@ namespace Galtarix.ACConfiguration
 
 			try 
 			{
-				XmlDocument oXmlConfig = new XmlDocument();
-				oXmlConfig.XmlResolver = null;
-				oXmlConfig.LoadXml(strData);
 				oWriter.Formatting = Formatting.Indented;
 				oXmlConfig.Save(oWriter);
 			}
