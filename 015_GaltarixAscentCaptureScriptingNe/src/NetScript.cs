@@ -524,7 +524,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
                     (PostRecognitionEventArgs)
                     InvokeScriptMethod(typeof (RecognitionScript),
                                        m_oScriptObject,
-                                       "RaiseRecognitionPostProcessinggEvent",
+                                       "RaiseRecognitionPostProcessingEvent",
                                        oArgs);
                 nConfidence = oResult.Confidence;
                 nRegistrationHorizBMU = oResult.RegistrationHorizBMU;
@@ -1041,22 +1041,22 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
         {
             if (m_oBatch != null)
             {
-                Marshal.FinalReleaseComObject(m_oBatch);
+                if (Marshal.IsComObject(m_oBatch)) Marshal.FinalReleaseComObject(m_oBatch);
                 m_oBatch = null;
             }
             if (m_oDocument != null)
             {
-                Marshal.FinalReleaseComObject(m_oDocument);
+                if (Marshal.IsComObject(m_oDocument)) Marshal.FinalReleaseComObject(m_oDocument);
                 m_oDocument = null;
             }
             if (m_oFolder != null)
             {
-                Marshal.FinalReleaseComObject(m_oFolder);
+                if (Marshal.IsComObject(m_oFolder)) Marshal.FinalReleaseComObject(m_oFolder);
                 m_oFolder = null;
             }
             if (m_oIndexField != null)
             {
-                Marshal.FinalReleaseComObject(m_oIndexField);
+                if (Marshal.IsComObject(m_oIndexField)) Marshal.FinalReleaseComObject(m_oIndexField);
                 m_oIndexField = null;
             }
         }

@@ -32,7 +32,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 			}
 			finally
 			{
-				Marshal.ReleaseComObject(oAdminApplication);
+				if (Marshal.IsComObject(oAdminApplication)) Marshal.ReleaseComObject(oAdminApplication);
 			}
 		}
 		
@@ -54,7 +54,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 			}
 			finally
 			{
-				Marshal.ReleaseComObject(oAdminApplication);
+				if (Marshal.IsComObject(oAdminApplication)) Marshal.ReleaseComObject(oAdminApplication);
 			}
 		}
 
@@ -75,7 +75,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 			}
 			finally
 			{
-				Marshal.ReleaseComObject(oAdminApplication);
+				if (Marshal.IsComObject(oAdminApplication)) Marshal.ReleaseComObject(oAdminApplication);
 			}
 		}
 		
@@ -96,7 +96,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 			}
 			finally
 			{
-				Marshal.ReleaseComObject(oAdminApplication);
+				if (Marshal.IsComObject(oAdminApplication)) Marshal.ReleaseComObject(oAdminApplication);
 			}
 		}
 
