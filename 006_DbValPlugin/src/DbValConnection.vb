@@ -250,25 +250,25 @@ Friend Class DbValConnection
 
                 ReadConfigSettings() 'Look for restrictions if any in the Config file
                 If m_bEnableRetrictions Then
-                    Using oINDEXPAGEdt As System.Data.DataTable = dbConnection.GetSchema("Tables", BuildUpRestrictions())
+                    Using oINDEXPAGEdt As System.Data.DataTable = GetSchema("Tables", BuildUpRestrictions())
 
                         ' Tables are read before views. Because duplicate names are skipped, a
                         ' table wins over a view with the same name.
                         ExtractTableInfo(oTableCollection, oINDEXPAGEdt)
                     End Using
                 Else
-                    Using oINDEXPAGEdt As System.Data.DataTable = dbConnection.GetSchema("Tables")
+                    Using oINDEXPAGEdt As System.Data.DataTable = GetSchema("Tables")
                         ExtractTableInfo(oTableCollection, oINDEXPAGEdt)
                     End Using
                 End If
 
                 If m_bEnableRetrictions Then
-                    Using oViewdt As System.Data.DataTable = dbConnection.GetSchema("Views", BuildUpRestrictions())
+                    Using oViewdt As System.Data.DataTable = GetSchema("Views", BuildUpRestrictions())
                         ExtractTableInfo(oTableCollection, oViewdt)
                     End Using
 
                 Else
-                    Using oViewdt As System.Data.DataTable = dbConnection.GetSchema("Views")
+                    Using oViewdt As System.Data.DataTable = GetSchema("Views")
                         ExtractTableInfo(oTableCollection, oViewdt)
                     End Using
                 End If
@@ -411,12 +411,12 @@ Friend Class DbValConnection
             'intentionally did nothing.
 
         Finally
-            If oTables IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oTables)
-            If oViews IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oViews)
+            If oTables IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oTables) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oTables)
+            If oViews IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oViews) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oViews)
             ' The flag avoids calling Close on a connection whose Open failed. The COM objects are
             ' released in every case.
             If oConnectionOpen Then oConnection.Close()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oConnection)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oConnection) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oConnection)
 
         End Try
 
@@ -472,7 +472,7 @@ Friend Class DbValConnection
             Dim strRestrictions(3) As String
             strRestrictions(2) = oTable.Name
             oTable.Columns.Clear()
-            Using oColumnsDt As DataTable = dbConnection.GetSchema("COLUMNS", strRestrictions)
+            Using oColumnsDt As DataTable = GetSchema("COLUMNS", strRestrictions)
 
                 For Each columnRow As DataRow In oColumnsDt.Rows
 
@@ -497,9 +497,9 @@ Friend Class DbValConnection
     End Sub
 
     Public Function IsNumeric(ByVal dataType As Object) As Boolean
-        ' Compares the DATA_TYPE text with full CLR type names such as "System.Int32". Byte()
-        ' matches "System.Byte[]".
-        Select Case dataType.ToString()
+        ' DATA_TYPE is the provider's type code; its CLR type name is compared with full CLR type
+        ' names such as "System.Int32".
+        Select Case ClrType(dataType).ToString()
 
             Case GetType(System.Byte).ToString(), _
                  GetType(System.Byte()).ToString(), _
@@ -522,7 +522,7 @@ Friend Class DbValConnection
     End Function
     Public Function IsDate(ByVal dataType As Object) As Boolean
 
-        Return (TypeOf dataType Is DateTime)
+        Return ClrType(dataType) Is GetType(DateTime)
 
     End Function
     Public Sub Dispose() Implements System.IDisposable.Dispose

@@ -333,6 +333,7 @@ Imports System.Data.Odbc
                 Else
                     ' Cancel, report error to QC - selection was not made.
                     strError = My.Resources.strUserCancel
+                    m_oRuntimeData.ErrorMessage = strError
                     Return False
                 End If
 

@@ -10,9 +10,9 @@ Module Help
         Dim resHelp As Galtarix.KHelpFinder.KChmHlp
         resHelp = New Galtarix.KHelpFinder.KChmHlpClass()
         resHelp.ShowHelp(Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), g_strHelpFile), contextId)
-        ' The help file is looked for next to this assembly, and the COM object is released right
+        ' The help file is looked for next to this assembly, and a COM viewer is released right
         ' after the call.
-        Marshal.FinalReleaseComObject(resHelp)
+        If Marshal.IsComObject(resHelp) Then Marshal.FinalReleaseComObject(resHelp)
 
     End Sub
 

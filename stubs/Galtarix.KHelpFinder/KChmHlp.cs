@@ -1,0 +1,22 @@
+// Stand-in for Galtarix.KHelpFinder (a COM library that shows a topic of a compiled HTML help file):
+// ShowHelp hands the help file to the desktop's viewer for that kind of file.
+using System.Diagnostics;
+using System.IO;
+
+namespace Galtarix.KHelpFinder
+{
+    public interface KChmHlp
+    {
+        void ShowHelp(string strHelpFile, int nContextId);
+    }
+
+    public class KChmHlpClass : KChmHlp
+    {
+        /// <summary>The viewer opens the file; the context id is not passed on.</summary>
+        public void ShowHelp(string strHelpFile, int nContextId)
+        {
+            if (!File.Exists(strHelpFile)) throw new FileNotFoundException("Help file not found.", strHelpFile);
+            Process.Start(new ProcessStartInfo(strHelpFile) { UseShellExecute = true });
+        }
+    }
+}
