@@ -2,7 +2,6 @@ namespace Galtarix.AscentCapture.BatchNotification
 {
     using System.Runtime.InteropServices;
     using Galtarix.RENLETEC.Error;
-    using Galtarix.AscentCapture.ACException;
 
     /// <summary>
     /// Class used to associate the native resource with the managed counterpart.

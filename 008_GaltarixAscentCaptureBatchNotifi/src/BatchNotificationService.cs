@@ -105,7 +105,7 @@ namespace Galtarix.AscentCapture.BatchNotification
 						{
 							string strUri = strArray[ iIdx ];
 							if( --iIdx < 0 )
-								iIdx = m_UriCache.Count-1;
+								iIdx = strArray.Length-1;
 
 							try 
 							{

@@ -5,8 +5,6 @@ namespace Galtarix.AscentCapture.BatchNotification
     using System.ServiceModel;
     using System.Xml.Serialization;
     using Galtarix.RENLETEC.Error;
-    using Galtarix.AscentCapture.ACException;
-    using Galtarix.AscentCapture.ACLog;
 
     /// <summary>
     /// Delegate function defined for BatchAvailableEvent

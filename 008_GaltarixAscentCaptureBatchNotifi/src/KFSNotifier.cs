@@ -470,6 +470,8 @@ namespace Galtarix.AscentCapture.BatchNotification
             get
             {
                 var programData = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData);
+                // Off Windows (Mono) that folder is the read-only /usr/share: keep the data in the local folder
+                if (System.Environment.OSVersion.Platform == PlatformID.Unix) programData = RENLETEC.Configuration.AscentInfo.LocalPath;
                 var folder = Path.Combine(programData, @"Galtarix\Front Office Server");
                 return folder;
             }

@@ -6,8 +6,6 @@ namespace Galtarix.AscentCapture.BatchNotification
     using System.ServiceModel;
     using System.Xml.Serialization;
     using Galtarix.RENLETEC.Error;
-    using Galtarix.AscentCapture.ACException;
-    using Galtarix.AscentCapture.ACLog;
     using Galtarix.AscentCapture.BatchNotification.KfsNotificationService;
     /// <summary>
     /// Batch notification built from the notification XML.
