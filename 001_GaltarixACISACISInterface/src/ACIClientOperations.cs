@@ -64,7 +64,36 @@ namespace Galtarix.ACIS.ACISInterface
 		RemotelyDeletedBatch = 9,
 		BatchClassInsert = 10,	// V7FP2
 		SharedProfileUpdate = 11,	// V8
-		UploadRemoteLogs = 12	// V9SP2FP3
+		UploadRemoteLogs = 12,	// V9SP2FP3
+
+		// The central site's names for the same actions (the background worker's and the transfer queue's
+		// ActionOrderNum vocabulary); each action has one value.
+		ACI_ACTION_NONE = 0,
+		ACI_ACTION_INSERT = BatchInsert,
+		ACI_ACTION_UPLOAD_VERSION_FILE = BatchLicense,
+		ACI_ACTION_BATCHCLASS_UPDATE = CatalogUpdate,
+		ACI_ACTION_UPDATE = ImportTracking,
+		ACI_ACTION_DELETE = Cleanup,
+		ACI_ACTION_EXPORT_UPDATE = ImportDeletedBatchStats,
+		ACI_ACTION_COMPLETE = ImportModuleLaunchStats,
+		ACI_ACTION_REMOTE_EXPORT_BATCH = BatchDownload,
+		ACI_ACTION_REMOTE_DELETE_BATCH = RemotelyDeletedBatch,
+		ACI_ACTION_BATCHCLASS_INSERT = BatchClassInsert,
+		ACI_ACTION_USERPROFILE_UPDATE = SharedProfileUpdate,
+		ACI_ACTION_UPDATE_REMOTE_LOG = UploadRemoteLogs,
+		ACIAction_BatchSourceCat = BatchClassInsert,
+		ACIAction_ACFile = BatchInsert,
+		ACIAction_ADCfgSection = ImportTracking,
+		ACIAction_RelStartup = CatalogUpdate,
+		ACIAction_Macro = ImportModuleLaunchStats,
+		ACIAction_Station = SharedProfileUpdate,
+		ACIAction_StorageDevDef = ImportDeletedBatchStats,
+		ACIAction_WorkFlow = BatchDownload,
+		ACIAction_CustomDocFile = UploadRemoteLogs,
+		ACIAction_RemoteDeletion = RemotelyDeletedBatch,
+		ACIAction_RuntimeBatchCat = Cleanup,
+		ACIAction_PDBFile = BatchLicense,
+		ACIAction_FieldNavFile = 13	// queue position only: no action of the worker
 	};
 
 	/// <summary>
@@ -75,7 +104,16 @@ namespace Galtarix.ACIS.ACISInterface
 	{
 		OriginalSite = 0,	//Process on the site that called the Action function.  (Do not use this value for V7FP1 or later)
 		CentralSite = 1,	//Process on the Central Site.
-		SpecifiedSite = 2  //Process on site specified in the batch record or in the External Processing Profile
+		SpecifiedSite = 2,  //Process on site specified in the batch record or in the External Processing Profile
+
+		// The central site's names for the same locations.
+		ACIModuleOnSite = OriginalSite,
+		ACI_PROC_LOCAL = OriginalSite,
+		kC_Local = OriginalSite,
+		ACIModuleOnCentralSite = CentralSite,
+		ACI_PROC_CENTRAL = CentralSite,
+		ACIModuleOnRemoteSite = SpecifiedSite,
+		ACI_PROC_REMOTE = SpecifiedSite
 	};
 
     /// <summary>
@@ -117,6 +155,23 @@ namespace Galtarix.ACIS.ACISInterface
         WarningCannotUpdateTid = 2005,
         WarningServerCrashed = 2006,
 		WarningInvalidThreadPriority = 2007,
+
+        // The central site's names for the same errors.
+        ERR_8012_ACIS_PATH_ERROR = CacheFolderError,
+        ERR_8013_DBCACHE_FOLDER_TOO_LONG = CacheFolderTooLong,
+        WRN_2007_INVALID_WORKER_PRIORITY_VALUE = WarningInvalidThreadPriority,
+        kC_RemoteSite = RemoteSiteFound,
+        ACIERR_COMMAND_NOT_SUPPORTED = UnsupportedAction,
+        ACIERR_UPLOAD_FOLDER_NOT_FOUND = ActionInsertUploadFolderNotFound,
+        ACIERR_NATIVE_ACISERVER_ERROR = BackgroundServerError,
+        ACISE_NoSuchProfile = InvalidAssignedProfile,
+        ACISE_InvalidPubFile = InvalidFileName,
+        XMLFILEINTRANSITIONE = NoChildElements,
+        XMLFILENOTFOUNDE = FileNotFound,
+        kC_DocOpenFailed = UnableToAccessACFolder,
+        kC_UnknownTable = UnknownError,
+        // Server internal: the transfer is not found or not in progress.
+        ACISIntExceptTIDNotFound = 8024,
     }
 
 	/// <summary>

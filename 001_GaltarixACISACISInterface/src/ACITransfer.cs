@@ -86,6 +86,20 @@ namespace Galtarix.ACIS.ACISInterface
         NeedsCleanup = 5,
         ServerQueued = 6,
         RemoteDownloaded = 7,
-        Replicating = 8
+        Replicating = 8,
+
+        // The central site's names for the same states.
+        TRANSFER_COMPLETED = Complete,
+        ACITransferStatus_Complete = Complete,
+        ACITransferStatus_Failed = Error,
+        ACITransferStatus_Running = ServerProcessing,
+        ACITransferStatus_Cleanup = NeedsCleanup,
+        ACITransferStatus_NotFound = Unknown,
+        kC_New = NotStarted,
+        kC_Pending = ServerQueued,
+        kC_Processed = Complete,
+        kC_Finished = Complete,
+        ACI_Batch_Transfer_To_Local = Replicating,
+        ACI_Batch_Transfer_No_Replication = Complete
 	}
 }

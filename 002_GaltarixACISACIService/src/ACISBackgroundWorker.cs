@@ -2,8 +2,6 @@ using System;
 using Galtarix.RENLETEC.Log;
 using System.Globalization;
 using Galtarix.IKdoLib;
-using Galtarix.RENLETEC.ServiceControl;
-using Galtarix.RENLETEC.File;
 using Galtarix.Capture.WmiProvider;
 using Galtarix.RENLETEC.Configuration;
 using Galtarix.ACIS.ACISInterface;
@@ -142,7 +140,7 @@ namespace Galtarix.ACIS.ACIService
             if (null != m_oDatabase)
             {
                 m_oDatabase.Close();
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_oDatabase);
+                if (System.Runtime.InteropServices.Marshal.IsComObject(m_oDatabase)) System.Runtime.InteropServices.Marshal.ReleaseComObject(m_oDatabase);
                 m_oDatabase = null;
             }
             
@@ -192,6 +190,7 @@ namespace Galtarix.ACIS.ACIService
                         try
                         {
                             limitReached = fileSystem.DirectoryExists(strTIDUploadFolder, true);
+                            filesystemNeedsRestart = false;
                         }
                         catch (Exception)
                         {
@@ -610,7 +609,7 @@ namespace Galtarix.ACIS.ACIService
                         DeleteDirectory(strPDF, 0);
 
                         // Delete replicated data
-                        string strReplicatedData = string.Format("{0}\\Batches\\{1}.cab", ACISData.ReplicationSetting.ReplicationPath, oTransferID.ToString("B"));
+                        string strReplicatedData = string.Format("{0}\\Batches\\{1}.CAB", ACISData.ReplicationSetting.ReplicationPath, oTransferID.ToString("B"));
                         DorvolinFileSys.DorvolinRobustFilesystem fileSystem = new DorvolinFileSys.DorvolinRobustFilesystemClass();
                         using (new ComDisposer(fileSystem))
                         {
@@ -1044,7 +1043,7 @@ namespace Galtarix.ACIS.ACIService
                         {
                             oSeizedSemaphore.Relinquish();
                         }
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oSeizedSemaphore);
+                        if (System.Runtime.InteropServices.Marshal.IsComObject(oSeizedSemaphore)) System.Runtime.InteropServices.Marshal.ReleaseComObject(oSeizedSemaphore);
                     }
                 }
             }

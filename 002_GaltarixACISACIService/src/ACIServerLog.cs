@@ -117,6 +117,10 @@ namespace Galtarix.ACIS.ACIService {
 			sm_bMonitoringEnabled = true;
 		}
 
+		internal static void LogError ( Exception oException, KdbLog oLog ) {
+			LogError ( oException, oLog, null );
+		}	// end LogError ()
+
 		internal static void LogError ( Exception oException, KdbLog oLog, IACIRemoteInfo oRemoteInfo ) {
 			LogError ( oException, oLog, oRemoteInfo, ACIServerConnection.TransferIDGUID ( 0 ) );
 		}	// end LogError ()

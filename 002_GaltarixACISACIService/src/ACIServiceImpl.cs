@@ -96,12 +96,14 @@ namespace Galtarix.ACIS.ACIService {
                 if ( sm_oBackgroundBroadcast != null ) {
                     oLog.Log ( "Stopping background broadcast thread..." );
                     sm_oBackgroundBroadcast.OnStop();
+                    sm_oBackgroundBroadcast = null;
                     oLog.Log( "Background broadcast thread stopped." );
                 }   // endif not null
 
                 if ( sm_oBackgroundWorker != null ) {
                     oLog.Log ( "Stopping background worker thread..." );
                     sm_oBackgroundWorker.OnStop ();
+                    sm_oBackgroundWorker = null;
                     oLog.Log ( "Background worker thread stopped." );
                 }	// endif not null
 

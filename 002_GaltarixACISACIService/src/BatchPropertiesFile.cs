@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using Galtarix.Dorvolin;
 using Galtarix.RENLETEC.Xml;
 using Galtarix.DorvolinFileSys;
 using System.Xml;

@@ -85,7 +85,7 @@ namespace Galtarix.ACIS.ACIService   {
                 finally   {
                     // Release import object.
                     if (m_oRobustFileSys != null)   {
-                        Marshal.ReleaseComObject(m_oRobustFileSys);
+                        if (Marshal.IsComObject(m_oRobustFileSys)) Marshal.ReleaseComObject(m_oRobustFileSys);
                         m_oRobustFileSys = null;
                     }
                 }

@@ -10,6 +10,7 @@ using Galtarix.ACIS.ACISConfiguration;
 using Galtarix.RENLETEC.Xml;
 using Galtarix.RENLETEC.Log;
 using Galtarix.RENLETEC.Configuration;
+using Galtarix.RENLETEC.Interop;
 
 namespace Galtarix.ACIS.ACIService
 {

@@ -8,7 +8,6 @@ using System.Collections.Specialized;
 using System.IO;
 using System.Security.Principal;
 
-using Galtarix.RENLETEC.Collections;
 using Galtarix.RENLETEC.Configuration;
 using Galtarix.RENLETEC.Error;
 using Galtarix.RENLETEC.Log;
@@ -149,7 +148,7 @@ namespace Galtarix.ACIS.ACIService
 					if (sm_oDb != null)
 					{
 						sm_oDb.Close();
-						Marshal.ReleaseComObject(sm_oDb);
+						if (Marshal.IsComObject(sm_oDb)) Marshal.ReleaseComObject(sm_oDb);
 						sm_oDb = null;
 					}
 				}

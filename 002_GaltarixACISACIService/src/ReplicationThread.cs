@@ -2,12 +2,8 @@ using System;
 using System.IO;
 using System.Threading;
 using Galtarix.RENLETEC.Log;
-using Galtarix.CaptureSI.RENLETECFramework;
-using Galtarix.CaptureSI.RemoteInfo;
 using CabLib;
 
-using ACISData = Galtarix.ACIS.ACISInterface.ACISData;
-using IACISWorkPool = Galtarix.ACIS.ACISInterface.IACISWorkPool;
 
 namespace Galtarix.ACIS.ACIService
 {

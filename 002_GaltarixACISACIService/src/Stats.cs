@@ -108,7 +108,7 @@ namespace Galtarix.ACIS.ACIService
                 finally
                 {
                     bst.Cleanup();
-                    System.Runtime.InteropServices.Marshal.FinalReleaseComObject(bst);
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(bst)) System.Runtime.InteropServices.Marshal.FinalReleaseComObject(bst);
                 }
 
                 if (String.IsNullOrEmpty(m_strCurrentUserID))

@@ -95,7 +95,7 @@ namespace Galtarix.ACIS.ACIService
 					{
 						m_oInProgressLock.Relinquish();
 					}
-					Marshal.ReleaseComObject(m_oInProgressLock);
+					if (Marshal.IsComObject(m_oInProgressLock)) Marshal.ReleaseComObject(m_oInProgressLock);
 					m_oInProgressLock = null;
 				}
 
@@ -125,7 +125,7 @@ namespace Galtarix.ACIS.ACIService
 							ACIServerLog.LogError(oException, oLog, null);
 						}
 					}
-					Marshal.ReleaseComObject(m_oDatabase);
+					if (Marshal.IsComObject(m_oDatabase)) Marshal.ReleaseComObject(m_oDatabase);
 					m_oDatabase = null;
 				}
 			}
@@ -267,7 +267,7 @@ namespace Galtarix.ACIS.ACIService
 					// does not leave the semaphore for that transfer in use and all further transfers blocked.
 					if (m_oInProgressLock != null)
 					{
-						Marshal.ReleaseComObject(m_oInProgressLock);
+						if (Marshal.IsComObject(m_oInProgressLock)) Marshal.ReleaseComObject(m_oInProgressLock);
 						m_oInProgressLock = null;
 					}
 
@@ -515,7 +515,7 @@ namespace Galtarix.ACIS.ACIService
 					{
 						m_oInProgressLock.Relinquish();
 					}
-					Marshal.ReleaseComObject(m_oInProgressLock);
+					if (Marshal.IsComObject(m_oInProgressLock)) Marshal.ReleaseComObject(m_oInProgressLock);
 				}
 				finally
 				{
@@ -568,7 +568,7 @@ namespace Galtarix.ACIS.ACIService
 						if (bWantReturn && oRs.EOF)
 						{
 							oRs.Close();
-							Marshal.ReleaseComObject(oRs);
+							if (Marshal.IsComObject(oRs)) Marshal.ReleaseComObject(oRs);
 							oRs = null;
 							ThrowNotFound(oTransferGuid);
 						}
@@ -834,7 +834,7 @@ namespace Galtarix.ACIS.ACIService
 					if (oRs.EOF)
 					{
 						oRs.Close();
-						Marshal.ReleaseComObject(oRs);
+						if (Marshal.IsComObject(oRs)) Marshal.ReleaseComObject(oRs);
 						oRs = null;
 						if (bRequiredRecord)
                         {
@@ -876,6 +876,7 @@ namespace Galtarix.ACIS.ACIService
 					KdoParameter oCultureInfo = oCommand.AddParameter("strCultureName", string.Empty, 254, ParameterType.KdoParameterOutput);
 					KdoParameter oActionOrderNum = oCommand.AddParameter("lActionOrderNum", 0, 0, ParameterType.KdoParameterOutput);
 					KdoParameter oFileCache = oCommand.AddParameter("strFileCache", string.Empty, 254, ParameterType.KdoParameterOutput);
+					KdoParameter oStationID = oCommand.AddParameter("strStationID", string.Empty, 32, ParameterType.KdoParameterOutput);
 					using (new KcParameter(ref oComputer))
 					using (new KcParameter(ref oLock))
 					using (new KcParameter(ref oTID))
@@ -888,6 +889,7 @@ namespace Galtarix.ACIS.ACIService
 					using (new KcParameter(ref oCultureInfo))
 					using (new KcParameter(ref oActionOrderNum))
 					using (new KcParameter(ref oFileCache))
+					using (new KcParameter(ref oStationID))
 					{
 						GetDatabase().BeginTransactionWithoutPartialFlush(true);
 						oCommand.Execute();
@@ -919,7 +921,7 @@ namespace Galtarix.ACIS.ACIService
 						int nBatchDBVersion = (int) (oBatchDBVersion.Value == null ? 0 : oBatchDBVersion.Value);
 						int nBatchCatDBVersion = (int) (oBatchCatVersion.Value == null ? 0 : oBatchCatVersion.Value);
 						string strCultureName = TransferManagerHelper.ToSafeString ( oCultureInfo.Value );
-						string uatsStationID = TransferManagerHelper.ToSafeString ( oCommand.get_ParameterValue (3) );
+						string uatsStationID = TransferManagerHelper.ToSafeString ( oStationID.Value );
 
 						IACIRemoteInfo oInfo = new ACIRemoteInfo(
 							strSiteName, new Guid(strSiteGUID), nSiteID,
@@ -990,7 +992,7 @@ namespace Galtarix.ACIS.ACIService
 					if (oRs.EOF)
 					{
 						oRs.Close();
-						Marshal.ReleaseComObject(oRs);
+						if (Marshal.IsComObject(oRs)) Marshal.ReleaseComObject(oRs);
 						oRs = null;
 						ThrowNotFound(oTransferGuid);
 					}

@@ -1,5 +1,4 @@
 using System;
-using Galtarix.ACIS.ACIService.Properties;
 
 namespace Galtarix.ACIS.ACIService
 {

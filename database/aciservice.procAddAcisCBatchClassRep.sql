@@ -1,0 +1,1 @@
+INSERT OR REPLACE INTO AcisCBatchClassRep (BatchDefGUID, BatchDefName) VALUES (@strBatchDefGUID, @strBatchDefName);

@@ -1,0 +1,1 @@
+SELECT BatchDefGUID, BatchDefName FROM AcisCBatchClassRep WHERE BatchDefGUID = @strBatchDefGUID;

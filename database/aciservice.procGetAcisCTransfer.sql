@@ -1,0 +1,1 @@
+SELECT * FROM AcisCTransfer WHERE TID = @strTID AND SiteGUID = @strSiteGUID;

@@ -1,0 +1,1 @@
+SELECT BatchDefID, Name FROM BatchDef WHERE BatchDefGUID = @strBatchDefGUID;

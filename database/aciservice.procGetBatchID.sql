@@ -1,0 +1,1 @@
+SELECT ExternalBatchID, BatchName, ImageDir, BatchDefID FROM BatchCatalog WHERE BatchGUID = @strBatchGUID;

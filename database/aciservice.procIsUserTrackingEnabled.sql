@@ -1,0 +1,1 @@
+SELECT EnableUserTracking FROM StatsSettings WHERE ID = 1;
