@@ -18,7 +18,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 
         public void Dispose()
         {
-            if (comObject != null)
+            if (comObject != null && Marshal.IsComObject(comObject))
             {
                 Marshal.ReleaseComObject(comObject);
             }
@@ -187,14 +187,14 @@ namespace Galtarix.ACIS.ACISConfiguration
                     if (oDefRds != null)
                     {
                         oDefRds.Close();
-                        Marshal.ReleaseComObject(oDefRds);
+                        if (Marshal.IsComObject(oDefRds)) Marshal.ReleaseComObject(oDefRds);
                         oDefRds = null;
                     }
 
                     if (oQueueRds != null)
                     {
                         oQueueRds.Close();
-                        Marshal.ReleaseComObject(oQueueRds);
+                        if (Marshal.IsComObject(oQueueRds)) Marshal.ReleaseComObject(oQueueRds);
                         oQueueRds = null;
                     }
                 }
@@ -301,7 +301,7 @@ namespace Galtarix.ACIS.ACISConfiguration
                                 ACModule oModule = GetModuleByID(strModuleUniqueID);
                                 if (oModule != null)
                                 {
-                                    oReturn.Add(oModule.UniqueID, oModule);
+                                    oReturn[oModule.UniqueID] = oModule;
                                 }
                             }
                         }
@@ -367,7 +367,7 @@ namespace Galtarix.ACIS.ACISConfiguration
                         ACBatchClass oBatchClass = GetBatchClassByName(oRow.RightID);
                         if (oBatchClass != null)
                         {
-                            oReturn.Add(oRow.RightID, oBatchClass);
+                            oReturn[oRow.RightID] = oBatchClass;
                         }
                     }
                 }
@@ -428,7 +428,7 @@ namespace Galtarix.ACIS.ACISConfiguration
             {
                 m_oACDatabase.CloseDatabase();
 
-                Marshal.ReleaseComObject(m_oACDatabase);
+                if (Marshal.IsComObject(m_oACDatabase)) Marshal.ReleaseComObject(m_oACDatabase);
                 m_oACDatabase = null;
             }
         }

@@ -19,8 +19,8 @@ namespace Galtarix.ACIS.ACISConfiguration
             m_nRSAPollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSAPollingInterval.DefaultValue);
             m_nRSARetryUpto = Convert.ToInt32(AcisConstant.Profile_Fld_RSARetryUpto.DefaultValue);
             m_nRSARetryInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSARetryInterval.DefaultValue);
-            m_nRSAStatusPollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSARetryInterval.DefaultValue);
-            m_nInteractivePollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSAStatusPollingInterval.DefaultValue);
+            m_nRSAStatusPollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSAStatusPollingInterval.DefaultValue);
+            m_nInteractivePollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_InteractivePollingInterval.DefaultValue);
 
             m_bCentralControl = (oRecordset.get_FieldValueShort(AcisConstant.Profile_Fld_CentralControl.FieldName) != 0);
             m_dtmRSAPollingStart = AcisConstant.GetDateTimeField(oRecordset, AcisConstant.Profile_Fld_RSAPollingStart.FieldName);
@@ -197,9 +197,9 @@ namespace Galtarix.ACIS.ACISConfiguration
 
         private int m_nRSARetryInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSARetryInterval.DefaultValue);
 
-        private int m_nRSAStatusPollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSARetryInterval.DefaultValue);
+        private int m_nRSAStatusPollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSAStatusPollingInterval.DefaultValue);
 
-        private int m_nInteractivePollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_RSAStatusPollingInterval.DefaultValue);
+        private int m_nInteractivePollingInterval = Convert.ToInt32(AcisConstant.Profile_Fld_InteractivePollingInterval.DefaultValue);
 
         #endregion
     }

@@ -534,7 +534,9 @@ namespace Galtarix.ACIS.ACISConfiguration
 			m_bAllBatchClasses = oProfile.AllBatchClasses;
 			m_eRescanLocation = oProfile.RescanLocation;
 			m_bRetainImages = oProfile.RetainImages;
-			m_oSitePriorityList = new ArrayList(oProfile.SitePriorityList);
+			m_oSitePriorityList = new ArrayList();
+			foreach (ISitePriority item in oProfile.SitePriorityList)
+				m_oSitePriorityList.Add(new SitePriority(item.Priority, item.SiteGuid, new Guid(ProfileID)));
 			
 			// Should not just copy reference be here. otherwise changing the setting of one profile 
 			// will change the setting of other profile as well.
@@ -572,7 +574,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 			if (oColl!=null)
 				foreach (AcisProfileFeatureLicense feaLicense in oColl)
 				{
-					AddFeatureLicense(feaLicense);
+					AddFeatureLicense(new AcisProfileFeatureLicense(feaLicense));
 				}
 
 			// copy volume license limit info
@@ -580,7 +582,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 			if (oColl!=null)
 				foreach (AcisProfileVolLicenseLimit volLicenseLimit in oColl)
 				{
-					AddVolumeLicenseLimit(volLicenseLimit);	
+					AddVolumeLicenseLimit(new AcisProfileVolLicenseLimit(volLicenseLimit));
 				}
 		}
 		#endregion

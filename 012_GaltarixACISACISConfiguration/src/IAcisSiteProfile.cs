@@ -215,7 +215,11 @@ namespace Galtarix.ACIS.ACISConfiguration
 		/// <summary>
 		/// Represents a CENTRAL default profile
 		/// </summary>
-		Central = 3
+		Central = 3,
+		/// <summary>
+		/// The system profile remote sites get (the DEFAULT default profile)
+		/// </summary>
+		kC_System = Default
 	}
 	#endregion
 
