@@ -503,6 +503,8 @@ namespace Galtarix.AscentCapture.ScanSource
 										}
 									}
 								}
+
+								bSuccessful = true;
 							}
 						}
 					}
@@ -635,7 +637,7 @@ namespace Galtarix.AscentCapture.ScanSource
 			}
 			finally
 			{
-				if (objVRSInfo != null)
+				if (objVRSInfo != null && Marshal.IsComObject(objVRSInfo))
 				{
 					Marshal.ReleaseComObject(objVRSInfo);
 					objVRSInfo = null;
@@ -689,7 +691,7 @@ namespace Galtarix.AscentCapture.ScanSource
 			}
 			finally
 			{
-				if (objVRSInfo != null)
+				if (objVRSInfo != null && Marshal.IsComObject(objVRSInfo))
 				{
 					Marshal.ReleaseComObject(objVRSInfo);
 					objVRSInfo = null;
@@ -1270,7 +1272,10 @@ namespace Galtarix.AscentCapture.ScanSource
 
 			// Make sure we have a short filename equivalent to the long-name folder...
 			StringBuilder oStringBuilder = new StringBuilder(m_strLocalProfilePath.Length + 1);
-			GetShortPathName(m_strLocalProfilePath, oStringBuilder, oStringBuilder.Capacity);
+			if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+				GetShortPathName(m_strLocalProfilePath, oStringBuilder, oStringBuilder.Capacity);
+			else
+				oStringBuilder.Append(m_strLocalProfilePath);
 			m_strLocalProfilePathShort = oStringBuilder.ToString();
 
 			// See if shared profiles exist for new source
@@ -1779,6 +1784,8 @@ namespace Galtarix.AscentCapture.ScanSource
 				{
 					try
 					{
+						bInvokeReTry = false;
+
 						// On first execution, if CreateNewFile was true
 						// Create the XML file and close it so we can open it...
 						if (bCreateNewFile)
@@ -1840,6 +1847,8 @@ namespace Galtarix.AscentCapture.ScanSource
 				{
 					try
 					{
+						bInvokeReTry = false;
+
 						// Load the Shared Profile XML document
 						XmlSerializer serializer = new XmlSerializer( typeof( SharedProfileFolders ) );
 

@@ -26,6 +26,8 @@ namespace ScannerConfigUI
 			MinimizeBox = false;
 			StartPosition = FormStartPosition.CenterScreen;
 
+			m_oScanner.Name = "txtScanner";
+			m_oOK.Name = "btnOK";
 			m_oLabel.Text = "Scanner:";
 			m_oLabel.Location = new Point(12, 15);
 			m_oLabel.Size = new Size(70, 20);
