@@ -385,6 +385,11 @@ namespace Galtarix.AscentCapture.BatchNotification
                         TrackSuccess();
                     }
                 }
+                catch (ThreadAbortException)
+                {
+                    // Mono aborts background threads at process exit: that is no failed send
+                    throw;
+                }
                 catch (Exception ex)
                 {
                     Logit("Exception in dowork: " + ex);

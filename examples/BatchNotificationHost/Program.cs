@@ -73,7 +73,7 @@ namespace BatchNotificationHost
             notifier.KFSBatchNotify(reason);
             notifier.KFSShutdown();
 
-            string failureLog = Path.Combine(AscentInfo.LocalPath, @"Galtarix\Front Office Server", "notify.txt");
+            string failureLog = Path.Combine(AscentInfo.LocalPath, "Galtarix", "Front Office Server", "notify.txt");
             if (File.Exists(failureLog))
                 Console.WriteLine("send failed; " + failureLog + " has " + File.ReadAllLines(failureLog).Length + " line(s)");
             else

@@ -54,10 +54,8 @@ namespace BatchNotification.Tests
             m_configFile = Path.Combine(AscentInfo.ServerPath, "Config", "ACConfig.xml");
             Directory.CreateDirectory(Path.GetDirectoryName(m_configFile));
             m_oldConfig = File.Exists(m_configFile) ? File.ReadAllText(m_configFile) : null;
-            string section = "<KFSNotification><KFSService Host=\"localhost\" Protocol=\"http\" Port=\"" + KfsPort
-                + "\" /><RetryCount>1</RetryCount><RetryBackoffSeconds>2</RetryBackoffSeconds></KFSNotification>";
-            File.WriteAllText(m_configFile, m_oldConfig == null ? "<ACConfig>" + section + "</ACConfig>"
-                : m_oldConfig.Insert(m_oldConfig.LastIndexOf("</", StringComparison.Ordinal), section));
+            File.WriteAllText(m_configFile, "<ACConfig><KFSNotification><KFSService Host=\"localhost\" Protocol=\"http\" Port=\"" + KfsPort
+                + "\" /><RetryCount>1</RetryCount><RetryBackoffSeconds>2</RetryBackoffSeconds></KFSNotification></ACConfig>");
             Kfs = new NotificationServer(KfsPort);
             Kfs.Start();
             File.Delete(FailureLog);
@@ -106,6 +104,7 @@ namespace BatchNotification.Tests
     {
         public readonly List<int> Ports = new List<int>();
         public readonly List<int> Calls = new List<int>();
+        public readonly List<string> Bodies = new List<string>();
         private readonly HttpListener m_listener = new HttpListener();
 
         public Workstations(int target, params int[] ports)
@@ -133,7 +132,7 @@ namespace BatchNotification.Tests
                     context.Response.ContentType = response.ContentType;
                     using (Stream s = response.GetResponseStream()) s.CopyTo(context.Response.OutputStream);
                     context.Response.Close();
-                    lock (Calls) { Calls.Add(context.Request.Url.Port); Monitor.PulseAll(Calls); }
+                    lock (Calls) { Calls.Add(context.Request.Url.Port); Bodies.Add(Encoding.UTF8.GetString(body)); Monitor.PulseAll(Calls); }
                 }
             }) { IsBackground = true }.Start();
         }
@@ -199,6 +198,35 @@ namespace BatchNotification.Tests
                 remote.UnregisterWorkstation(Workstations.Uri(workstation.Ports[0]));
             }
             Assert.Empty(m_host.Errors);
+        }
+
+        [Fact]
+        public void WithAServerNameInitMakesAWorkstationThatRegistersWithTheServer()
+        {
+            const string CaptureKey = @"SOFTWARE\Galtarix Image Products\Ascent Capture\3.0";
+            using (Workstations server = new Workstations(m_host.Port, HostFixture.FreePort()))
+            {
+                try
+                {
+                    using (RegistryKey key = Registry.LocalMachine.CreateSubKey(CaptureKey))
+                        key.SetValue("ServerName", "localhost");
+                    using (RegistryKey key = Registry.LocalMachine.CreateSubKey(HostFixture.ServiceKey))
+                        key.SetValue("HttpPort", server.Ports[0].ToString());
+                    BatchNotificationService workstation = new BatchNotificationService();
+                    workstation.Init(m_host);
+                    workstation.RegisterProcessIdLocally(505);
+                    Assert.True(server.WaitForCalls(1, 10000));
+                    Assert.Contains("http://" + Dns.GetHostName() + ":" + server.Ports[0] + "/BatchNotificationService", server.Bodies[0]);
+                }
+                finally
+                {
+                    using (RegistryKey key = Registry.LocalMachine.CreateSubKey(CaptureKey))
+                        key.DeleteValue("ServerName", false);
+                    using (RegistryKey key = Registry.LocalMachine.CreateSubKey(HostFixture.ServiceKey))
+                        key.SetValue("HttpPort", m_host.Port.ToString());
+                    m_host.Plugin.Init(m_host);
+                }
+            }
         }
 
         [Fact]
