@@ -413,7 +413,7 @@ Friend Class DbValConnection
         Finally
             If oTables IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oTables) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oTables)
             If oViews IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oViews) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oViews)
-            ' The flag avoids calling Close on a connection whose Open failed. The COM objects are
+            ' The flag avoids calling Close on a connection whose Open failed. COM objects are
             ' released in every case.
             If oConnectionOpen Then oConnection.Close()
             If System.Runtime.InteropServices.Marshal.IsComObject(oConnection) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oConnection)

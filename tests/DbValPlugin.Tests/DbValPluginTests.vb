@@ -106,6 +106,34 @@ Public Class DbValPluginTests
     End Sub
 
     <Fact>
+    Public Sub SetupFromNothingPicksDatabaseTableAndMapping()
+        Dim oData As New ValPluginSetupData()
+        oData.IndexFieldDefinitions.Add("CustNo")
+        oData.IndexFieldDefinitions.Add("CustName")
+        Dim oSetup As IValPluginSetup = New DbValPluginSetup()
+        WithAnswers(Sub(oForm)
+                        Dim oDialog As DbValPropertiesDialog = oForm
+                        oDialog.optODBC.Checked = True
+                        oDialog.txtConnection.Text = "DbValTest"
+                        oDialog.cmdConnect.PerformClick()
+                        oDialog.cboTable.SelectedItem = "Customers"
+                        oDialog.cboMatchColumn.SelectedItem = "CustNo"
+                        oDialog.cboInputIndexField.Text = "CustNo"
+                        CType(oDialog.dgvColumns.Rows(1).DataBoundItem, DbValColumn).IndexField = "CustName"
+                        oDialog.cmdOK.PerformClick()
+                    End Sub,
+                    Sub() oSetup.SetupEvent(DorvolinValPluginSetupEvent.DorvolinValCalledByLoad, oData))
+
+        Dim oStored As XElement = XElement.Parse(oData.CustomStorageString)
+        Assert.Equal("CustNo", oStored.@InputIndexField)
+        Assert.Equal("DbValTest", oStored.<Database>.@Connection)
+        Assert.Equal("2", oStored.<Database>.@Type)
+        Assert.Equal({"CustNo:1:", "Name::CustName"}, oStored.<Database>.<Table>.<Columns>.<Column>.Select(Function(c) c.@Name & ":" & c.@Match & ":" & c.@IndexField))
+        ' The stored profile looks up at run time.
+        Assert.Equal("CustNo=1:0,CustName=Ann:100", Fields(Run(oData.CustomStorageString, "1").Data))
+    End Sub
+
+    <Fact>
     Public Sub ColumnsAreMarkedNumericOrDateByTheirSchemaType()
         Using oConnection As New DbValConnection(Nothing, DorvolinDbType.DorvolinDbTypeODBC, "DbValTest", "", "", "")
             Dim oTable As New DbValTable With {.Name = "Customers"}
