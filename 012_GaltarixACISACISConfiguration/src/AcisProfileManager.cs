@@ -14,8 +14,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 	/// them, kept in the system database (tables of database/acis.sql) and cached here; the batches' routings
 	/// to sites; the administration data of the capture system; the licences, which the licence server grants.
 	/// </summary>
-	[ComVisible(true), ProgId("ACISConfiguration.AcisProfileManager")]
-	[Guid("6D0B6C8E-2F0A-4D53-9C5B-3E1A7F4B2C11"), ClassInterface(ClassInterfaceType.None)]
+	[ComVisible(true), ProgId("ACISConfiguration.AcisProfileManager"), ClassInterface(ClassInterfaceType.None)]
 	[CLSCompliant(false)]
 	public class AcisProfileManager : IAcisProfileManager, IDisposable
 	{
@@ -848,14 +847,17 @@ namespace Galtarix.ACIS.ACISConfiguration
 			return oCommand;
 		}
 
+		// The manager's one connection serves the service's threads one at a time.
 		private IKdoRecordset Query(string strSQL, params object[] aoParameters)
 		{
-			return NewCommand(strSQL, aoParameters).OpenRecordset();
+			lock (m_oLock)
+				return NewCommand(strSQL, aoParameters).OpenRecordset();
 		}
 
 		private void Execute(string strSQL, params object[] aoParameters)
 		{
-			NewCommand(strSQL, aoParameters).Execute();
+			lock (m_oLock)
+				NewCommand(strSQL, aoParameters).Execute();
 		}
 
 		private void InTransaction(Action oWork)

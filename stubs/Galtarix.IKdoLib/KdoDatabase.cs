@@ -43,6 +43,7 @@ namespace Galtarix.IKdoLib
         private int m_nTransactionDepth;
         private int m_nTimeout = 5;
         private List<string> m_oAbandoned = new List<string>();
+        private readonly object m_oSync = new object();
 
         public KdoDatabase()
         {
@@ -321,6 +322,13 @@ namespace Galtarix.IKdoLib
         /// <summary>Runs SQL text statement by statement; returns the last result that has columns (or null).</summary>
         internal ResultSet Run(string strScript, IList<KdoParameter> oParameters, out int nAffected)
         {
+            lock (m_oSync)
+                return RunLocked(strScript, oParameters, out nAffected);
+        }
+
+        // One statement at a time per connection: the callers' threads may share a database object.
+        private ResultSet RunLocked(string strScript, IList<KdoParameter> oParameters, out int nAffected)
+        {
             CheckOpen();
             nAffected = 0;
             ResultSet oResult = null;
@@ -395,6 +403,12 @@ namespace Galtarix.IKdoLib
 
         internal long Insert(string strTable, IDictionary<string, object> oValues)
         {
+            lock (m_oSync)
+                return InsertLocked(strTable, oValues);
+        }
+
+        private long InsertLocked(string strTable, IDictionary<string, object> oValues)
+        {
             StringBuilder oCols = new StringBuilder(), oVals = new StringBuilder();
             using (SqliteCommand oCmd = NewSqliteCommand(""))
             {
@@ -419,6 +433,12 @@ namespace Galtarix.IKdoLib
         }
 
         internal void UpdateRow(string strTable, long nRowID, IDictionary<string, object> oValues)
+        {
+            lock (m_oSync)
+                UpdateRowLocked(strTable, nRowID, oValues);
+        }
+
+        private void UpdateRowLocked(string strTable, long nRowID, IDictionary<string, object> oValues)
         {
             StringBuilder oSet = new StringBuilder();
             using (SqliteCommand oCmd = NewSqliteCommand(""))
