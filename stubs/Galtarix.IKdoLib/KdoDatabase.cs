@@ -178,6 +178,17 @@ namespace Galtarix.IKdoLib
             Create();
         }
 
+        /// <summary>
+        /// Opens the database a configuration file names. The SQLite system database has no server or logon to take
+        /// from it: the file must exist, and the database opened is the system database.
+        /// </summary>
+        public void OpenWithConfig(string strConfigFile)
+        {
+            if (!File.Exists(strConfigFile))
+                throw new COMException("The configuration file does not exist: " + strConfigFile, unchecked((int)0x80040E4D));
+            Open();
+        }
+
         /// <summary>The time in seconds the library's message dialogs stay up; the stand-in shows none.</summary>
         public void SetTimeout(int nSeconds)
         {
