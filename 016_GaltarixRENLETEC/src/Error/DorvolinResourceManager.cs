@@ -54,9 +54,9 @@ namespace Galtarix.RENLETEC.Error
                   break;
                }
             }
-            catch (NotSupportedException)
+            catch (Exception)
             {
-               // dynamic assemblies have no manifest resources
+               // dynamic assemblies have no manifest resources; an assembly that cannot be searched is skipped
             }
          }
          if (oAssembly == null)
