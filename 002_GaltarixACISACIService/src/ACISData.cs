@@ -179,6 +179,13 @@ namespace Galtarix.ACIS.ACIService
 			}
 		}
 
+		/// <summary>Drops the (disposed) profile manager: the next use makes a new one.</summary>
+		internal static void ForgetProfileManager()
+		{
+			lock (sm_oLock)
+				sm_oProfileManager = null;
+		}
+
 		public static string CentralSiteName
 		{
 			get { return ACISProfileManager.GetCentralSiteName(); }

@@ -12,6 +12,7 @@ namespace Galtarix.ACIS.ACIService {
 
         private static BackgroundBroadcast sm_oBackgroundBroadcast = null;
         private static ACISBackgroundWorker sm_oBackgroundWorker = null;
+        private static bool sm_bRegistered = false;
 
         // -------------------------------------------------------------------
         // PURPOSE: Gets called when service is initialized by service process
@@ -37,8 +38,12 @@ namespace Galtarix.ACIS.ACIService {
         // -------------------------------------------------------------------
         public void Start () {
             using ( KdbLog oLog = new KdbLog () ) {
+                if ( !sm_bRegistered ) {
+                    // a well-known service type stays registered for the life of the process, also over Stop
                 System.Runtime.Remoting.RemotingConfiguration.RegisterWellKnownServiceType ( typeof ( ACIServerConnection ), "IACIServer", WellKnownObjectMode.SingleCall );
                 System.Runtime.Remoting.RemotingConfiguration.RegisterWellKnownServiceType ( typeof ( InstallConnection ), "IACIServerInstall", WellKnownObjectMode.Singleton );
+                    sm_bRegistered = true;
+                }
 
                 // Make sure that the profile manager is created before we can start using the pool.
                 Galtarix.ACIS.ACISConfiguration.IAcisProfileManager oProfileManager = ACISData.ACISProfileManager;
@@ -113,6 +118,7 @@ namespace Galtarix.ACIS.ACIService {
 				}
 
 				ACISData.ACISProfileManager.Dispose ();
+				ACISData.ForgetProfileManager ();	// a restart makes a new one
             }	// end using log
         }   // end Stop() method
 
