@@ -46,7 +46,7 @@ namespace BatchNotification.Tests
                 Assembly assembly = Assembly.LoadFrom(Path.Combine(Path.GetDirectoryName(typeof(HostFixture).Assembly.Location), (string)entry.GetValue("Assembly Name")));
                 Plugin = (IAscentCaptureService)assembly.CreateInstance((string)entry.GetValue("Class"));
             }
-            m_channel = new HttpChannel(Port);
+            m_channel = new HttpChannel(new System.Collections.Hashtable { { "name", "BatchNotification.Tests" }, { "port", Port } }, null, null);
             ChannelServices.RegisterChannel(m_channel, false);
             Plugin.Init(this);
             Plugin.Start();
