@@ -186,26 +186,27 @@ namespace ACIService.Tests
         {
             var install = (IACIServerInstall)Activator.GetObject(typeof(IACIServerInstall), "http://localhost:" + F.Port + "/IACIServerInstall");
             long transfers = install.TableRecordCount("Transfer");
+            int old = new Random().Next(1000, 100000);   // a transfer number of the old site
             install.BeginTransaction();
             var transfer = new ACIProperties();
-            transfer.Add("TID", 5);
+            transfer.Add("TID", old);
             transfer.Add("TStatus", (int)ACITransferStatusEnum.kC_Pending);
             transfer.Add("SiteID", 3);
             transfer.Add("BatchDBVersion", 1);
             transfer.Add("BatchCatDBVersion", 1);
             var data = new ACIProperties();
-            data.Add("t5", transfer);
+            data.Add("t", transfer);
             install.WriteAciData("Transfer", data);
             install.CommitTransaction();
             Assert.Equal(transfers + 1, install.TableRecordCount("Transfer"));
             // a pending transfer of the old site is written as not started, and later transfer IDs come after it
-            Assert.Equal((int)ACITransferStatusEnum.NotStarted, Status(ACIServerConnection.TransferIDGUID(5)));
-            Assert.True(AciFixture.Int("SELECT NextAcisCTransferID FROM AcisCTransferVars") >= 6);
+            Assert.Equal((int)ACITransferStatusEnum.NotStarted, Status(ACIServerConnection.TransferIDGUID(old)));
+            Assert.True(AciFixture.Int("SELECT NextAcisCTransferID FROM AcisCTransferVars") > old);
 
             long batches = install.TableRecordCount("Batch");
             install.BeginTransaction();
             var batch = new ACIProperties();
-            batch.Add("tid", 5);
+            batch.Add("tid", old);
             batch.Add("sbatchname", "Old batch");
             data = new ACIProperties();
             data.Add("b1", batch);
