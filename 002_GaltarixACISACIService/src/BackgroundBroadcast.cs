@@ -13,7 +13,7 @@ namespace Galtarix.ACIS.ACIService {
         private const string cm_strServiceFolder = "Services";
         private const int cm_nMaxCacheFolderLength = 138;
 
-        StringDictionary m_oFailedFolders = new StringDictionary ();
+        System.Collections.Hashtable m_oFailedFolders = new System.Collections.Hashtable ();	// keeps the case of the paths (StringDictionary lowercases them)
         ACISData m_oAcisData = new ACISData ();
 
         public BackgroundBroadcast() : base(new System.TimeSpan (0, 0, 1, 0, 0)) {

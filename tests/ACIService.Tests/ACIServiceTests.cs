@@ -232,7 +232,7 @@ namespace ACIService.Tests
         }
 
         [Fact]
-        public void Validation_ReportsATooLongCacheFolderUntilItIsGone()
+        public void Validation_ReportsFailingCacheFoldersAndRetriesThem()
         {
             var validate = (IValidate)Activator.GetObject(typeof(IValidate), "http://localhost:" + F.Port + "/ACService");
             Assert.Empty(validate.ValidateErrors());
@@ -240,6 +240,16 @@ namespace ACIService.Tests
             Assert.Contains(validate.ValidateErrors(), e => e.StartsWith("8013:"));
             F.Save(AciFixture.AciKey, "CacheFolders", F.Cache);
             Assert.Empty(validate.ValidateErrors());
+
+            // a cache folder that can't be used (it is a file) is reported, and flagged once it can be used
+            string blocked = Path.Combine(F.Server, "ACIS", "Blocked");
+            File.WriteAllText(blocked, "");
+            F.Save(AciFixture.AciKey, "CacheFolders", F.Cache + ";" + blocked);
+            Assert.Contains(validate.ValidateErrors(), e => e.StartsWith("8012:") && e.Contains(blocked));
+            File.Delete(blocked);
+            Assert.Empty(validate.ValidateErrors());
+            Assert.True(File.Exists(Path.Combine(blocked, "Services", Environment.MachineName + "." + F.Port)));
+            F.Save(AciFixture.AciKey, "CacheFolders", F.Cache);
         }
 
         [Fact]
