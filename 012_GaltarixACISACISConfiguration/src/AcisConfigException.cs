@@ -12,19 +12,15 @@ namespace Galtarix.ACIS.ACISConfiguration
     {
         private const string cm_strModule = "ACISCFG";
 
-        private AcisConfigExceptionEnum m_eError;
-
         public AcisConfigException(object oSource, AcisConfigExceptionEnum eError)
             : base(cm_strModule, oSource, (int)eError, "ACIS configuration error {0} ({1}).", (int)eError, eError.ToString())
         {
-            m_eError = eError;
         }
 
         /// <summary>Wraps an exception met by the configuration; its number is UnknownError.</summary>
         public AcisConfigException(object oSource, Exception oException)
             : base(cm_strModule, oException)
         {
-            m_eError = AcisConfigExceptionEnum.UnknownError;
             m_nError = (int)AcisConfigExceptionEnum.UnknownError;
             Source = oSource == null ? Source : oSource.GetType().FullName;
         }
@@ -32,18 +28,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         protected AcisConfigException(SerializationInfo oInfo, StreamingContext oContext)
             : base(oInfo, oContext)
         {
-            m_eError = (AcisConfigExceptionEnum)oInfo.GetInt32("m_eError");
-        }
-
-        public override void GetObjectData(SerializationInfo oInfo, StreamingContext oContext)
-        {
-            base.GetObjectData(oInfo, oContext);
-            oInfo.AddValue("m_eError", (int)m_eError);
-        }
-
-        public AcisConfigExceptionEnum ErrorType
-        {
-            get { return m_eError; }
         }
 
         /// <summary>Throws the exception as an AcisConfigException (wrapped unless it is one). Never returns.</summary>

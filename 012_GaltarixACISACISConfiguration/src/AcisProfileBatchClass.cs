@@ -18,10 +18,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         private bool m_bRetainImages = true;
         private Hashtable m_oOverriddenModuleHash = new Hashtable();
 
-        public AcisProfileBatchClass()
-        {
-        }
-
         public AcisProfileBatchClass(int nBatchClassID)
         {
             m_nBatchClassID = nBatchClassID;
@@ -52,7 +48,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         public int BatchClassID
         {
             get { return m_nBatchClassID; }
-            set { m_nBatchClassID = value; }
         }
 
         public string ProfileID
@@ -89,7 +84,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         public bool RetainImages
         {
             get { return m_bRetainImages; }
-            set { m_bRetainImages = value; }
         }
 
         /// <summary>The module locations of the overridden routing.</summary>
@@ -101,11 +95,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         public void AddOverriddenModule(AcisProfileModule oModule)
         {
             m_oOverriddenModuleHash[oModule.UniqueID] = oModule;
-        }
-
-        public void RemoveOverriddenModule(string strUniqueID)
-        {
-            m_oOverriddenModuleHash.Remove(strUniqueID);
         }
 
         public AcisProfileModule GetOverriddenModuleByID(string strUniqueID)

@@ -172,31 +172,27 @@ namespace Galtarix.ACIS.ACISConfiguration
 			oRs.Close();
 			oModules.Close();
 
-			oRs = m_oDatabase.OpenTableForInsert(AcisConstant.License_Table);
-			foreach (AcisProfileFeatureLicense oLicense in oProfile.FeatureLicenseList)
+			InsertRows(AcisConstant.License_Table, oProfile.FeatureLicenseList,
+				delegate(IKdoRecordset oRow, object oItem) { ((AcisProfileFeatureLicense)oItem).Update(oRow, oProfile); });
+			InsertRows(AcisConstant.VolLicenseLimit_Table, oProfile.VolumeLicenseLimitList,
+				delegate(IKdoRecordset oRow, object oItem) { ((AcisProfileVolLicenseLimit)oItem).Update(oRow, oProfile); });
+			InsertRows(AcisConstant.SitePriority_Table, oProfile.SitePriorityList, delegate(IKdoRecordset oRow, object oItem)
 			{
-				oRs.AddNew();
-				oLicense.Update(oRs, oProfile);
-				oRs.Update();
-			}
-			oRs.Close();
+				ISitePriority oPriority = (ISitePriority)oItem;
+				oRow.set_FieldValue(AcisConstant.SitePriority_Fld_ProfileID.FieldName, strID);
+				oRow.set_FieldValue(AcisConstant.SitePriority_Fld_SiteGUID.FieldName, oPriority.SiteGuid.ToString("B"));
+				oRow.set_FieldValue(AcisConstant.SitePriority_Fld_Priority.FieldName, oPriority.Priority);
+			});
+		}
 
-			oRs = m_oDatabase.OpenTableForInsert(AcisConstant.VolLicenseLimit_Table);
-			foreach (AcisProfileVolLicenseLimit oLimit in oProfile.VolumeLicenseLimitList)
+		/// <summary>Inserts one row into the table for each item; oWrite sets the row's fields.</summary>
+		private void InsertRows(string strTable, ICollection oItems, Action<IKdoRecordset, object> oWrite)
+		{
+			IKdoRecordset oRs = m_oDatabase.OpenTableForInsert(strTable);
+			foreach (object oItem in oItems)
 			{
 				oRs.AddNew();
-				oLimit.Update(oRs, oProfile);
-				oRs.Update();
-			}
-			oRs.Close();
-
-			oRs = m_oDatabase.OpenTableForInsert(AcisConstant.SitePriority_Table);
-			foreach (ISitePriority oPriority in oProfile.SitePriorityList)
-			{
-				oRs.AddNew();
-				oRs.set_FieldValue(AcisConstant.SitePriority_Fld_ProfileID.FieldName, strID);
-				oRs.set_FieldValue(AcisConstant.SitePriority_Fld_SiteGUID.FieldName, oPriority.SiteGuid.ToString("B"));
-				oRs.set_FieldValue(AcisConstant.SitePriority_Fld_Priority.FieldName, oPriority.Priority);
+				oWrite(oRs, oItem);
 				oRs.Update();
 			}
 			oRs.Close();

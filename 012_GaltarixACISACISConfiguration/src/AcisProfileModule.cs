@@ -15,10 +15,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         private ACIProcessLocationEnum m_eLocation = ACIProcessLocationEnum.OriginalSite;
         private string m_strSiteGUID = "";
 
-        public AcisProfileModule()
-        {
-        }
-
         public AcisProfileModule(string strUniqueID, ACIProcessLocationEnum eLocation, string strSiteGUID)
         {
             m_strUniqueID = strUniqueID;
@@ -45,7 +41,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         public string UniqueID
         {
             get { return m_strUniqueID; }
-            set { m_strUniqueID = value; }
         }
 
         public string ProfileID
@@ -64,7 +59,6 @@ namespace Galtarix.ACIS.ACISConfiguration
         public string SiteGUID
         {
             get { return m_strSiteGUID; }
-            set { m_strSiteGUID = value ?? ""; }
         }
 
         /// <summary>Writes the module as a row of the profile (nBatchClassID 0) or of one of its batch classes.</summary>

@@ -120,7 +120,7 @@ namespace KfsNotificationServer
 
             string reply = fault == null
                 ? "<sendNotificationResponse xmlns=\"" + Namespace + "\"><return /></sendNotificationResponse>"
-                : "<soap:Fault><faultcode>soap:Client</faultcode><faultstring>" + SecurityElementEscape(fault) + "</faultstring></soap:Fault>";
+                : "<soap:Fault><faultcode>soap:Client</faultcode><faultstring>" + System.Security.SecurityElement.Escape(fault) + "</faultstring></soap:Fault>";
             byte[] bytes = Encoding.UTF8.GetBytes(
                 "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"><soap:Body>"
                 + reply + "</soap:Body></soap:Envelope>");
@@ -129,11 +129,6 @@ namespace KfsNotificationServer
             context.Response.ContentLength64 = bytes.Length;
             context.Response.OutputStream.Write(bytes, 0, bytes.Length);
             context.Response.Close();
-        }
-
-        private static string SecurityElementEscape(string text)
-        {
-            return System.Security.SecurityElement.Escape(text);
         }
 
         // The request body: <request><apiKey/><notifications><notificationID/><notificationReason/>

@@ -260,7 +260,7 @@ namespace ACISConfiguration.Tests
                 Assert.Empty(manager.GetAvailableFeatureLicenses());
                 Assert.Equal(5, manager.CheckForSufficientLicensing(new ArrayList { "site" }, profile));
                 var e = Assert.Throws<AcisConfigException>(() => manager.LoadLicenseFromServer());
-                Assert.Equal(AcisConfigExceptionEnum.LoadLicenseError, e.ErrorType);
+                Assert.Equal((int)AcisConfigExceptionEnum.LoadLicenseError, e.Error);
             }
         }
     }
