@@ -508,7 +508,7 @@ namespace Galtarix.IKdoLib
             return "\"" + strName.Replace("\"", "\"\"") + "\"";
         }
 
-        /// <summary>Splits SQL text into statements at semicolons outside strings, comments and trigger bodies; drops comments.</summary>
+        /// <summary>Splits SQL text into statements at semicolons outside strings and comments; drops comments.</summary>
         internal static List<string> SplitStatements(string strScript)
         {
             List<string> oStatements = new List<string>();
@@ -542,12 +542,6 @@ namespace Galtarix.IKdoLib
                 if (c == ';')
                 {
                     string strText = oCurrent.ToString();
-                    bool bTrigger = Regex.IsMatch(strText, @"^\s*CREATE\s+(TEMP\s+|TEMPORARY\s+)?TRIGGER\b", RegexOptions.IgnoreCase);
-                    if (bTrigger && !Regex.IsMatch(strText, @"\bEND\s*$", RegexOptions.IgnoreCase))
-                    {
-                        oCurrent.Append(c);
-                        continue;
-                    }
                     if (strText.Trim().Length > 0)
                         oStatements.Add(strText.Trim());
                     oCurrent.Length = 0;
