@@ -41,7 +41,6 @@ namespace Galtarix.IKdoLib
         private SqliteConnection m_oConnection;
         private SqliteTransaction m_oTransaction;
         private int m_nTransactionDepth;
-        private int m_nTimeout = 5;
         private List<string> m_oAbandoned = new List<string>();
         private readonly object m_oSync = new object();
 
@@ -192,7 +191,6 @@ namespace Galtarix.IKdoLib
         /// <summary>The time in seconds the library's message dialogs stay up; the stand-in shows none.</summary>
         public void SetTimeout(int nSeconds)
         {
-            m_nTimeout = nSeconds;
         }
 
         public void OpenXmlFile(string strXmlFile)
