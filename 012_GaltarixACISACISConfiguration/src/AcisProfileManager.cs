@@ -18,7 +18,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 	[CLSCompliant(false)]
 	public class AcisProfileManager : IAcisProfileManager, IDisposable
 	{
-		// Feature licences of the enterprise edition: the licence itself, or the upgrade to it.
+		// Feature licences of the enterprise edition: the licence itself, or the upgrade to it (the numbers 005 DBUtil checks).
 		private const int cm_nEnterpriseLicense = 15;
 		private const int cm_nEnterpriseUpgradeLicense = 518;
 		private const string cm_strLicenseClientName = "ACIS Configuration";
