@@ -46,8 +46,6 @@ namespace ACIService.Tests
 
         public AciFixture()
         {
-            // Mono's remoting client keeps its HTTP connections: more than the default two per server are needed
-            ServicePointManager.DefaultConnectionLimit = 100;
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
             Port = ((IPEndPoint)listener.LocalEndpoint).Port;

@@ -69,9 +69,6 @@ namespace ACService.Tests
 
         public HostFixture()
         {
-            // Mono's binary client formatter sink (the host channel's CaptureClientFormatterSinkProvider) leaves each
-            // answer's HTTP connection open; past the connection limit (2) every further in-process call times out
-            ServicePointManager.DefaultConnectionLimit = 1000;
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
             Port = ((IPEndPoint)listener.LocalEndpoint).Port;
