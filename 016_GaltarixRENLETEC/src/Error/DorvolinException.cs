@@ -102,12 +102,6 @@ namespace Galtarix.RENLETEC.Error
          get { return m_nError; }
       }
 
-      /// <summary>Module prefix given when thrown</summary>
-      public string Module
-      {
-         get { return m_strModule; }
-      }
-
       /// <summary>The message with its arguments filled in</summary>
       public override string Message
       {

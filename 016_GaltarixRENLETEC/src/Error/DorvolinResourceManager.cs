@@ -91,12 +91,6 @@ namespace Galtarix.RENLETEC.Error
          return string.Format(GetString(nResId), oArguments);
       }
 
-      /// <summary>Gets a string by key with its arguments filled in.</summary>
-      public string GetFormattedString(string strName, params object[] oArguments)
-      {
-         return string.Format(GetString(strName), oArguments);
-      }
-
       /// <summary>Packs message arguments into an array (for the DorvolinException constructors).</summary>
       public static object[] GetObjArray(params object[] oArguments)
       {

@@ -21,7 +21,7 @@ namespace Galtarix.RENLETEC.Log
       /// <summary>Whether an underscore stands between the prefix and the date in the file name</summary>
       protected bool m_bUseUnderscoreInname = true;
 
-      private VerbosityENUM m_eVerbosity = VerbosityENUM.Required;
+      private readonly VerbosityENUM m_eVerbosity = VerbosityENUM.Required;
       private int m_nRetryCount = 50;
       private int m_nRetryInterval = 100;
 
@@ -43,13 +43,6 @@ namespace Galtarix.RENLETEC.Log
       {
          get { return m_nRetryInterval; }
          set { m_nRetryInterval = value; }
-      }
-
-      /// <summary>The levels written besides Required (flags)</summary>
-      public VerbosityENUM Verbosity
-      {
-         get { return m_eVerbosity; }
-         set { m_eVerbosity = value; }
       }
 
       /// <summary>File name of today's log</summary>

@@ -114,7 +114,6 @@ namespace Galtarix.RENLETEC.Xml
       public string ElementText
       {
          get { return m_oElement == null ? "" : m_oElement.InnerText; }
-         set { m_oElement.InnerText = value; }
       }
 
       /// <summary>First child element of that name (a path "A/B" goes down), or null.</summary>
@@ -264,13 +263,8 @@ namespace Galtarix.RENLETEC.Xml
          return bool.TryParse(strValue, out bValue) ? bValue : bDefault;
       }
 
+      /// <summary>A date written in GetDateFormat() (UTC); the result is a UTC DateTime, MinValue when there is none.</summary>
       public DateTime GetDateAttribute(string strName)
-      {
-         return GetDateAttribute(strName, DateTime.MinValue);
-      }
-
-      /// <summary>A date written in GetDateFormat() (UTC); the result is a UTC DateTime.</summary>
-      public DateTime GetDateAttribute(string strName, DateTime dtmDefault)
       {
          DateTime dtmValue;
          string strValue = GetStringAttribute(strName, null);
@@ -279,7 +273,7 @@ namespace Galtarix.RENLETEC.Xml
          {
             return dtmValue;
          }
-         return dtmDefault;
+         return DateTime.MinValue;
       }
 
       public void SetStringAttribute(string strName, string strValue)
