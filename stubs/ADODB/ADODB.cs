@@ -4,7 +4,6 @@
 // is missing (the caller then keeps its list without aliases).
 using System;
 using System.Collections;
-using System.Data;
 using System.Runtime.InteropServices;
 
 namespace ADODB
@@ -26,7 +25,7 @@ namespace ADODB
     public class ConnectionClass : Connection
     {
         private const int adErrProviderNotFound = unchecked((int)0x800A0E7A);
-        private bool m_bOpen;
+        private const int adErrObjectClosed = unchecked((int)0x800A0E78);
 
         public string ConnectionString { get; set; }
 
@@ -37,46 +36,32 @@ namespace ADODB
 
         public void Close()
         {
-            if (!m_bOpen) throw new COMException("Operation is not allowed when the object is closed.", unchecked((int)0x800A0E78));
-            m_bOpen = false;
+            throw new COMException("Operation is not allowed when the object is closed.", adErrObjectClosed);
         }
 
         public Recordset OpenSchema(SchemaEnum Schema, object Restrictions, object SchemaID)
         {
-            throw new COMException("Operation is not allowed when the object is closed.", unchecked((int)0x800A0E78));
+            throw new COMException("Operation is not allowed when the object is closed.", adErrObjectClosed);
         }
     }
 
-    /// <summary>A forward reading cursor over the rows of a table.</summary>
-    public class Recordset
+    /// <summary>A forward reading cursor over the rows of a schema (never made here: no connection opens).</summary>
+    public interface Recordset
     {
-        private readonly DataTable m_oTable;
-        private int m_nRow;
-
-        public Recordset(DataTable oTable) { m_oTable = oTable; }
-
-        public bool EOF { get { return m_nRow >= m_oTable.Rows.Count; } }
-        public void MoveFirst() { m_nRow = 0; }
-        public void MoveNext() { m_nRow++; }
-        public Fields Fields { get { return new Fields(m_oTable.Rows[m_nRow]); } }
+        bool EOF { get; }
+        void MoveFirst();
+        void MoveNext();
+        Fields Fields { get; }
     }
 
-    public class Fields : IEnumerable
+    public interface Fields : IEnumerable
     {
-        private readonly DataRow m_oRow;
-        public Fields(DataRow oRow) { m_oRow = oRow; }
-        public Field this[object Index] { get { return new Field(m_oRow, Convert.ToString(Index)); } }
-        public IEnumerator GetEnumerator()
-        {
-            foreach (DataColumn oColumn in m_oRow.Table.Columns) yield return new Field(m_oRow, oColumn.ColumnName);
-        }
+        Field this[object Index] { get; }
     }
 
-    public class Field
+    public interface Field
     {
-        private readonly DataRow m_oRow;
-        public Field(DataRow oRow, string strName) { m_oRow = oRow; Name = strName; }
-        public string Name { get; }
-        public object Value { get { return m_oRow[Name]; } }
+        string Name { get; }
+        object Value { get; }
     }
 }
