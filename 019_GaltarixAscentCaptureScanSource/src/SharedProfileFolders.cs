@@ -57,11 +57,10 @@ namespace Galtarix.AscentCapture.ScanSource
 			FindOrAdd(strFolder).TransferTime = dtTransfer.ToUniversalTime();
 		}
 
-		// Removes the folder's entry; bByFolderName matches on the last part of the path only (any server).
+		// Removes the folder's entry (the one caller matches the full path: bByFolderName false).
 		public void Remove(string strFolder, bool bByFolderName)
 		{
-			string strName = bByFolderName ? System.IO.Path.GetFileName(strFolder) : strFolder;
-			m_aFolderElements.RemoveAll(o => string.Equals(bByFolderName ? System.IO.Path.GetFileName(o.Name) : o.Name, strName, StringComparison.OrdinalIgnoreCase));
+			m_aFolderElements.Remove(Find(strFolder));
 		}
 
 		private SharedFolderElement Find(string strFolder)

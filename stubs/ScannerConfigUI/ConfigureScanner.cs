@@ -63,12 +63,6 @@ namespace ScannerConfigUI
 			}
 		}
 
-		public string ScannerName
-		{
-			get { return m_oScanner.Text; }
-			set { m_oScanner.Text = value; }
-		}
-
 		private void OnOK(object sender, EventArgs e)
 		{
 			if (m_oScanner.Text.Trim().Length == 0)
