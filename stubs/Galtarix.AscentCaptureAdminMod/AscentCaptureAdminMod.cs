@@ -50,7 +50,6 @@ namespace Galtarix.AscentCaptureAdminMod
     public class IndexField : INamedItem
     {
         public string Name { get; set; }
-        public string FieldTypeName { get; set; }
     }
 
     public class IndexFields : NamedItems<IndexField> { }

@@ -28,7 +28,6 @@ namespace Galtarix.AscentCaptureModule
     public class Folder
     {
         public Batch Batch { get; set; }
-        public string FolderClassName { get; set; }
         public IndexFields IndexFields { get; } = new IndexFields();
     }
 

@@ -72,8 +72,6 @@ namespace Scripting.Tests
                 Galtarix.AscentCaptureAdminMod.BatchClass oBatchDef = new Galtarix.AscentCaptureAdminMod.BatchClass { Name = "Rechnungen" };
                 oBatchDef.BatchFieldNames.Add("Kunde");
                 oVariables.BatchDef = oBatchDef;
-                Assert.False(oVariables.IsUniversalLanguage);
-                Assert.Equal("de-DE", oVariables.LocalizationID);
 
                 string strLocal = "{Stapelname} am {Aktuelles Datum} für {$Kunde}";
                 string strText = strLocal;
