@@ -168,7 +168,7 @@ namespace Galtarix.ACIS.ACIService
 
 				case ACIClientOperationsEnum.GetFileFromPath:
 					Site(a[0]);
-					return ReadFile(Path.Combine(ServerFile((string)a[1]), ServerFile((string)a[2])), (DateTime)a[3]);
+					return ReadFile(Path.Combine(ServerFile((string)a[1]), ((string)a[2]).Replace('\\', Path.DirectorySeparatorChar)), (DateTime)a[3]);
 
 				case ACIClientOperationsEnum.HasPublishedBatchDef:
 					return HasPublishedBatchDef((string)a[0]);
@@ -416,7 +416,7 @@ namespace Galtarix.ACIS.ACIService
 		/// </summary>
 		private IACIProperties GetBatchProperties(string strBatchGUID, bool bWantSetupData)
 		{
-			IKdoRecordset oRs = Query("SELECT b.ExternalBatchID AS ExternalBatchID, b.BatchName AS BatchName, b.ClassName AS ClassName, " +
+			IKdoRecordset oRs = Query("SELECT b.BatchGUID AS BatchGUID, b.ExternalBatchID AS ExternalBatchID, b.BatchName AS BatchName, b.ClassName AS ClassName, " +
 				"b.Priority AS Priority, IFNULL(d.BatchDefGUID, '') AS BatchDefGUID, IFNULL(x.DownloadState, 0) AS DownloadState " +
 				"FROM BatchCatalog b LEFT JOIN BatchDef d ON d.BatchDefID = b.BatchDefID LEFT JOIN AcisCBatchDownload x " +
 				"ON x.ExternalBatchID = b.ExternalBatchID WHERE b.BatchGUID = @strBatchGUID COLLATE NOCASE", "strBatchGUID", strBatchGUID);
@@ -424,6 +424,8 @@ namespace Galtarix.ACIS.ACIService
 			{
 				if (oRs.EOF)
 					throw new ACISInternalException(this, ACIServerExceptionsEnum.FileNotFound, strBatchGUID);
+				// the catalog's spelling: it names the download folder
+				strBatchGUID = oRs.get_FieldValueString("BatchGUID");
 				ACIProperties oProperties = new ACIProperties();
 				oProperties.AddString("BatchGUID", strBatchGUID);
 				oProperties.AddString("BatchName", oRs.get_FieldValueString("BatchName"));

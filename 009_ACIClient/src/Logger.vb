@@ -30,7 +30,8 @@ Public Class SafeModuleHandle
 
 	Public Sub New(fileName As String)
 		MyBase.New(True)
-		Me.SetHandle(LoadLibrary(fileName))
+		' kernel32/user32 exist on Windows only; elsewhere the handle stays invalid and no text is found.
+		If Environment.OSVersion.Platform = PlatformID.Win32NT Then Me.SetHandle(LoadLibrary(fileName))
 	End Sub
 
 	Protected Overrides Function ReleaseHandle() As [Boolean]
@@ -41,7 +42,7 @@ Public Class SafeModuleHandle
 		' Longer strings are truncated to the buffer. When no string has this id, the buffer
 		' stays empty and callers substitute an unknown-error text.
 		Dim buffer As New StringBuilder(1024)
-		LoadString(handle, id, buffer, buffer.Capacity)
+		If Environment.OSVersion.Platform = PlatformID.Win32NT Then LoadString(handle, id, buffer, buffer.Capacity)
 		Return buffer.ToString()
 	End Function
 End Class
@@ -251,8 +252,9 @@ Public Class Logger
 		Dim strImage As String
 		Dim nErrVal As Integer
 		'Get the last lines from up the chain.
+		Dim astrLines() As String = Split(LogReadStatus(16), Environment.NewLine)
 		For i As Integer = 0 To 15
-			strLine = LogReadStatus(i)
+			strLine = If(i < astrLines.Length, astrLines(i), "")
 			If 0 < Len(strLine) Then
 				' Get the error value contained within the brackets.
 				nParenStart = InStr(1, strLine, "(") + 1
