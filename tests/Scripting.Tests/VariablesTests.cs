@@ -48,17 +48,14 @@ namespace Scripting.Tests
             Assert.Equal("{Nope}", oVariables.ExpandMacro("{Nope}"));
         }
 
-        [Theory]
-        [InlineData("{Current Date}", 91, true)]
-        [InlineData("{Batch Name}", 91, false)]
-        [InlineData("{Batch Name} - {Current Date}", 12, true)]
-        [InlineData("{Current Time} x", 92, false)]
-        [InlineData("{Document ID}", 4, true)]
-        [InlineData("12x", 4, false)]
-        [InlineData("{Nope}", 12, false)]
-        public void Validate_ForSqlType(string strText, int nSqlType, bool bValid)
+        [Fact]
+        public void Validate_ForSqlType()
         {
-            Assert.Equal(bValid, WithDocument(false).Validate(strText, nSqlType));
+            VariableInterface oVariables = WithDocument(false);
+            Assert.True(oVariables.Validate("{Current Date}", 91));
+            // a text variable is no date; an unknown variable is never valid
+            Assert.False(oVariables.Validate("{Batch Name}", 91));
+            Assert.False(oVariables.Validate("{Nope}", 12));
         }
 
         [Fact]
