@@ -56,6 +56,15 @@ namespace ScanSourceHost
 
 			Console.WriteLine("Save as shared: {0}; shared: {1}, modified: {2}", oSource.SaveProfilesAsShared(), oSource.SourceProfilesAreShared, oSource.SourceIsModified);
 
+			// The ACI service's side of sharing: the shared XML, a folder's times, a copy for transfer, the XML saved elsewhere.
+			string strShared = Path.Combine(AscentInfo.ServerPath, "SharedScannerProfiles", FileNameConverter.ValidName(strSource));
+			string strXml = oSource.GetSharedProfileXMLString();
+			string strTransfer = oSource.CopySourceProfilesForTransfer(strShared);
+			Console.WriteLine("Shared XML: {0} characters; folder modified {1}; copy for transfer: {2}", strXml.Length,
+				oSource.GetProfileFolderModifiedDateTime(strShared), string.Join(", ", Directory.GetFiles(strTransfer).Select(Path.GetFileName)));
+			Directory.Delete(strTransfer, true);
+			Console.WriteLine("Shared XML saved from the string: {0}", oSource.SaveSharedProfileXMLFromString(strXml, Path.Combine(AscentInfo.ServerPath, "SharedXmlCopy")));
+
 			// The user changes the Letters profile locally: new scan settings, and the driver saves its profile.
 			oSource.ProfileName = "Letters";
 			File.WriteAllText(oSource.ScanProfilePath, "[Scan]\r\nProfile=Letters\r\nDpi=600\r\n");
@@ -82,6 +91,7 @@ namespace ScanSourceHost
 				Find<Button>(f, "btnOK").PerformClick();
 			});
 			Console.WriteLine("Load: {0}; profile: {1}; screenshot: {2}", oSource.ShowLoadProfileDialog(), oSource.ProfileName, strScreenshot);
+			Console.WriteLine("VRS profile needs loading: {0}; set: {1}; needs loading now: {2}", oSource.VRSProfileNeedsToBeLoaded(), oSource.SetVRSProfile(), oSource.VRSProfileNeedsToBeLoaded());
 
 			Answer(f => { Find<ListBox>(f, "lstProfiles").SelectedItem = "Letters"; Find<Button>(f, "btnOK").PerformClick(); });
 			Console.WriteLine("Delete Letters: {0}; left: {1}", oSource.ShowDeleteProfileDialog(), string.Join(", ", Directory.GetFiles(Path.GetDirectoryName(oSource.ScanProfilePath), "*.ini").Select(Path.GetFileName)));
