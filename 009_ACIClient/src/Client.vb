@@ -402,11 +402,11 @@ Namespace Global.Galtarix.ACIClient
                 Throw New COMException("No central site server is set for this remote site.", ServerNotSetError)
             End If
             If m_oServer Is Nothing Then
-                ' Binary messages (before any other channel): Mono's SOAP formatter can't read a DateTime among the arguments.
+                ' The product's binary channel (before any other channel): Mono's SOAP formatter can't read a DateTime among the arguments.
                 SyncLock GetType(Client)
                     If sm_oChannel Is Nothing Then
                         Dim oProperties As New Hashtable From {{"name", "ACIClient"}, {"priority", 10}}
-                        sm_oChannel = New Http.HttpClientChannel(oProperties, New BinaryClientFormatterSinkProvider() With {.Next = New ResponseSinkProvider()})
+                        sm_oChannel = New Http.HttpClientChannel(oProperties, New Galtarix.RENLETEC.Remoting.CaptureClientFormatterSinkProvider())
                         ChannelServices.RegisterChannel(sm_oChannel, False)
                     End If
                     sm_oChannel("username") = m_strUser
@@ -436,68 +436,6 @@ Namespace Global.Galtarix.ACIClient
 
 #End Region
 
-    End Class
-
-    ''' <summary>
-    ''' Reads each answer of the server to its end and closes it, so that its connection serves the next call (Mono's
-    ''' HTTP client channel leaves it open, and the calls stop when the connections run out).
-    ''' </summary>
-    Friend Class ResponseSinkProvider
-        Implements IClientChannelSinkProvider
-
-        Public Property [Next] As IClientChannelSinkProvider Implements IClientChannelSinkProvider.Next
-
-        Public Function CreateSink(ByVal oChannel As IChannelSender, ByVal strUrl As String, ByVal oRemoteChannelData As Object) As IClientChannelSink _
-            Implements IClientChannelSinkProvider.CreateSink
-            Return New ResponseSink(Me.Next.CreateSink(oChannel, strUrl, oRemoteChannelData))
-        End Function
-    End Class
-
-    Friend Class ResponseSink
-        Implements IClientChannelSink
-
-        Private ReadOnly m_oNext As IClientChannelSink
-
-        Public Sub New(ByVal oNext As IClientChannelSink)
-            m_oNext = oNext
-        End Sub
-
-        Public Sub ProcessMessage(ByVal oMsg As Messaging.IMessage, ByVal oRequestHeaders As ITransportHeaders, ByVal oRequestStream As Stream,
-            ByRef oResponseHeaders As ITransportHeaders, ByRef oResponseStream As Stream) Implements IClientChannelSink.ProcessMessage
-            m_oNext.ProcessMessage(oMsg, oRequestHeaders, oRequestStream, oResponseHeaders, oResponseStream)
-            Dim oCopy As New MemoryStream()
-            Using oResponseStream
-                oResponseStream.CopyTo(oCopy)
-            End Using
-            oCopy.Position = 0
-            oResponseStream = oCopy
-        End Sub
-
-        Public Sub AsyncProcessRequest(ByVal oSinkStack As IClientChannelSinkStack, ByVal oMsg As Messaging.IMessage, ByVal oHeaders As ITransportHeaders,
-            ByVal oStream As Stream) Implements IClientChannelSink.AsyncProcessRequest
-            m_oNext.AsyncProcessRequest(oSinkStack, oMsg, oHeaders, oStream)
-        End Sub
-
-        Public Sub AsyncProcessResponse(ByVal oSinkStack As IClientResponseChannelSinkStack, ByVal oState As Object, ByVal oHeaders As ITransportHeaders,
-            ByVal oStream As Stream) Implements IClientChannelSink.AsyncProcessResponse
-            oSinkStack.AsyncProcessResponse(oHeaders, oStream)
-        End Sub
-
-        Public Function GetRequestStream(ByVal oMsg As Messaging.IMessage, ByVal oHeaders As ITransportHeaders) As Stream Implements IClientChannelSink.GetRequestStream
-            Return m_oNext.GetRequestStream(oMsg, oHeaders)
-        End Function
-
-        Public ReadOnly Property NextChannelSink As IClientChannelSink Implements IClientChannelSink.NextChannelSink
-            Get
-                Return m_oNext
-            End Get
-        End Property
-
-        Public ReadOnly Property Properties As IDictionary Implements IChannelSinkBase.Properties
-            Get
-                Return m_oNext.Properties
-            End Get
-        End Property
     End Class
 
     ''' <summary>The credentials dialog: user name and password, OK and Cancel.</summary>
