@@ -4,7 +4,7 @@ using System;
 
 namespace Galtarix.ACSBST
 {
-	public class CBst
+	public partial class CBst
 	{
 		private bool m_bInitialized;
 

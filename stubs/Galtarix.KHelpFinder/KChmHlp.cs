@@ -5,12 +5,12 @@ using System.IO;
 
 namespace Galtarix.KHelpFinder
 {
-    public interface KChmHlp
+    public partial interface KChmHlp
     {
         void ShowHelp(string strHelpFile, int nContextId);
     }
 
-    public class KChmHlpClass : KChmHlp
+    public partial class KChmHlpClass : KChmHlp
     {
         /// <summary>The viewer opens the file; the context id is not passed on.</summary>
         public void ShowHelp(string strHelpFile, int nContextId)
