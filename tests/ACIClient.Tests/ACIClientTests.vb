@@ -78,10 +78,10 @@ Public Class CentralSite
         Write(Path.Combine(strServer, "Images", "00000009", "page1.tif"), "central page")
         Sql("INSERT INTO BatchDef (BatchDefID, Name, BatchDefGUID) VALUES (1, 'Invoices', '{22222222-0000-0000-0000-000000000001}')")
         Sql("UPDATE AcisProfile SET AllBatchClasses = 1, RSAPollingInterval = 1800 WHERE Name = 'Default'")
-        Sql("INSERT INTO AcisRemoteSite (SiteGUID, SiteName, SiteID, ProfileID) VALUES ('" & SiteGuid.ToString("B") & "', 'Remote', 1, 'none')")
-        Sql("INSERT INTO BatchCatalog (ExternalBatchID, BatchGUID, BatchName, ClassName, BatchDefID, ProcessID, ImageDir) VALUES (9, '" &
-            BatchGuid & "', 'Central 9', 'Invoices', 1, 15000, '" & Path.Combine(strServer, "Images") & "')")
-        Sql("INSERT INTO AcisBatchRouting (ExternalBatchID, QueueID, SiteGUID) VALUES (9, 1, '" & SiteGuid.ToString("B") & "')")
+        Sql("INSERT INTO AcisRemoteSite (SiteGUID, SiteName, SiteID, ProfileID) VALUES (@p0, 'Remote', 1, 'none')", SiteGuid.ToString("B"))
+        Sql("INSERT INTO BatchCatalog (ExternalBatchID, BatchGUID, BatchName, ClassName, BatchDefID, ProcessID, ImageDir) VALUES (9, @p0, 'Central 9', 'Invoices', 1, 15000, @p1)",
+            BatchGuid, Path.Combine(strServer, "Images"))
+        Sql("INSERT INTO AcisBatchRouting (ExternalBatchID, QueueID, SiteGUID) VALUES (9, 1, @p0)", SiteGuid.ToString("B"))
         ' (the client's own address is left to the client: a proxy is kept per address, with the first one's channel)
         CType(RemotingServices.Connect(GetType(IACIServer), "http://127.0.0.1:" & Port & "/IACIServer"), IACIServer).ChangeNotified()
 
@@ -102,10 +102,13 @@ Public Class CentralSite
     End Sub
 
     ''' <summary>Runs SQL on the central site's system database.</summary>
-    Public Function Sql(ByVal strSql As String) As Object
+    Public Function Sql(ByVal strSql As String, ByVal ParamArray aoValues() As Object) As Object
         Using oConnection As New SqliteConnection("Data Source=" & Path.Combine(Run, "server", "Database", "ACSystem.db"))
             oConnection.Open()
             Using oCommand As New SqliteCommand(strSql, oConnection)
+                For i As Integer = 0 To aoValues.Length - 1
+                    oCommand.Parameters.AddWithValue("@p" & i, aoValues(i))
+                Next
                 Return oCommand.ExecuteScalar()
             End Using
         End Using
