@@ -1,4 +1,3 @@
-using System.Globalization;
 using System.Resources;
 
 namespace Galtarix.AscentCapture.ScanSource
@@ -10,8 +9,6 @@ namespace Galtarix.AscentCapture.ScanSource
 	{
 		private static readonly ResourceManager sm_oResourceManager =
 			new ResourceManager("Galtarix.AscentCapture.ScanSource.ScanSourceResources", typeof(ScanSourceResources).Assembly);
-
-		internal static CultureInfo Culture { get; set; }
 
 		internal static string ShowAddScannerError { get { return GetString("ShowAddScannerError"); } }
 		internal static string ShowAddScannerErrorTitle { get { return GetString("ShowAddScannerErrorTitle"); } }
@@ -28,7 +25,7 @@ namespace Galtarix.AscentCapture.ScanSource
 
 		private static string GetString(string strName)
 		{
-			return sm_oResourceManager.GetString(strName, Culture);
+			return sm_oResourceManager.GetString(strName);
 		}
 	}
 }

@@ -1,6 +1,5 @@
 namespace ACLog.Properties
 {
-   using System.Globalization;
    using System.Resources;
 
    /// <summary>Strongly typed access to this library's own strings (Properties/Resources.resx).</summary>
@@ -20,18 +19,16 @@ namespace ACLog.Properties
          }
       }
 
-      internal static CultureInfo Culture { get; set; }
-
       /// <summary>"Session": the session part of a station ID</summary>
       internal static string Session
       {
-         get { return ResourceManager.GetString("Session", Culture); }
+         get { return ResourceManager.GetString("Session"); }
       }
 
       /// <summary>"Instance": the instance part of a station ID</summary>
       internal static string InstanceId
       {
-         get { return ResourceManager.GetString("InstanceId", Culture); }
+         get { return ResourceManager.GetString("InstanceId"); }
       }
    }
 }
