@@ -9,7 +9,7 @@ Module Help
         helpEngine.ShowHelp(Reflection.Assembly.GetExecutingAssembly.Location, contextId)
         ' Release the COM object at once rather than waiting for garbage collection, so no help
         ' engine lingers.
-        System.Runtime.InteropServices.Marshal.FinalReleaseComObject(helpEngine)
+        If System.Runtime.InteropServices.Marshal.IsComObject(helpEngine) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(helpEngine)
     End Sub
 
     Public ReadOnly Property ServicePack() As String
@@ -17,7 +17,7 @@ Module Help
             Dim helpEngine As KChmHlp = New KChmHlp
             Dim theServicePack As String = helpEngine.ServicePack
             ' Copy the value out before releasing the object.
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(helpEngine)
+            If System.Runtime.InteropServices.Marshal.IsComObject(helpEngine) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(helpEngine)
             Return theServicePack
         End Get
     End Property

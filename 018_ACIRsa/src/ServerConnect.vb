@@ -593,6 +593,10 @@ Partial Friend Class ServerConnect
         Catch ex As InvalidOperationException
             If GetAuthenticationAfterError() Then
                 Return m_oACIClient.SendBatches(False)
+            Else
+                ' Returning True on refused credentials marks the send as done, so the
+                ' synchronize loop ends instead of retrying.
+                Return True
             End If
         End Try
     End Function
@@ -682,7 +686,7 @@ Partial Friend Class ServerConnect
         ' from a finalizer.
         If Not Me.disposedValue Then
             If disposing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(m_oACIClient)
+                If Runtime.InteropServices.Marshal.IsComObject(m_oACIClient) Then Runtime.InteropServices.Marshal.ReleaseComObject(m_oACIClient)
             End If
         End If
         Me.disposedValue = True

@@ -9,6 +9,9 @@ Public Class ShellNotify
         ByVal pnid As IntPtr) As Boolean
 
     Private Const c_maxToolTipLen As Integer = 64
+    ' The tray (shell32) exists only on Windows; elsewhere the framework's NotifyIcon stands in for it.
+    Private Shared ReadOnly c_bHasShell As Boolean = Environment.OSVersion.Platform = PlatformID.Win32NT
+    Private m_trayIcon As NotifyIcon
 
     ''' <summary>
     ''' NotifyIconData provides the data required to display the Systray icon
@@ -59,6 +62,32 @@ Public Class ShellNotify
     Private m_toolTip As String
     Private m_callbackMessage As Integer
 
+    ''' <summary>
+    ''' Adds the icon to the system tray; the tray reports mouse messages to hWnd as WM_MOUSEMOVE.
+    ''' </summary>
+    Public Sub New(ByVal hIcon As IntPtr, ByVal hWnd As IntPtr, ByVal toolTip As String)
+        m_callbackMessage = WM_MOUSEMOVE
+        m_notifyIconData = New NotifyIconData(hWnd, 1, TrayConstants.NIF_ALL, m_callbackMessage, hIcon)
+        m_toolTip = toolTip
+        If Not c_bHasShell Then
+            m_trayIcon = New NotifyIcon() With {.Icon = Icon.FromHandle(hIcon), .Text = toolTip, .Visible = True}
+            AddHandler m_trayIcon.MouseDoubleClick, Sub(sender As Object, e As MouseEventArgs) Callback(WM_LBUTTONDBLCLK)
+            AddHandler m_trayIcon.MouseUp, Sub(sender As Object, e As MouseEventArgs) If e.Button = MouseButtons.Right Then Callback(WM_RBUTTONUP)
+            Return
+        End If
+        Using iconDataPtr As Memory = GetIconDataPtr()
+            Shell_NotifyIcon(TrayConstants.NIM_ADD, iconDataPtr.ToIntPtr())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Off Windows: hands a tray mouse message to the window as the shell does, as the X of a mouse move.
+    ''' </summary>
+    Private Sub Callback(ByVal mouseMessage As Integer)
+        GetType(Control).GetMethod("OnMouseMove", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke( _
+            Control.FromHandle(m_notifyIconData.hwnd), New Object() {New MouseEventArgs(MouseButtons.None, 0, mouseMessage, 0, 0)})
+    End Sub
+
     ReadOnly Property CallbackMessage() As Integer
         Get
             Return m_callbackMessage
@@ -100,6 +129,10 @@ Public Class ShellNotify
     ''' Remove the application tray icon.
     ''' </summary>
     Public Sub Delete()
+        If Not c_bHasShell Then
+            m_trayIcon.Dispose()
+            Return
+        End If
         Using iconDataPtr As Memory = GetIconDataPtr()
             Shell_NotifyIcon(TrayConstants.NIM_DELETE, iconDataPtr.ToIntPtr())
         End Using
@@ -110,6 +143,10 @@ Public Class ShellNotify
     ''' </summary>
     Public Sub ModifyToolTip(ByVal toolTip As String)
         m_toolTip = toolTip
+        If Not c_bHasShell Then
+            m_trayIcon.Text = Left(toolTip, c_maxToolTipLen - 1)
+            Return
+        End If
         Using iconDataPtr As Memory = GetIconDataPtr()
             Shell_NotifyIcon(TrayConstants.NIM_MODIFY, iconDataPtr.ToIntPtr())
         End Using
@@ -122,6 +159,10 @@ Public Class ShellNotify
     Public Sub ModifyIcon(ByVal hIcon As IntPtr)
         ' The handle is stored so that later ModifyToolTip and Delete calls send it again.
         m_notifyIconData.hIcon = hIcon
+        If Not c_bHasShell Then
+            m_trayIcon.Icon = Icon.FromHandle(hIcon)
+            Return
+        End If
         Using iconDataPtr As Memory = GetIconDataPtr()
             Shell_NotifyIcon(TrayConstants.NIM_MODIFY, iconDataPtr.ToIntPtr())
         End Using

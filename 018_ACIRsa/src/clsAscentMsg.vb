@@ -24,7 +24,8 @@ Friend Class clsAscentMsg
 	
     Public Sub Post()
         ' A zero handle means there is no window to notify, so nothing is posted.
-        If WindowHandle = 0 Then Exit Sub
+        ' Windows of other programs can be reached only on Windows.
+        If WindowHandle = 0 Or Environment.OSVersion.Platform <> PlatformID.Win32NT Then Exit Sub
 
         Dim lWParam As Integer
         lWParam = 0

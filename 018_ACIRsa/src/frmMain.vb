@@ -181,7 +181,7 @@ Friend Class frmMain
         m_lStatusCheckInterval = 60 'minute intervals
 
         lblLastSend.Text = m_serverConnect.GetLastAttempt
-        If g_bFromCommandLine Then
+        If BatchId <> 0 Then
             Me.Text = My.Resources.BatchProcessing
         Else ' Not from Command Line
             Me.Text = My.Resources.Rsa
@@ -219,7 +219,7 @@ Friend Class frmMain
                 'END USER EDIT
 
             Case 517
-                SetForegroundWindow(Me.Handle)
+                If Environment.OSVersion.Platform = PlatformID.Win32NT Then SetForegroundWindow(Me.Handle)
                 'Display
                 mainContextMenuStrip.Show(Cursor.Position)
         End Select

@@ -16,7 +16,7 @@ Partial Friend Class MyApplication
     ' in the log if ScannerConfig cannot load all its support libraries.
     ' Adding ScannerConfig to the IAT (Import Address Table) via the MSBuild post-build target FixIAT
     ' reserves the library's handle which allows the load attempt to succeed.
-    Private Shared scannerConfig As Integer = LoadLibraryEx("ScannerConfig.dll", Nothing, Nothing)
+    Private Shared scannerConfig As Integer = If(Environment.OSVersion.Platform = PlatformID.Win32NT, LoadLibraryEx("ScannerConfig.dll", Nothing, Nothing), 0)
     ''' <summary>
     ''' Set only by the shared constructor from server configuration, and stays False on any read
     ''' error.
@@ -32,6 +32,9 @@ Partial Friend Class MyApplication
     ''' it on, and every failure is swallowed.
     ''' </summary>
     Shared Sub New()
+        ' Mono: remoting calls over HTTP made on a thread with the Windows Forms synchronization
+        ' context stall until they time out, so the form's thread is given none.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then System.Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
         Try
             Dim config As New ACConfig()
             config.Initialize(Galtarix.RENLETEC.Configuration.AscentInfo.ServerPath, Galtarix.RENLETEC.Configuration.AscentInfo.LocalPath)

@@ -1,0 +1,40 @@
+Option Strict On
+Option Explicit On
+
+''' <summary>
+''' The rest of ServerConnect: the connect schedule taken from the site's polling settings.
+''' </summary>
+Partial Friend Class ServerConnect
+
+    ''' <summary>
+    ''' Maps the polling settings (seconds; -1 switches interval polling or retries off) to the start
+    ''' time, the interval polling flag and interval, and the retry flag, retry interval and retry
+    ''' window. Also takes the status check and interactive intervals. Raises absErrorInvalidSettings
+    ''' for a polling or status interval that is not above zero, and absErrorInvalidPeriod for a
+    ''' retry interval or window that is not above zero.
+    ''' </summary>
+    Private Sub GetConnectParams(ByRef dtConnectTimeSimple As Date, ByRef bCheckTime As Boolean, _
+                                 ByRef dtPollInterval As TimeSpan, ByRef bRetryBeforeTime As Boolean, _
+                                 ByRef dtRetryPeriod As TimeSpan, ByRef lRetryPeriod As TimeSpan)
+        Dim oPollingSettings As Galtarix.ACIClient.clsPollingSettings = ACIClientGetPollingSettings()
+
+        dtConnectTimeSimple = oPollingSettings.RSAPollingStart
+
+        bCheckTime = oPollingSettings.RSAPollingInterval <> -1
+        If (bCheckTime And oPollingSettings.RSAPollingInterval <= 0) Or oPollingSettings.RSAStatusPollingInterval <= 0 Then
+            Err.Raise(absErrorInvalidSettings, "ServerConnect", "The polling settings are invalid: polling intervals must be above zero.")
+        End If
+        dtPollInterval = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSAPollingInterval, 0))
+
+        bRetryBeforeTime = oPollingSettings.RSARetryMax <> -1
+        If bRetryBeforeTime And (oPollingSettings.RSARetryMax <= 0 Or oPollingSettings.RSARetryInterval <= 0) Then
+            Err.Raise(absErrorInvalidPeriod, "ServerConnect", "The retry period is invalid: the retry interval and period must be above zero.")
+        End If
+        dtRetryPeriod = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSARetryInterval, 0))
+        lRetryPeriod = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSARetryMax, 0))
+
+        m_lStatusCheckInterval = oPollingSettings.RSAStatusPollingInterval
+        m_lInteractiveInterval = oPollingSettings.InteractivePollingInterval
+    End Sub
+
+End Class

@@ -1,0 +1,364 @@
+Imports System.Diagnostics
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Runtime.Remoting
+Imports System.Threading
+Imports Galtarix.ACIS.ACISInterface
+Imports Galtarix.RENLETEC.Configuration
+Imports Microsoft.Win32
+Imports Mono.Data.Sqlite
+
+''' <summary>The remote site: this test's run data; the agent runs in processes of its own or, for the form, in this one.</summary>
+Public Module Rsa
+    Public ReadOnly Bin As String = Path.GetDirectoryName(GetType(ACIRsa.frmMain).Assembly.Location)
+    Public Const ClientKey As String = "Software\Galtarix Image Products\Ascent Capture\3.0\ACI Client"
+
+    Public Function Start(ByVal strArgs As String) As Process
+        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(Bin, "ACIRsa.exe") & """ " & strArgs) With {.UseShellExecute = False})
+    End Function
+
+    Public Function Remote(ByVal strRelative As String) As String
+        Return Path.Combine(AscentInfo.ServerPath, strRelative)
+    End Function
+
+    Public Sub Write(ByVal strFile As String, ByVal strText As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(strFile))
+        File.WriteAllText(strFile, strText)
+    End Sub
+
+    ''' <summary>The ACI client's status log (Logs\ACIC&lt;yyMM&gt;.TXT).</summary>
+    Public Function Log() As String
+        Dim strFile As String = Remote(Path.Combine("Logs", String.Format("ACIC{0:yyMM}.TXT", Date.Now)))
+        If Not File.Exists(strFile) Then Return ""
+        Using oReader As New StreamReader(New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return oReader.ReadToEnd()
+        End Using
+    End Function
+
+    Public Sub WaitFor(ByVal oDone As Func(Of Boolean), ByVal nSeconds As Integer)
+        For i As Integer = 1 To nSeconds
+            If oDone() Then Return
+            Thread.Sleep(1000)
+        Next
+        Assert.True(oDone())
+    End Sub
+
+    Public Sub Outgoing(ByVal nBatch As Integer)
+        Write(Remote("ACIS/Outgoing/" & nBatch & "/BatchProperties.xml"), "<BatchProperties><BatchName>Remote " & nBatch &
+            "</BatchName><BatchDefGUID>{22222222-0000-0000-0000-000000000001}</BatchDefGUID></BatchProperties>")
+        Write(Remote("ACIS/Outgoing/" & nBatch & "/Images/00000001.tif"), "remote page")
+    End Sub
+
+    ''' <summary>The polling settings the client keeps from the central site's admin data (seconds; -1: off).</summary>
+    Public Sub Polling(ByVal strStart As String, ByVal nInterval As Integer, ByVal nRetryInterval As Integer, ByVal nRetryMax As Integer)
+        Write(Remote("ACIS/AdminData.xml"), String.Format("<AdminData Revision=""1"" Profile=""Default""><PollingSettings CENTRALCONTROL=""0"" " &
+            "RSAPOLLINGSTART=""{0}"" RSAPOLLINGINTERVAL=""{1}"" RSARETRYINTERVAL=""{2}"" RSARETRYMAX=""{3}"" RSASTATUSPOLLINGINTERVAL=""300"" " &
+            "INTERACTIVEPOLLINGINTERVAL=""2"" /></AdminData>", strStart, nInterval, nRetryInterval, nRetryMax))
+    End Sub
+
+    Public Sub SetClient(ByVal strName As String, ByVal strValue As String)
+        Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey(ClientKey)
+            oKey.SetValue(strName, strValue)
+        End Using
+    End Sub
+
+    Public Function FreePort() As Integer
+        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        FreePort = CType(oListener.LocalEndpoint, IPEndPoint).Port
+        oListener.Stop()
+    End Function
+End Module
+
+''' <summary>
+''' The central site: the service host (004) with the ACI service in a process of its own, on run data of its own, with a
+''' published batch class, a batch routed to the remote site, and the remote site in the default profile, which polls every
+''' minute and checks a single batch's status every 2 seconds.
+''' </summary>
+Public Class CentralSite
+    Implements IDisposable
+
+    Public ReadOnly Port As Integer = FreePort()
+    Public ReadOnly Run As String = Path.Combine(Path.GetTempPath(), "rsa-central-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_oHost As Process
+
+    Public Sub New()
+        Dim oStart As New ProcessStartInfo(Path.Combine(Path.GetDirectoryName(AscentInfo.ExePath.TrimEnd("/"c)), "scripts", "run"),
+            "--reset mono-service --no-daemon -l:" & Run & "/host.lock -d:" & Bin & " Galtarix.ACService.exe") With {.UseShellExecute = False}
+        oStart.EnvironmentVariables("BACKEND_RUN") = Run
+        oStart.EnvironmentVariables("BACKEND_HTTP_PORT") = Port.ToString()
+        m_oHost = Process.Start(oStart)
+        WaitFor(Function()
+                    Try
+                        Return CLng(Sql("SELECT COUNT(*) FROM AcisProfile WHERE Name = 'Default'")) = 1
+                    Catch ex As SqliteException
+                        Return False
+                    End Try
+                End Function, 90)
+        Dim strServer As String = Path.Combine(Run, "server")
+        Write(Path.Combine(strServer, "PubTypes", "00000001.pub", "00000001.unv"),
+            "<Setup><DatabaseVars SiteGUID="""" SiteName="""" SiteID=""0""/><BatchClass OriginalBatchDefID=""1""/></Setup>")
+        Write(Path.Combine(strServer, "Images", "00000009", "page1.tif"), "central page")
+        Dim strSite As String = Guid.NewGuid().ToString("B")
+        Sql("INSERT INTO BatchDef (BatchDefID, Name, BatchDefGUID) VALUES (1, 'Invoices', '{22222222-0000-0000-0000-000000000001}')")
+        Sql("UPDATE AcisProfile SET AllBatchClasses = 1, RSAPollingInterval = 60, InteractivePollingInterval = 2 WHERE Name = 'Default'")
+        Sql("INSERT INTO AcisRemoteSite (SiteGUID, SiteName, SiteID, ProfileID) VALUES ('" & strSite & "', 'Remote', 1, 'none')")
+        Sql("INSERT INTO BatchCatalog (ExternalBatchID, BatchGUID, BatchName, ClassName, BatchDefID, ProcessID, ImageDir) VALUES (9, '" &
+            Guid.NewGuid().ToString("B") & "', 'Central 9', 'Invoices', 1, 15000, '" & Path.Combine(strServer, "Images") & "')")
+        Sql("INSERT INTO AcisBatchRouting (ExternalBatchID, QueueID, SiteGUID) VALUES (9, 1, '" & strSite & "')")
+        CType(RemotingServices.Connect(GetType(IACIServer), "http://localhost:" & Port & "/IACIServer"), IACIServer).ChangeNotified()
+
+        SetClient("ServerPort", Port.ToString())
+        SetClient("SiteGUID", strSite)
+        SetClient("CacheFolder", Path.Combine(strServer, "ACIS", "Cache"))
+        ' the licence server the agent's service mode connects to is the central host's
+        Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Galtarix Image Products\Ascent Capture Service")
+            oKey.SetValue("HttpPort", Port.ToString())
+        End Using
+        File.Delete(Remote("ACIS/AdminData.xml"))
+    End Sub
+
+    ''' <summary>Runs SQL on the central site's system database.</summary>
+    Public Function Sql(ByVal strSql As String) As Object
+        Using oConnection As New SqliteConnection("Data Source=" & Path.Combine(Run, "server", "Database", "ACSystem.db"))
+            oConnection.Open()
+            Using oCommand As New SqliteCommand(strSql, oConnection)
+                Return oCommand.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not m_oHost.HasExited Then m_oHost.Kill()
+        m_oHost.WaitForExit()
+        Directory.Delete(Run, True)
+    End Sub
+End Class
+
+Public Class AgentTests
+    Implements IClassFixture(Of CentralSite)
+
+    Private ReadOnly F As CentralSite
+
+    Public Sub New(ByVal oFixture As CentralSite)
+        F = oFixture
+    End Sub
+
+    <Fact>
+    Public Sub TrayAgent_SendsGetsClassesAndBatchesOnItsFirstTick_AndTheShutdownFileEndsIt()
+        Outgoing(7)
+        Using oAgent As Process = Start("")
+            Try
+                WaitFor(Function() Log().Contains("Batch 7 sent") AndAlso Log().Contains("Batch classes received") AndAlso Log().Contains("downloaded"), 120)
+                Thread.Sleep(2000)
+                File.WriteAllText(Path.Combine(AscentInfo.LocalPath, "RSAShutD.txt"), "")
+                Assert.True(oAgent.WaitForExit(30000))
+            Finally
+                If Not oAgent.HasExited Then oAgent.Kill()
+            End Try
+        End Using
+        Assert.False(Directory.Exists(Remote("ACIS/Outgoing/7")))
+        Assert.True(File.Exists(Remote("PubTypes/classes.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub SingleBatch_SendsItUntilTheCentralSiteHasIt_AndExits()
+        Outgoing(8)
+        Using oAgent As Process = Start("/b:8 /w:0 /m:1024")
+            Try
+                Assert.True(oAgent.WaitForExit(150000))
+            Finally
+                If Not oAgent.HasExited Then oAgent.Kill()
+            End Try
+        End Using
+        Assert.Contains("Batch 8 sent", Log())
+        Assert.Equal(1L, F.Sql("SELECT COUNT(*) FROM BatchCatalog WHERE BatchName = 'Remote 8'"))
+    End Sub
+
+    ''' <summary>The service's key as Mono keeps it on disk (another process writes and deletes it).</summary>
+    Private Shared Function ServiceKeyFile() As String
+        Dim strDir As String = Path.Combine(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), "LocalMachine")
+        For Each strPart As String In {"SYSTEM", "CurrentControlSet", "Services", "ACIS Remote Synchronization Agent"}
+            If Not Directory.Exists(strDir) Then Return Nothing
+            strDir = Directory.GetDirectories(strDir).FirstOrDefault(Function(d) String.Equals(Path.GetFileName(d), strPart, StringComparison.OrdinalIgnoreCase))
+            If strDir Is Nothing Then Return Nothing
+        Next
+        Return Path.Combine(strDir, "values.xml")
+    End Function
+
+    Private Shared Sub RunToEnd(ByVal strArgs As String)
+        Using oAgent As Process = Start(strArgs)
+            Assert.True(oAgent.WaitForExit(60000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Service_IsInstalledRunsIsStoppedAndUninstalled()
+        RunToEnd("/install")
+        Try
+            Assert.Contains("ACIRsa.exe&quot; /SERVICE", File.ReadAllText(ServiceKeyFile()))
+            Using oService As Process = Start("/SERVICE")
+                Try
+                    ' the enterprise licence check connects to the central host's licence server
+                    Thread.Sleep(15000)
+                    Assert.False(oService.HasExited)
+                    RunToEnd("/stop")
+                    Assert.True(oService.WaitForExit(30000))
+                Finally
+                    If Not oService.HasExited Then oService.Kill()
+                End Try
+            End Using
+        Finally
+            RunToEnd("/uninstall")
+        End Try
+        Assert.Null(ServiceKeyFile())
+    End Sub
+
+    <Fact>
+    Public Sub Form_ShowsStatus_AndItsButtonsAndMenusSynchronize()
+        Assert.NotNull(ACIRsa.My.MyProject.Application)
+        Dim oForm As ACIRsa.frmMain = ACIRsa.My.MyProject.Forms.frmMain
+        oForm.Show()
+        Try
+            ' loaded hidden, as a tray agent, after its first tick
+            Assert.False(oForm.Visible)
+            Assert.Equal("<< RSA >>", oForm.Text)
+            Assert.NotEqual("<None>", oForm.lblLastSend.Text)
+
+            oForm.statusToolStripMenuItem.PerformClick()
+            Assert.True(oForm.Visible)
+            Assert.Contains("Batch classes received", oForm.txtStatus.Text)
+
+            File.Delete(Remote("PubTypes/classes.xml"))
+            oForm.btnGetBatchClasses.PerformClick()
+            Assert.True(File.Exists(Remote("PubTypes/classes.xml")))
+
+            Outgoing(6)
+            oForm.btnDownloadBatches.PerformClick()
+            Assert.True(Directory.Exists(Remote("ACIS/Outgoing/6")))
+            oForm.btnSend.PerformClick()
+            Assert.False(Directory.Exists(Remote("ACIS/Outgoing/6")))
+            Assert.StartsWith(Log().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Last(), oForm.txtStatus.Text)
+            ' a picture of the status window, in the run data's local folder
+            System.Windows.Forms.Application.DoEvents()
+            Using oPicture As New System.Drawing.Bitmap(oForm.Width, oForm.Height)
+                System.Drawing.Graphics.FromImage(oPicture).CopyFromScreen(oForm.Location, System.Drawing.Point.Empty, oForm.Size)
+                oPicture.Save(Path.Combine(AscentInfo.LocalPath, "rsa-status.png"))
+            End Using
+
+            oForm.BeginInvoke(New Action(Sub() System.Windows.Forms.Application.OpenForms.OfType(Of Galtarix.AscentCapture.UserInterface.AboutBoxForm)().ToList().ForEach(Sub(o) o.Close())))
+            oForm.aboutToolStripMenuItem.PerformClick()
+
+            oForm.btnHide.PerformClick()
+            Assert.False(oForm.Visible)
+        Finally
+            oForm.Dispose()
+        End Try
+    End Sub
+End Class
+
+''' <summary>The agent's rules with no central site: connect times from the polling settings, and refused credentials.</summary>
+Public Class ScheduleTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete(Remote("ACIS/AdminData.xml"))
+    End Sub
+
+    Private Shared ReadOnly Start8 As Date = New Date(2026, 1, 1, 8, 0, 0, DateTimeKind.Utc).ToLocalTime()
+
+    <Fact>
+    Public Sub NextConnect_IsTheStartThenTheNextIntervalAfterNow_OrNoneWithoutAnInterval()
+        Polling("2026-01-01 08:00:00", 1800, 600, -1)
+        Using oConnect As New ACIRsa.ServerConnect()
+            Assert.Equal(Start8, oConnect.GetNextConnectTime(Start8.AddMinutes(-60)))
+            Assert.Equal(Start8.AddMinutes(90), oConnect.GetNextConnectTime(Start8.AddMinutes(70)))
+            Assert.Equal(Start8.AddMinutes(90), oConnect.GetNextConnectTime(Start8.AddMinutes(80)))
+            Assert.Equal(Start8.AddMinutes(90), oConnect.GetNextConnectTime(Start8.AddMinutes(90).AddSeconds(40)))
+        End Using
+        Polling("2026-01-01 08:00:00", -1, 600, -1)
+        Using oConnect As New ACIRsa.ServerConnect()
+            Assert.Equal(New Date(9999, 12, 31, 23, 59, 0), oConnect.GetNextConnectTime(Start8.AddMinutes(1)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AfterAFailedConnect_RetriesComeEveryRetryInterval_OnlyInsideTheRetryWindow()
+        Dim dtStart As Date = Date.Now.AddMinutes(-1)
+        Polling(dtStart.ToUniversalTime().ToString("yyyy-MM-dd HH:mm:ss"), 3 * 3600, 600, 1800)
+        Using oConnect As New ACIRsa.ServerConnect()
+            Dim strServer As String = CStr(Registry.GetValue("HKEY_LOCAL_MACHINE\" & ClientKey, "ServerName", ""))
+            SetClient("ServerName", "")
+            Try
+                oConnect.ConnectToServerAt(False)
+            Finally
+                SetClient("ServerName", strServer)
+            End Try
+            Assert.Contains("No central site server is set", Log())
+            Dim dtFail As Date = oConnect.GetTimeMinute(Date.Now)
+            Dim dtRegular As Date = oConnect.GetTimeMinute(dtStart).AddHours(3)
+            Assert.Equal(dtFail.AddMinutes(10), oConnect.GetNextConnectTime(dtFail.AddMinutes(1)))
+            Assert.Equal(dtFail.AddMinutes(30), oConnect.GetNextConnectTime(dtFail.AddMinutes(25)))
+            Assert.Equal(dtRegular, oConnect.GetNextConnectTime(dtFail.AddMinutes(35)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InvalidPollingSettings_RaiseTheSettingsAndPeriodErrors()
+        For Each oCase In {({0, 600, -1}, 20001), ({1800, 0, 3600}, 20002), ({1800, 600, 0}, 20002)}
+            Polling("2026-01-01 08:00:00", oCase.Item1(0), oCase.Item1(1), oCase.Item1(2))
+            Using oConnect As New ACIRsa.ServerConnect()
+                Dim nError As Integer = 0
+                Try
+                    oConnect.GetNextConnectTime(Start8)
+                Catch ex As Exception
+                    nError = Err.Number
+                End Try
+                Assert.Equal(oCase.Item2, nError)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RefusedCredentials_EndTheSynchronization()
+        Dim nPort As Integer = FreePort()
+        Dim nRequests As Integer = 0
+        Dim oListener As New HttpListener()
+        oListener.Prefixes.Add("http://localhost:" & nPort & "/")
+        oListener.Start()
+        Dim oServer As New Thread(Sub()
+                                      While oListener.IsListening
+                                          Try
+                                              Dim oContext As HttpListenerContext = oListener.GetContext()
+                                              Interlocked.Increment(nRequests)
+                                              oContext.Response.StatusCode = 401
+                                              oContext.Response.Close()
+                                          Catch ex As Exception
+                                              Exit While
+                                          End Try
+                                      End While
+                                  End Sub) With {.IsBackground = True}
+        oServer.Start()
+        Dim strPort As String = CStr(Registry.GetValue("HKEY_LOCAL_MACHINE\" & ClientKey, "ServerPort", ""))
+        SetClient("ServerPort", nPort.ToString())
+        Polling("2026-01-01 08:00:00", 60, 600, -1)
+        Outgoing(5)
+        Try
+            ' silent (/s): the credentials dialog counts as cancelled
+            Using oAgent As Process = Start("/s")
+                Try
+                    WaitFor(Function() nRequests >= 3, 60)
+                    Thread.Sleep(3000)
+                    File.WriteAllText(Path.Combine(AscentInfo.LocalPath, "RSAShutD.txt"), "")
+                    Assert.True(oAgent.WaitForExit(30000))
+                Finally
+                    If Not oAgent.HasExited Then oAgent.Kill()
+                End Try
+            End Using
+        Finally
+            SetClient("ServerPort", strPort)
+            oListener.Stop()
+            Directory.Delete(Remote("ACIS/Outgoing/5"), True)
+        End Try
+    End Sub
+End Class
