@@ -1,7 +1,7 @@
 // Example host for DbValPlugin (006): it plays the capture product's validation plug-in manager. It
 // creates the setup and runtime classes by their ProgIds from the program folder, calls them through
 // their interfaces, and sends the setup events (Load, Warning, Error) and the runtime events
-// (document load, post-field process, connection close) with the profile and index fields it is given.
+// (document load, post-field process, the script function, connection close) with the profile and index fields it is given.
 //
 //   DbValHost [--auto] [--profile FILE --fields F1,F2,... --input FIELD] [KEY ...]
 //
@@ -74,7 +74,12 @@ static class Program
                 string.IsNullOrEmpty(oData.ErrorMessage) ? "" : " \"" + oData.ErrorMessage + "\"",
                 string.Join(", ", oData.IndexFields.Select(f => f.Name + "=" + f.Value + " (" + f.Confidence + ")")));
         }
-        if (oData != null) oRuntime.RuntimeEvent(DorvolinValPluginRuntimeEvent.DorvolinValConnectionClose, oData);
+        if (oData != null)
+        {
+            // A validation script asks for the rows of the last key.
+            Console.WriteLine("Script function: " + oRuntime.RuntimeScriptEvent(oData, ""));
+            oRuntime.RuntimeEvent(DorvolinValPluginRuntimeEvent.DorvolinValConnectionClose, oData);
+        }
         if (oAutoTimer != null) oAutoTimer.Dispose();
         return 0;
     }
