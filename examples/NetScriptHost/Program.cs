@@ -1,5 +1,6 @@
 // Example host for the .NET scripting (014, 015). It does what the outside hosts do:
-// 1. the administration module generates a document script project through NetScriptGenerator;
+// 1. the administration module generates a document script project through NetScriptGenerator (and a folder,
+//    a recognition and a field-type script project);
 // 2. the user adds an Amount_FieldPostProcessing handler and compiles the project (here with Roslyn);
 // 3. a capture module loads the script through NetScript and fires the events;
 // 4. a capture module formats a field value through NetScriptUtility.
@@ -36,6 +37,18 @@ class Program
         string strSource = Path.Combine(strProject, "Invoice.vb");
         Console.WriteLine("Generated " + string.Join(", ", Directory.GetFiles(strProject).Select(Path.GetFileName)));
         Console.WriteLine(File.ReadAllText(strSource));
+
+        // the other kinds of script project: a folder class, a recognition profile, a field type
+        oAdmin.FolderClasses.Add(new Admin.FolderClass { Name = "Receipts" });
+        oAdmin.RecognitionProfs.Add(new Admin.RecognitionProf { Name = "Zone Profile" });
+        oAdmin.FieldTypes.Add(new Admin.FieldType { Name = "Money" });
+        NetScriptGenerator oGenerator = new NetScriptGenerator();
+        oGenerator.GenerateFolderScript(oAdmin, "Receipts", "Receipts", "Receipt Script", 2);
+        oGenerator.GenerateRecognitionScript(oAdmin, "Zone Profile", 3);
+        oGenerator.GenerateFieldScript(oAdmin, "Money", 4);
+        foreach (string strFile in Directory.GetFiles(Path.Combine(AscentInfo.ServerPath, "AdminDB", "Scripts"), "*.vb", SearchOption.AllDirectories)
+                     .Where(f => !f.EndsWith("Invoice.vb") && Path.GetFileName(Path.GetDirectoryName(f)) != "My Project"))
+            Console.WriteLine("Generated {0}: {1}", strFile, File.ReadLines(strFile).First(l => l.Trim().StartsWith("Inherits")).Trim());
 
         // 2. the user's handler, then the build
         string strCode = File.ReadAllText(strSource);
