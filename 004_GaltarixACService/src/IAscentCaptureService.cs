@@ -64,16 +64,6 @@ namespace Galtarix.ACService
             m_strPath = strPath;
             m_eAccessType = eAccessType;
         }
-
-        public string Path
-        {
-            get { return m_strPath; }
-        }
-
-        public AccessTypeEnum AccessType
-        {
-            get { return m_eAccessType; }
-        }
     }
 
     // Remote validation contract served at "ACService" (used by the Management Console).

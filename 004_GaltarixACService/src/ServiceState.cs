@@ -9,7 +9,6 @@ namespace CaptureService
     {
         SERVICE_STOPPED = 1,
         SERVICE_START_PENDING = 2,
-        SERVICE_STOP_PENDING = 3,
         SERVICE_RUNNING = 4
     }
 }

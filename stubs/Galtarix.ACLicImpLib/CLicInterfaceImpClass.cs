@@ -41,35 +41,22 @@ namespace Galtarix.ACLicImpLib
         // FACILITY_ITF severity-error HRESULT; the low word carries the engine error.
         private const int cm_nHResultBase = unchecked((int)0x80040000);
 
-        private bool m_bInitialized;
-        private bool m_bDisposed;
-        private Exception m_oBackgroundException;
-
+        // No licence counters are held, so starting, flushing and shutting down have nothing to load or write.
         public void Init()
         {
-            if (m_bDisposed)
-                throw Error(ACLicImpErrEnumTag.kernelOaClassRegistration, "The licence engine has been disposed.");
-            m_bInitialized = true;
-            m_oBackgroundException = null;
         }
 
         public void Dispose()
         {
-            m_bInitialized = false;
-            m_bDisposed = true;
         }
 
-        // Rethrows what the last background flush met; nothing when it went well.
+        // No background flush can fail, so there is no error to rethrow.
         public void CheckForBackgroundException()
         {
-            if (m_oBackgroundException != null)
-                throw m_oBackgroundException;
         }
 
-        // No licence counters are held, so there is nothing to write out; a flush before Init is an error.
         public void BackgroundFlush()
         {
-            m_oBackgroundException = m_bInitialized ? null : Error(ACLicImpErrEnumTag.kernelNoLicenseKeys, "The licence engine is not initialised.");
         }
 
         public string GetDisplayAscentSerialNumber()

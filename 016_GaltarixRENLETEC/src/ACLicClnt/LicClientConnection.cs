@@ -28,10 +28,6 @@ namespace Galtarix.RENLETEC.ACLicClnt
       private long m_lLicServerKey;
       private Guid m_oBootGuid = Guid.Empty;
 
-      public LicClientConnection()
-      {
-      }
-
       /// <summary>Connects to the licence server and gets a licence server key for this session.</summary>
       public void InitWithName(string strName)
       {

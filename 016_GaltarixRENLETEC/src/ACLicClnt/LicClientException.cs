@@ -1,5 +1,4 @@
 using System;
-using System.Runtime.Serialization;
 
 namespace Galtarix.RENLETEC.ACLicClnt
 {
@@ -15,18 +14,6 @@ namespace Galtarix.RENLETEC.ACLicClnt
          : base(strMessage, oInnerException)
       {
          m_nError = nError;
-      }
-
-      protected LicClientException(SerializationInfo oInfo, StreamingContext oContext)
-         : base(oInfo, oContext)
-      {
-         m_nError = oInfo.GetInt32("m_nError");
-      }
-
-      public override void GetObjectData(SerializationInfo oInfo, StreamingContext oContext)
-      {
-         base.GetObjectData(oInfo, oContext);
-         oInfo.AddValue("m_nError", m_nError);
       }
 
       public int Error
