@@ -88,8 +88,16 @@ namespace ACService.Tests
                             }
             }
             string asm = Path.GetFileName(typeof(HostFixture).Assembly.Location);
-            Entry("ATest\\Dependent Service", typeof(DependentPlugin).FullName, asm);
-            Entry("ZTest\\Base Service", typeof(BasePlugin).FullName, asm);
+            // the dependent plug-in goes under the group the host lists first, so only the sort can start Base before it
+            string[] groups = { "ATest", "ZTest" };
+            using (RegistryKey key = Registry.LocalMachine.CreateSubKey(ServiceKey))
+            {
+                foreach (string group in groups) key.CreateSubKey(group).Close();
+                var listed = key.GetSubKeyNames().Select(n => n.ToLowerInvariant()).ToList();
+                if (listed.IndexOf("ztest") < listed.IndexOf("atest")) Array.Reverse(groups);
+            }
+            Entry(groups[0] + "\\Service", typeof(DependentPlugin).FullName, asm);
+            Entry(groups[1] + "\\Service", typeof(BasePlugin).FullName, asm);
             Entry("BTest\\Missing Service", "ACService.Tests.NoSuchPlugin", asm);
             Entry("CTest\\Plain Service", typeof(NotAService).FullName, asm);
 
