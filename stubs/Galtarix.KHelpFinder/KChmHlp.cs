@@ -15,6 +15,8 @@ namespace Galtarix.KHelpFinder
         /// <summary>The viewer opens the file; the context id is not passed on.</summary>
         public void ShowHelp(string strHelpFile, int nContextId)
         {
+            // A program or library given instead of a help file stands for its help file beside it (018).
+            if (!strHelpFile.EndsWith(".chm", System.StringComparison.OrdinalIgnoreCase)) strHelpFile = Path.ChangeExtension(strHelpFile, ".chm");
             if (!File.Exists(strHelpFile)) throw new FileNotFoundException("Help file not found.", strHelpFile);
             Process.Start(new ProcessStartInfo(strHelpFile) { UseShellExecute = true });
         }

@@ -284,6 +284,8 @@ Public Class ScheduleTests
 
     <Fact>
     Public Sub AfterAFailedConnect_RetriesComeEveryRetryInterval_OnlyInsideTheRetryWindow()
+        ' all in one minute
+        If Date.Now.Second > 50 Then Thread.Sleep(10000)
         Dim dtStart As Date = Date.Now.AddMinutes(-1)
         Polling(dtStart.ToUniversalTime().ToString("yyyy-MM-dd HH:mm:ss"), 3 * 3600, 600, 1800)
         Using oConnect As New ACIRsa.ServerConnect()
