@@ -25,7 +25,6 @@ CREATE TABLE IF NOT EXISTS AcisCTransfer (
     Computer TEXT,
     QueuedAt DATETIME DEFAULT CURRENT_TIMESTAMP,
     CleanupAt DATETIME,
-    Replicated SMALLINT DEFAULT 0,
     PRIMARY KEY (TID, SiteGUID)
 );
 

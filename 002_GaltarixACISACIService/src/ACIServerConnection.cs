@@ -7,7 +7,6 @@ using Galtarix.ACIS.ACISInterface;
 using Galtarix.DBCopy;
 using Galtarix.IKdoLib;
 using Galtarix.RENLETEC.Configuration;
-using Galtarix.RENLETEC.Error;
 using Galtarix.RENLETEC.Log;
 
 namespace Galtarix.ACIS.ACIService
@@ -59,7 +58,7 @@ namespace Galtarix.ACIS.ACIService
 					catch
 					{
 					}
-					return ExceptionForRemote(oException);
+					return InstallConnection.ExceptionForRemote(oException);
 				}
 			}
 		}
@@ -494,25 +493,6 @@ namespace Galtarix.ACIS.ACIService
 		private static void Execute(string strSQL, params object[] aoParameters)
 		{
 			Query(strSQL, aoParameters).Close();
-		}
-
-		private static ACIServerException ExceptionForRemote(Exception oException)
-		{
-			string sMessage;
-			object[] oArguments = null;
-			if (oException is ACISInternalException)
-			{
-				sMessage = new ACIServiceRes().GetString(((ACISInternalException)oException).Error);
-				oArguments = ((DorvolinException)oException).MessageArguments;
-			}
-			else if (oException is DorvolinException)
-			{
-				sMessage = ((DorvolinException)oException).MessageUnformatted;
-				oArguments = ((DorvolinException)oException).MessageArguments;
-			}
-			else
-				sMessage = oException.Message;
-			return new ACIServerException(oException, sMessage + new ACIServiceRes().ContactCentralSite, oArguments);
 		}
 
 		#endregion

@@ -365,7 +365,7 @@ namespace Galtarix.ACIS.ACIService
 
 		#endregion
 
-		private ACIServerException ExceptionForRemote(Exception oException)
+		internal static ACIServerException ExceptionForRemote(Exception oException)
 		{
 			String sMessage = null;
 			Object[] oArguments = null;

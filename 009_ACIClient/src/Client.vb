@@ -25,7 +25,6 @@ Namespace Global.Galtarix.ACIClient
     ''' interval polling or retrying off).
     ''' </summary>
     Public Class clsPollingSettings
-        Public Property CentralControl As Boolean
         Public Property RSAPollingStart As Date
         Public Property RSAPollingInterval As Integer
         Public Property RSARetryInterval As Integer
@@ -210,7 +209,6 @@ Namespace Global.Galtarix.ACIClient
                 oPolling = CType(LoadXml(AdminDataFile, "AdminData").DocumentElement.SelectSingleNode("PollingSettings"), XmlElement)
             End If
             Dim oSettings As New clsPollingSettings()
-            oSettings.CentralControl = oPolling.GetAttribute("CENTRALCONTROL") = "1"
             oSettings.RSAPollingStart = Date.Parse(oPolling.GetAttribute("RSAPOLLINGSTART"), Globalization.CultureInfo.InvariantCulture,
                 Globalization.DateTimeStyles.AdjustToUniversal Or Globalization.DateTimeStyles.AssumeUniversal).ToLocalTime()
             oSettings.RSAPollingInterval = CInt(oPolling.GetAttribute("RSAPOLLINGINTERVAL"))

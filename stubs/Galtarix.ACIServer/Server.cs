@@ -20,7 +20,6 @@ namespace Galtarix.ACIServer
 		private const int cm_nActionComplete = 7;
 		private const int cm_nBatchCompleted = 64;   // BatchCatalog.State of a completed batch
 		private const int cm_nTransferComplete = 3;  // ACITransferStatusEnum.Complete
-		private const int cm_nReplicating = 8;       // ACITransferStatusEnum.Replicating
 
 		private string m_strTransferID;
 		private string m_strUploadFolder;
@@ -127,16 +126,16 @@ namespace Galtarix.ACIServer
 		}
 
 		/// <summary>
-		/// Ends the insert: the transfer is complete; nReplicationStatus (Replicating when the batch was replicated)
-		/// is kept with it. nDelayMinutes is the replication delay, after which the replicated data may be cleaned up.
+		/// Ends the insert: the transfer is complete. nDelayMinutes is the replication delay, after which the
+		/// replicated data may be cleaned up.
 		/// </summary>
 		public void EndInsertBatch(int nReplicationStatus, string strSiteGUID, int nDelayMinutes)
 		{
 			using (Db oDb = new Db())
 			{
-				oDb.Query("UPDATE AcisCTransfer SET TStatus = @nStatus, ErrorDescription = '', Replicated = @nReplicated, " +
+				oDb.Query("UPDATE AcisCTransfer SET TStatus = @nStatus, ErrorDescription = '', " +
 					"CleanupAt = datetime('now', @strDelay) WHERE TID = @strTID AND SiteGUID = @strSiteGUID",
-					"nStatus", cm_nTransferComplete, "nReplicated", nReplicationStatus == cm_nReplicating ? 1 : 0,
+					"nStatus", cm_nTransferComplete,
 					"strDelay", "+" + nDelayMinutes + " minutes", "strTID", m_strTransferID, "strSiteGUID", strSiteGUID);
 			}
 		}
@@ -186,7 +185,6 @@ namespace Galtarix.ACIServer
 					}
 					if (nChanged == 0)
 						throw new InvalidOperationException("Nothing at the central site belongs to the transfer " + strTransferID + ".");
-					InfoMsg = "";
 				}
 			}
 			catch (Exception e)

@@ -1,7 +1,7 @@
 // Stand-in for the outside library Galtarix.Capture.WmiProvider (the capture products' WMI instrumentation
-// read by the system monitor): published applications and log events are plain holders; there is no WMI here.
-using System;
-using System.Collections.Generic;
+// read by the system monitor): published applications are plain holders of their values and log events go to
+// the trace; there is no WMI here.
+using System.Diagnostics;
 
 namespace Galtarix.Capture.WmiProvider
 {
@@ -14,37 +14,18 @@ namespace Galtarix.Capture.WmiProvider
 
 	public static class InstrumentationProvider
 	{
-		private static readonly List<IApplication> sm_oApplications = new List<IApplication>();
-
-		// The running applications that are published.
-		public static IApplication[] Applications
-		{
-			get { lock (sm_oApplications) return sm_oApplications.ToArray(); }
-		}
-
 		public static IApplication PublishApplication(int nApplicationType)
 		{
-			Application oApplication = new Application(nApplicationType);
-			lock (sm_oApplications)
-				sm_oApplications.Add(oApplication);
-			return oApplication;
+			return new Application();
 		}
 
 		private class Application : IApplication
 		{
-			public Application(int nApplicationType)
-			{
-				ApplicationType = nApplicationType;
-			}
-
-			public int ApplicationType { get; private set; }
 			public string ActiveBatchName { get; set; }
 			public int BatchesCompleted { get; set; }
 
 			public void Revoke()
 			{
-				lock (sm_oApplications)
-					sm_oApplications.Remove(this);
 			}
 		}
 	}
@@ -52,23 +33,15 @@ namespace Galtarix.Capture.WmiProvider
 	public class GaltarixCapture_LogEvent
 	{
 		private static readonly GaltarixCapture_LogEvent sm_oInstance = new GaltarixCapture_LogEvent();
-		private readonly List<string> m_oMessages = new List<string>();
 
 		public static GaltarixCapture_LogEvent Instance
 		{
 			get { return sm_oInstance; }
 		}
 
-		// The messages written, oldest first.
-		public string[] Messages
-		{
-			get { lock (m_oMessages) return m_oMessages.ToArray(); }
-		}
-
 		public void WriteMessage(string strMessage)
 		{
-			lock (m_oMessages)
-				m_oMessages.Add(strMessage);
+			Trace.WriteLine(strMessage, "GaltarixCapture_LogEvent");
 		}
 	}
 }
