@@ -17,7 +17,7 @@ namespace Galtarix.ACIS.ACIService
 	/// (the remote info first where the method has one); ref arguments come back in oRefArgArray. A failure is
 	/// returned, not thrown. Relative file names are relative to the server folder.
 	/// </summary>
-	public partial class ACIServerConnection : MarshalByRefObject, IACIServer
+	public class ACIServerConnection : MarshalByRefObject, IACIServer
 	{
 		/// <summary>Size of one part of GetFilePart.</summary>
 		private const int cm_nFilePartSize = 1024 * 1024;

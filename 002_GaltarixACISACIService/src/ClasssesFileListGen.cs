@@ -24,7 +24,6 @@ namespace Galtarix.ACIS.ACIService
 		private long m_lUpdatedTimeStamp;
 		private long m_lGeneratedTimeStamp;
 		private bool m_bCustomDataChanged = true;
-		private ValidationType m_eValidationType = ValidationType.None;
 
 		public static ClasssesFileListGen GetClasssesFileListGen()
 		{
@@ -88,9 +87,9 @@ namespace Galtarix.ACIS.ACIService
 				m_bCustomDataChanged = bChanged;
 		}
 
+		/// <summary>The list is generated, not read from a file: there is nothing to validate.</summary>
 		public void SetValidationType(ValidationType eValidationType)
 		{
-			m_eValidationType = eValidationType;
 		}
 
 		private string Generate()

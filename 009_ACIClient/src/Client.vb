@@ -66,7 +66,7 @@ Namespace Global.Galtarix.ACIClient
             Dim strLogs As String = Path.Combine(AscentInfo.ServerPath, "Logs")
             Directory.CreateDirectory(strLogs)
             m_oLogger.LogFilePath = strLogs
-            m_oLogger.LogFileAltPath = Path.Combine(Path.GetTempPath(), "")
+            m_oLogger.LogFileAltPath = Path.GetTempPath()
         End Sub
 
         ''' <summary>Set to stop a synchronization between two batches.</summary>
