@@ -28,7 +28,7 @@ Friend Class BatchCatDbClientRtc
             CloseDatabase()
         End If
 
-        Runtime.InteropServices.Marshal.FinalReleaseComObject(Me)
+        If Runtime.InteropServices.Marshal.IsComObject(Me) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(Me)
 
     End Sub
 

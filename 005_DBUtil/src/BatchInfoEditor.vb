@@ -253,7 +253,7 @@ Partial Friend Class BatchInfoEditor : Implements IDisposable
             If disposing Then
                 If Not m_oAbsOps Is Nothing Then
                     m_oAbsOps.CloseBatchCatDb()
-                    Marshal.ReleaseComObject(m_oAbsOps)
+                    If Marshal.IsComObject(m_oAbsOps) Then Marshal.ReleaseComObject(m_oAbsOps)
                 End If
             End If
         End If

@@ -11,7 +11,7 @@ Friend Class ComDisposer : Implements IDisposable
     ''' </summary>
     Public Sub Dispose() Implements System.IDisposable.Dispose
         If Not Me.comObject Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.comObject)
+            If System.Runtime.InteropServices.Marshal.IsComObject(Me.comObject) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.comObject)
             Me.comObject = Nothing
         End If
     End Sub

@@ -72,14 +72,16 @@ Module Constants_Renamed
     Public Const c_strSbErrorMessage As String = "SbErrorMessage"
 
     ''' <summary>
-    ''' The Unicode declaration passes .NET strings to the wide Win32 entry point without
-    ''' conversion.
+    ''' Writes one key of an INI file, as kernel32's WritePrivateProfileString does, in managed code
+    ''' (IniFile.vb).
     ''' </summary>
-    Public Declare Unicode Function WritePrivateProfileString Lib "kernel32" _
+    Public Function WritePrivateProfileString _
         (ByVal lpApplicationName As String, _
          ByVal lpKeyName As String, _
          ByVal lpString As String, _
          ByVal lpFileName As String) As Integer
+        Return IniFile.WriteValue(lpApplicationName, lpKeyName, lpString, lpFileName)
+    End Function
 
     Public Const c_strSubKey As String = "DBUtil"
 End Module

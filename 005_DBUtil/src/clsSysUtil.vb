@@ -13,6 +13,14 @@ Friend Class clsSysUtil
         'Comments :Uses ADSI to get a list of user names in a WinNT domain.  Do not work for win9x clients
         Dim result As New List(Of String)
 
+        ' ADSI (WinNT://) exists only on Windows; elsewhere the machine's local accounts are listed.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            For Each strLine As String In System.IO.File.ReadAllLines("/etc/passwd")
+                result.Add(strLine.Split(":"c)(0))
+            Next
+            Return result
+        End If
+
         ' Fully qualify the computer name
 
         strComputer = ADSI_WINNT & strComputer

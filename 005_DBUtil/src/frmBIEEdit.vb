@@ -88,7 +88,8 @@ Friend Class frmBIEEdit
     End Function
 
     ''' <summary>
-    ''' Returns True when there was nothing to save or the user declined; False after saving.
+    ''' Returns True when there was nothing to save, the user declined, or the changes were saved;
+    ''' False when they could not be saved (a folder was not created).
     ''' </summary>
     Private Function SaveChangesPrompt(ByRef nDocIdx As Integer) As Boolean
         Dim nResult As Microsoft.VisualBasic.MsgBoxResult
@@ -99,7 +100,7 @@ Friend Class frmBIEEdit
                 vbYesNo + vbQuestion, My.Resources.SaveChangesDlg)
             If nResult = vbYes Then
                 SaveChanges(nDocIdx)
-                SaveChangesPrompt = False
+                SaveChangesPrompt = Not g_bChangesMade
                 Exit Function
             End If
         End If
@@ -215,8 +216,7 @@ Friend Class frmBIEEdit
     Private Sub DCCombo_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles DCCombo.SelectedIndexChanged
         If g_nComboIndex <> DCCombo.SelectedIndex Then
             ' Saves under the previous index, because the text boxes still hold that class's
-            ' values. A Yes saves and then returns False, which puts the selection back on the old
-            ' class. Only "nothing changed" or a No moves to the new class.
+            ' values. Only a save that failed puts the selection back on the old class.
             If SaveChangesPrompt(g_nComboIndex) Then
                 'Update display if changes are either not present or saved
                 DisplayCurrValues()

@@ -10,7 +10,7 @@ Partial Class frmDataArchitecture
             If Not (components Is Nothing) Then
                 components.Dispose()
             End If
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(m_oDbMove)
+            If System.Runtime.InteropServices.Marshal.IsComObject(m_oDbMove) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(m_oDbMove)
         End If
         MyBase.Dispose(disposing)
     End Sub

@@ -22,6 +22,8 @@ Friend Class frmDataArchitecture
 
     Public Sub DoMove(ByRef oMoveTransaction As Galtarix.IKdoLib.KdoMoveTransaction)
         m_oMoveTransaction = oMoveTransaction
+        ' Only a move to SQL Server with Windows authentication logs on as the Windows user.
+        m_bSqlAuthentication = Not (oMoveTransaction.Kind = "SqlServer" And oMoveTransaction.WindowsAuthentication)
 
         CheckWinAuthentication()
 
@@ -119,7 +121,7 @@ Friend Class frmDataArchitecture
         End If
     End Sub
 
-    Private Sub m_oDbMove_Status(ByVal strMsg As String, ByRef bCancel As Boolean)
+    Private Sub m_oDbMove_Status(ByVal strMsg As String, ByRef bCancel As Boolean) Handles m_oDbMove.Status
         ' First click cancels the current operation.  Note dialog result is none 
         ' so function returns false and operation is canceled
         System.Windows.Forms.Application.DoEvents()
@@ -128,7 +130,7 @@ Friend Class frmDataArchitecture
         bCancel = m_bCancel
     End Sub
 
-    Private Sub m_oDbMove_Warning(ByVal strWarning As String)
+    Private Sub m_oDbMove_Warning(ByVal strWarning As String) Handles m_oDbMove.Warning
         System.Windows.Forms.Application.DoEvents()
         AddMessage(strWarning)
     End Sub

@@ -76,7 +76,7 @@ Friend Class frmMain
             GetUniqueDocID = oSess.UniqueDocID()
         Finally
             oSess.CloseBatchCatDb()
-            ReleaseComObject(oSess)
+            If IsComObject(oSess) Then ReleaseComObject(oSess)
         End Try
     End Function
 
@@ -521,7 +521,7 @@ Friend Class frmMain
                         oOpsSession.UniqueDocID = nNextId
                     Finally
                         oOpsSession.CloseBatchCatDb()
-                        ReleaseComObject(oOpsSession)
+                        If IsComObject(oOpsSession) Then ReleaseComObject(oOpsSession)
                     End Try
                 End If
                 ShowMsgBox(My.Resources.UniqueDocIDChanged, MsgBoxStyle.Information)

@@ -58,7 +58,7 @@ namespace Galtarix.BCDBCom
         void UpdateNextSequenceNumber(int nNextNumber);
     }
 
-    public class BatchCatDBClientClass : BatchCatDBClient
+    public partial class BatchCatDBClientClass : BatchCatDBClient
     {
         private KdoDatabase m_oDatabase;
 

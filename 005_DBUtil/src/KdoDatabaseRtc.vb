@@ -1,0 +1,59 @@
+Option Explicit On
+
+Imports Galtarix.IKdoLib
+
+''' <summary>
+''' The database utility's connection to the system database as the data layer's configuration
+''' names it. Opening logs on to the configured back end with the configured user and password
+''' (a failed login is COM error 4148), then opens the database.
+''' </summary>
+Friend Class KdoDatabaseRtc
+    Inherits KdoDatabaseClass
+    Implements IDisposable
+
+    Public Shadows Sub Open()
+        Logon(Utilities.GetIDorvolinConfig())
+        MyBase.Open()
+    End Sub
+
+    ''' <summary>
+    ''' Opens with the back end and logon of another configuration file (e.g. a temporary copy).
+    ''' </summary>
+    Public Shadows Sub OpenWithConfig(ByVal strConfigFile As String)
+        If Not System.IO.File.Exists(strConfigFile) Then
+            MyBase.OpenWithConfig(strConfigFile)
+        End If
+        Logon(New Galtarix.DorvolinDb.DorvolinConfig(strConfigFile))
+        MyBase.OpenWithConfig(strConfigFile)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the default values of a new database: its tables and default rows come with the
+    ''' schema, which opening applies.
+    ''' </summary>
+    Public Sub InitDefaultValues()
+        If Not IsOpen Then
+            MyBase.Open()
+        End If
+    End Sub
+
+    Private Shared Sub Logon(ByVal oCfg As Galtarix.IDorvolinDb.IDorvolinConfig)
+        If oCfg.IsAscentCaptureInstance Then
+            Exit Sub
+        End If
+        Dim strKind As String
+        If oCfg.IsDBMSOracle Then
+            strKind = "Oracle"
+        ElseIf oCfg.IsDBMSIbmDb2 Then
+            strKind = "IbmDb2"
+        Else
+            strKind = "SqlServer"
+        End If
+        KdoStore.CheckLogon(KdoStore.GetPath(strKind, oCfg.DatabaseServer, oCfg.DatabaseName), oCfg.UserID, oCfg.UserPassword)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Close()
+    End Sub
+
+End Class
