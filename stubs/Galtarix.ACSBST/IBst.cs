@@ -9,13 +9,10 @@ namespace Galtarix.ACSBST
 
 	public partial class CBst : IBst
 	{
-		private bool m_bBoosted;
-
-		/// <summary>Enters the security boundary for the calls that follow; Init must come first.</summary>
+		/// <summary>Runs the calls that follow with the boosted rights; here those of the user the process runs as. Init must come first.</summary>
 		public void Boost()
 		{
 			CheckInitialized();
-			m_bBoosted = true;
 		}
 	}
 }

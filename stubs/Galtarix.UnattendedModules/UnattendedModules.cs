@@ -99,12 +99,8 @@ namespace Galtarix.UnattendedModules
         /// <summary>Removes the program's service.</summary>
         public static void UninstallService()
         {
-            string strName = GetServiceName();
-            if (!ServiceExists(strName))
-            {
-                DisplayMessage(string.Format("The service {0} is not installed.", strName), MessageBoxIcon.Error);
-                return;
-            }
+            string strName = GetInstalledServiceName();
+            if (strName == null) return;
             StopProcesses(strName);
             GetInstaller().Uninstall(null);
             DeleteServiceKey(strName);
@@ -123,12 +119,8 @@ namespace Galtarix.UnattendedModules
         /// <summary>Stops the program's service: ends the processes started from its ImagePath.</summary>
         public static void StopService()
         {
-            string strName = GetServiceName();
-            if (!ServiceExists(strName))
-            {
-                DisplayMessage(string.Format("The service {0} is not installed.", strName), MessageBoxIcon.Error);
-                return;
-            }
+            string strName = GetInstalledServiceName();
+            if (strName == null) return;
             StopProcesses(strName);
         }
 
@@ -156,10 +148,16 @@ namespace Galtarix.UnattendedModules
             return Assembly.GetEntryAssembly().Location;
         }
 
-        private static bool ServiceExists(string strName)
+        // The program's service name, or null (after telling the user) when it is not installed.
+        private static string GetInstalledServiceName()
         {
+            string strName = GetServiceName();
             using (RegistryKey oKey = Registry.LocalMachine.OpenSubKey(cm_strServicesKey + "\\" + strName))
-                return oKey != null;
+            {
+                if (oKey != null) return strName;
+            }
+            DisplayMessage(string.Format("The service {0} is not installed.", strName), MessageBoxIcon.Error);
+            return null;
         }
 
         private static void DeleteServiceKey(string strName)
