@@ -2,11 +2,11 @@ Imports System.Diagnostics
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Runtime.Remoting
+Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Galtarix.ACIS.ACISInterface
 Imports Galtarix.RENLETEC.Configuration
 Imports Microsoft.Win32
-Imports Mono.Data.Sqlite
 
 ''' <summary>The remote site: this test's run data; the agent runs in processes of its own or, for the form, in this one.</summary>
 Public Module Rsa
@@ -43,6 +43,20 @@ Public Module Rsa
         Assert.True(oDone())
     End Sub
 
+    ''' <summary>Runs the agent until oDone, then ends it with the shutdown file.</summary>
+    Public Sub RunUntil(ByVal strArgs As String, ByVal oDone As Func(Of Boolean), ByVal nSeconds As Integer)
+        Using oAgent As Process = Start(strArgs)
+            Try
+                WaitFor(oDone, nSeconds)
+                Thread.Sleep(3000)
+                File.WriteAllText(Path.Combine(AscentInfo.LocalPath, "RSAShutD.txt"), "")
+                Assert.True(oAgent.WaitForExit(30000))
+            Finally
+                If Not oAgent.HasExited Then oAgent.Kill()
+            End Try
+        End Using
+    End Sub
+
     Public Sub Outgoing(ByVal nBatch As Integer)
         Write(Remote("ACIS/Outgoing/" & nBatch & "/BatchProperties.xml"), "<BatchProperties><BatchName>Remote " & nBatch &
             "</BatchName><BatchDefGUID>{22222222-0000-0000-0000-000000000001}</BatchDefGUID></BatchProperties>")
@@ -70,68 +84,14 @@ Public Module Rsa
     End Function
 End Module
 
-''' <summary>
-''' The central site: the service host (004) with the ACI service in a process of its own, on run data of its own, with a
-''' published batch class, a batch routed to the remote site, and the remote site in the default profile, which polls every
-''' minute and checks a single batch's status every 2 seconds.
-''' </summary>
+''' <summary>The central site of the client's tests, whose default profile here polls every minute and checks a single batch's status every 2 seconds.</summary>
 Public Class CentralSite
-    Implements IDisposable
-
-    Public ReadOnly Port As Integer = FreePort()
-    Public ReadOnly Run As String = Path.Combine(Path.GetTempPath(), "rsa-central-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_oHost As Process
+    Inherits Global.ACIClient.Tests.CentralSite
 
     Public Sub New()
-        Dim oStart As New ProcessStartInfo(Path.Combine(Path.GetDirectoryName(AscentInfo.ExePath.TrimEnd("/"c)), "scripts", "run"),
-            "--reset mono-service --no-daemon -l:" & Run & "/host.lock -d:" & Bin & " Galtarix.ACService.exe") With {.UseShellExecute = False}
-        oStart.EnvironmentVariables("BACKEND_RUN") = Run
-        oStart.EnvironmentVariables("BACKEND_HTTP_PORT") = Port.ToString()
-        m_oHost = Process.Start(oStart)
-        WaitFor(Function()
-                    Try
-                        Return CLng(Sql("SELECT COUNT(*) FROM AcisProfile WHERE Name = 'Default'")) = 1
-                    Catch ex As SqliteException
-                        Return False
-                    End Try
-                End Function, 90)
-        Dim strServer As String = Path.Combine(Run, "server")
-        Write(Path.Combine(strServer, "PubTypes", "00000001.pub", "00000001.unv"),
-            "<Setup><DatabaseVars SiteGUID="""" SiteName="""" SiteID=""0""/><BatchClass OriginalBatchDefID=""1""/></Setup>")
-        Write(Path.Combine(strServer, "Images", "00000009", "page1.tif"), "central page")
-        Dim strSite As String = Guid.NewGuid().ToString("B")
-        Sql("INSERT INTO BatchDef (BatchDefID, Name, BatchDefGUID) VALUES (1, 'Invoices', '{22222222-0000-0000-0000-000000000001}')")
-        Sql("UPDATE AcisProfile SET AllBatchClasses = 1, RSAPollingInterval = 60, InteractivePollingInterval = 2 WHERE Name = 'Default'")
-        Sql("INSERT INTO AcisRemoteSite (SiteGUID, SiteName, SiteID, ProfileID) VALUES ('" & strSite & "', 'Remote', 1, 'none')")
-        Sql("INSERT INTO BatchCatalog (ExternalBatchID, BatchGUID, BatchName, ClassName, BatchDefID, ProcessID, ImageDir) VALUES (9, '" &
-            Guid.NewGuid().ToString("B") & "', 'Central 9', 'Invoices', 1, 15000, '" & Path.Combine(strServer, "Images") & "')")
-        Sql("INSERT INTO AcisBatchRouting (ExternalBatchID, QueueID, SiteGUID) VALUES (9, 1, '" & strSite & "')")
-        CType(RemotingServices.Connect(GetType(IACIServer), "http://localhost:" & Port & "/IACIServer"), IACIServer).ChangeNotified()
-
-        SetClient("ServerPort", Port.ToString())
-        SetClient("SiteGUID", strSite)
-        SetClient("CacheFolder", Path.Combine(strServer, "ACIS", "Cache"))
-        ' the licence server the agent's service mode connects to is the central host's
-        Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Galtarix Image Products\Ascent Capture Service")
-            oKey.SetValue("HttpPort", Port.ToString())
-        End Using
+        Sql("UPDATE AcisProfile SET RSAPollingInterval = 60, InteractivePollingInterval = 2 WHERE Name = 'Default'")
+        CType(RemotingServices.Connect(GetType(IACIServer), "http://127.0.0.1:" & Port & "/IACIServer"), IACIServer).ChangeNotified()
         File.Delete(Remote("ACIS/AdminData.xml"))
-    End Sub
-
-    ''' <summary>Runs SQL on the central site's system database.</summary>
-    Public Function Sql(ByVal strSql As String) As Object
-        Using oConnection As New SqliteConnection("Data Source=" & Path.Combine(Run, "server", "Database", "ACSystem.db"))
-            oConnection.Open()
-            Using oCommand As New SqliteCommand(strSql, oConnection)
-                Return oCommand.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not m_oHost.HasExited Then m_oHost.Kill()
-        m_oHost.WaitForExit()
-        Directory.Delete(Run, True)
     End Sub
 End Class
 
@@ -147,16 +107,7 @@ Public Class AgentTests
     <Fact>
     Public Sub TrayAgent_SendsGetsClassesAndBatchesOnItsFirstTick_AndTheShutdownFileEndsIt()
         Outgoing(7)
-        Using oAgent As Process = Start("")
-            Try
-                WaitFor(Function() Log().Contains("Batch 7 sent") AndAlso Log().Contains("Batch classes received") AndAlso Log().Contains("downloaded"), 120)
-                Thread.Sleep(2000)
-                File.WriteAllText(Path.Combine(AscentInfo.LocalPath, "RSAShutD.txt"), "")
-                Assert.True(oAgent.WaitForExit(30000))
-            Finally
-                If Not oAgent.HasExited Then oAgent.Kill()
-            End Try
-        End Using
+        RunUntil("", Function() Log().Contains("Batch 7 sent") AndAlso Log().Contains("Batch classes received") AndAlso Log().Contains("downloaded"), 120)
         Assert.False(Directory.Exists(Remote("ACIS/Outgoing/7")))
         Assert.True(File.Exists(Remote("PubTypes/classes.xml")))
     End Sub
@@ -197,10 +148,11 @@ Public Class AgentTests
         RunToEnd("/install")
         Try
             Assert.Contains("ACIRsa.exe&quot; /SERVICE", File.ReadAllText(ServiceKeyFile()))
+            Dim nSyncs As Integer = Regex.Matches(Log(), "Batch classes received").Count
             Using oService As Process = Start("/SERVICE")
                 Try
-                    ' the enterprise licence check connects to the central host's licence server
-                    Thread.Sleep(15000)
+                    ' past the enterprise licence check (a connection to the central host's licence server), it synchronizes
+                    WaitFor(Function() Regex.Matches(Log(), "Batch classes received").Count > nSyncs, 60)
                     Assert.False(oService.HasExited)
                     RunToEnd("/stop")
                     Assert.True(oService.WaitForExit(30000))
@@ -347,16 +299,7 @@ Public Class ScheduleTests
         Outgoing(5)
         Try
             ' silent (/s): the credentials dialog counts as cancelled
-            Using oAgent As Process = Start("/s")
-                Try
-                    WaitFor(Function() nRequests >= 3, 60)
-                    Thread.Sleep(3000)
-                    File.WriteAllText(Path.Combine(AscentInfo.LocalPath, "RSAShutD.txt"), "")
-                    Assert.True(oAgent.WaitForExit(30000))
-                Finally
-                    If Not oAgent.HasExited Then oAgent.Kill()
-                End Try
-            End Using
+            RunUntil("/s", Function() nRequests >= 3, 60)
         Finally
             SetClient("ServerPort", strPort)
             oListener.Stop()
