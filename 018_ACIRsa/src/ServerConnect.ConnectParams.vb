@@ -9,7 +9,7 @@ Partial Friend Class ServerConnect
     ''' <summary>
     ''' Maps the polling settings (seconds; -1 switches interval polling or retries off) to the start
     ''' time, the interval polling flag and interval, and the retry flag, retry interval and retry
-    ''' window. Also takes the status check and interactive intervals. Raises absErrorInvalidSettings
+    ''' window. Also takes the status check interval. Raises absErrorInvalidSettings
     ''' for a polling or status interval that is not above zero, and absErrorInvalidPeriod for a
     ''' retry interval or window that is not above zero.
     ''' </summary>
@@ -34,7 +34,6 @@ Partial Friend Class ServerConnect
         lRetryPeriod = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSARetryMax, 0))
 
         m_lStatusCheckInterval = oPollingSettings.RSAStatusPollingInterval
-        m_lInteractiveInterval = oPollingSettings.InteractivePollingInterval
     End Sub
 
 End Class
