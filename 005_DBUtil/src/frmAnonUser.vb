@@ -25,9 +25,10 @@ Friend Class frmAnonUser
 
 	End Sub
 
+	' Mono's FindString throws on Nothing (.NET finds nothing), hence If(..., "").
 	Private Sub SelectDomain()
 
-		cboServers.SelectedIndex = cboServers.FindString(DomainName)
+		cboServers.SelectedIndex = cboServers.FindString(If(DomainName, ""))
 		If cboServers.SelectedIndex = -1 And cboServers.Items.Count > 0 Then
 			cboServers.SelectedIndex = 0
 		End If
@@ -36,7 +37,7 @@ Friend Class frmAnonUser
 
 	Private Sub SelectUser()
 
-		lstUsers.SelectedIndex = lstUsers.FindString(UserName)
+		lstUsers.SelectedIndex = lstUsers.FindString(If(UserName, ""))
 		If lstUsers.SelectedIndex = -1 And lstUsers.Items.Count > 0 Then
 			lstUsers.SelectedIndex = 0
 		End If

@@ -26,7 +26,7 @@ Friend Module Harness
         For Each strKind As String In {"SqlServer", "Oracle", "IbmDb2"}
             If Directory.Exists(Path.Combine(strStores, strKind)) Then Directory.Delete(Path.Combine(strStores, strKind), True)
         Next
-        Sql("DELETE FROM BatchCatalog; DELETE FROM DocumentClass; DELETE FROM ReleaseSetup; DELETE FROM BatchDef; DELETE FROM UserProfile")
+        Sql("DELETE FROM BatchCatalog; DELETE FROM DocumentClass; DELETE FROM ReleaseSetup; DELETE FROM BatchDef; DELETE FROM UserProfile; UPDATE SiteInfo SET SiteID = 1, SiteName = 'Site 1'")
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("Software\Galtarix Image Products\Ascent Capture\3.0\Security Boost", False)
         Utilities.g_oACBoost = New Galtarix.ACSBST.CBstClass
         Utilities.g_oACBoost.Init("<ACSBST_INIT_KEY>")
@@ -73,6 +73,7 @@ Friend Module Harness
     Public Function WithAnswers(ByVal oCall As Action, Optional ByVal oHandler As Action(Of Form) = Nothing) As List(Of String)
         Dim oMessages As New List(Of String)
         Dim oSeen As New List(Of Form)
+        Dim oBusy As New List(Of Form)
         Using oTimer As New Timer With {.Interval = 50}
             AddHandler oTimer.Tick, Sub()
                                         For Each oForm As Form In Application.OpenForms.Cast(Of Form).ToList()
@@ -82,7 +83,20 @@ Friend Module Harness
                                                 oSeen.Add(oForm)
                                                 oMessages.Add(strText)
                                             End If
-                                            If oHandler IsNot Nothing Then oHandler(oForm)
+                                            If oHandler IsNot Nothing AndAlso strText Is Nothing AndAlso Not oBusy.Contains(oForm) Then
+                                                ' Run from the message loop, not in this tick, so that the
+                                                ' timer still answers what the handler's clicks open.
+                                                oBusy.Add(oForm)
+                                                oForm.BeginInvoke(Sub()
+                                                                      Try
+                                                                          oHandler(oForm)
+                                                                      Finally
+                                                                          oBusy.Remove(oForm)
+                                                                      End Try
+                                                                  End Sub)
+                                            ElseIf oHandler IsNot Nothing AndAlso strText IsNot Nothing Then
+                                                oHandler(oForm)
+                                            End If
                                             If strText IsNot Nothing AndAlso oForm.Visible Then
                                                 oForm.DialogResult = If(oForm.Controls.OfType(Of Button).Any(Function(b) b.Text.Replace("&", "") = "Yes"), DialogResult.Yes, DialogResult.OK)
                                             End If
@@ -127,3 +141,26 @@ Friend Module Harness
     End Sub
 
 End Module
+
+''' <summary>
+''' Closes the program's default form instances after the tests, so that none is left to the
+''' finalizer when the runner unloads the tests.
+''' </summary>
+Public Class DefaultFormsCleanup
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim oForms As Object = DBUtil.My.MyProject.Forms
+        For Each oProperty As Reflection.PropertyInfo In oForms.GetType().GetProperties()
+            If GetType(Form).IsAssignableFrom(oProperty.PropertyType) AndAlso oProperty.CanWrite Then
+                Dim oField As Reflection.FieldInfo = oForms.GetType().GetField("m_" & oProperty.Name)
+                If oField IsNot Nothing AndAlso oField.GetValue(oForms) IsNot Nothing Then oProperty.SetValue(oForms, Nothing)
+            End If
+        Next
+    End Sub
+End Class
+
+<CollectionDefinition("DBUtil")>
+Public Class DBUtilCollection
+    Implements ICollectionFixture(Of DefaultFormsCleanup)
+End Class
