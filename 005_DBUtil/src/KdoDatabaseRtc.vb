@@ -37,10 +37,28 @@ Friend Class KdoDatabaseRtc
         End If
     End Sub
 
+    ''' <summary>
+    ''' Creates the system database and, for another back end, its (empty) database with the
+    ''' configured logon.
+    ''' </summary>
+    Public Shadows Sub Create()
+        MyBase.Create()
+        Dim oCfg As Galtarix.IDorvolinDb.IDorvolinConfig = Utilities.GetIDorvolinConfig()
+        If Not oCfg.IsAscentCaptureInstance Then
+            Dim strStore As String = StorePath(oCfg)
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(strStore))
+            KdoStore.SetLogon(strStore, If(oCfg.IsDBMSSqlServer And Not oCfg.SqlAuthentication, Nothing, oCfg.UserID), oCfg.UserPassword)
+        End If
+    End Sub
+
     Private Shared Sub Logon(ByVal oCfg As Galtarix.IDorvolinDb.IDorvolinConfig)
         If oCfg.IsAscentCaptureInstance Then
             Exit Sub
         End If
+        KdoStore.CheckLogon(StorePath(oCfg), oCfg.UserID, oCfg.UserPassword)
+    End Sub
+
+    Private Shared Function StorePath(ByVal oCfg As Galtarix.IDorvolinDb.IDorvolinConfig) As String
         Dim strKind As String
         If oCfg.IsDBMSOracle Then
             strKind = "Oracle"
@@ -49,8 +67,8 @@ Friend Class KdoDatabaseRtc
         Else
             strKind = "SqlServer"
         End If
-        KdoStore.CheckLogon(KdoStore.GetPath(strKind, oCfg.DatabaseServer, oCfg.DatabaseName), oCfg.UserID, oCfg.UserPassword)
-    End Sub
+        Return KdoStore.GetPath(strKind, oCfg.DatabaseServer, oCfg.DatabaseName)
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Close()

@@ -218,4 +218,26 @@ Public Class DatabaseTabTests
         Assert.False(DBUtil.My.MyProject.Forms.frmMain.VerifyConnection())
     End Sub
 
+    <Fact>
+    Public Sub InstallModeCreatesTheSqlServerDatabaseAndCloses()
+        Dim oMain As New frmMain With {.IsInstallingDatabase = True}
+        oMain.Show()
+        Application.DoEvents()
+        Assert.Equal({"Database"}, oMain.tabMain.TabPages.Cast(Of TabPage).Select(Function(p) p.Text))
+        Assert.True(oMain.btnDBApply.Enabled)
+        oMain.optDBSqlServer.Checked = True
+        oMain.ctlSqlServer.cboDBServerName.Text = "SRV5"
+        oMain.ctlSqlServer.txtDBDatabaseName.Text = "Capture"
+        oMain.ctlSqlServer.optDBSqlServerAuth.Checked = True
+        oMain.ctlSqlServer.txtDBAuthLoginID.Text = "sa"
+        Dim oMessages = WithAnswers(Sub() oMain.btnDBApply.PerformClick())
+        Assert.True(oMain.IsDisposed)
+        Assert.Equal(String.Format(R.FreshCaptureInstall, R.SqlServerMove, "SRV5", "Capture"), oMessages.Last())
+        Dim oCfg As New DorvolinConfig
+        Assert.True(oCfg.IsDatabaseInstalled And oCfg.IsCreatedDatabase)
+        Assert.Equal("SRV5", oCfg.DatabaseServer)
+        Assert.True(File.Exists(KdoStore.GetPath("SqlServer", "SRV5", "Capture")))
+        Assert.True(File.Exists(Path.Combine(ServerPath, "BatchDB", "Catalog", "batchcat.xml")))
+    End Sub
+
 End Class
