@@ -168,6 +168,7 @@ Public Class AgentTests
 
     <Fact>
     Public Sub Form_ShowsStatus_AndItsButtonsAndMenusSynchronize()
+        ' My.Application first, as in the program: its type initializer readies the form's thread for remoting
         Assert.NotNull(ACIRsa.My.MyProject.Application)
         Dim oForm As ACIRsa.frmMain = ACIRsa.My.MyProject.Forms.frmMain
         oForm.Show()
