@@ -1,7 +1,6 @@
 Option Explicit On
 Option Strict On
 
-Imports Galtarix.ACSBST.Interop
 
 Friend Module clsDatabaseValidator
 
