@@ -17,8 +17,10 @@ namespace Galtarix.KHelpFinder
         {
             // A program or library given instead of a help file stands for its help file beside it (018).
             if (!strHelpFile.EndsWith(".chm", System.StringComparison.OrdinalIgnoreCase)) strHelpFile = Path.ChangeExtension(strHelpFile, ".chm");
-            if (!File.Exists(strHelpFile)) throw new FileNotFoundException("Help file not found.", strHelpFile);
-            Process.Start(new ProcessStartInfo(strHelpFile) { UseShellExecute = true });
+            // Like a viewer, a missing file or viewer is reported by the viewer, not thrown into the calling program.
+            if (!File.Exists(strHelpFile)) { Trace.TraceWarning("Help file not found: " + strHelpFile); return; }
+            try { Process.Start(new ProcessStartInfo(strHelpFile) { UseShellExecute = true }); }
+            catch (System.ComponentModel.Win32Exception e) { Trace.TraceWarning("No viewer for " + strHelpFile + ": " + e.Message); }
         }
     }
 }
