@@ -45,12 +45,6 @@ namespace Microsoft.VisualBasic.Compatibility.VB6
 		public int DirListIndex
 		{
 			get { return SelectedIndex < 0 ? -1 : SelectedIndex - m_nOpenIndex - 1; }
-			set { SelectedIndex = value + m_nOpenIndex + 1; }
-		}
-
-		public int DirListCount
-		{
-			get { return m_oPaths.Count - m_nOpenIndex - 1; }
 		}
 
 		public string DirList(int nIndex)

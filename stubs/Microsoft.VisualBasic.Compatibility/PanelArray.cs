@@ -10,31 +10,14 @@ namespace Microsoft.VisualBasic.Compatibility.VB6
 	{
 		private readonly Dictionary<short, Panel> m_oPanels = new Dictionary<short, Panel>();
 
-		public PanelArray()
-		{
-		}
-
 		public PanelArray(IContainer oContainer)
 		{
 			oContainer.Add(this);
 		}
 
-		public Panel this[short nIndex]
-		{
-			get { return m_oPanels[nIndex]; }
-		}
-
 		public void SetIndex(Panel oPanel, short nIndex)
 		{
 			m_oPanels[nIndex] = oPanel;
-		}
-
-		public short GetIndex(Panel oPanel)
-		{
-			foreach (KeyValuePair<short, Panel> oPair in m_oPanels)
-				if (oPair.Value == oPanel)
-					return oPair.Key;
-			return -1;
 		}
 
 		public void BeginInit()

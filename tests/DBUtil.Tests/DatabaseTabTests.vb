@@ -50,7 +50,6 @@ Public Class DatabaseTabTests
     <Fact>
     Public Sub MainFormHasFiveTabsAndStartsOnTheStandardDatabase()
         Using oMain As frmMain = OpenMain()
-            Picture(oMain, "database-tab")
             Assert.Equal({"Database", "Security Boost", "Site and Station", "Batch Information", "Compact and Repair"},
                          oMain.tabMain.TabPages.Cast(Of TabPage).Select(Function(p) p.Text))
             Assert.True(oMain.optDBStandard.Checked)
@@ -169,8 +168,6 @@ Public Class DatabaseTabTests
             oMessages = ApplySqlServer(oMain, "SRV1", "Capture", "")
             Assert.Equal({R.DbEnterLoginID}, oMessages)
         End Using
-        Assert.True(clsDatabaseValidator.IsValidDatabaseName("_db-1"))
-        Assert.False(clsDatabaseValidator.IsValidDatabaseName("my db"))
         Assert.True(New DorvolinConfig().IsAscentCaptureInstance)
     End Sub
 

@@ -125,21 +125,6 @@ Friend Module Harness
         Return oMain
     End Function
 
-    ''' <summary>Saves a picture of the form in the run folder (not a test result).</summary>
-    Public Sub Picture(ByVal oForm As Form, ByVal strName As String)
-        Dim strDir As String = Path.Combine(If(Environment.GetEnvironmentVariable("BACKEND_RUN"), Path.GetTempPath()), "dbutil")
-        Directory.CreateDirectory(strDir)
-        oForm.Activate()
-        oForm.Refresh()
-        Application.DoEvents()
-        Using oBitmap As New Drawing.Bitmap(oForm.Width, oForm.Height)
-            Using oGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(oBitmap)
-                oGraphics.CopyFromScreen(oForm.Location, Drawing.Point.Empty, oForm.Size)
-            End Using
-            oBitmap.Save(Path.Combine(strDir, strName & ".png"), Drawing.Imaging.ImageFormat.Png)
-        End Using
-    End Sub
-
 End Module
 
 ''' <summary>

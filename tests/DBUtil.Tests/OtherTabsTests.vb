@@ -39,7 +39,6 @@ Public Class OtherTabsTests
     <Fact>
     Public Sub SecurityBoostIsEnabledWithAnAccountFromBrowse()
         Using oMain As frmMain = OpenTab(1)
-            Picture(oMain, "security-boost-tab")
             Assert.False(oMain.chkEnableSecurityBoost.Checked)
             ' As a click does (Mono raises CheckStateChanged only for a change of CheckState).
             oMain.chkEnableSecurityBoost.CheckState = CheckState.Checked
@@ -78,7 +77,6 @@ Public Class OtherTabsTests
         File.WriteAllText(strIni, "[InstallType]" & vbLf & "SiteName=Old" & vbLf & "Other=1" & vbLf)
         Directory.CreateDirectory(Path.Combine(ServerPath, "StationId"))
         Using oMain As frmMain = OpenTab(2)
-            Picture(oMain, "site-station-tab")
             ' Only digits stay in the site ID.
             oMain.txtSiteID.Text = "1a2"
             Assert.Equal("12", oMain.txtSiteID.Text)
@@ -122,7 +120,6 @@ Public Class OtherTabsTests
         Directory.CreateDirectory(strOld)
         SeedBatch(strOld)
         Using oMain As frmMain = OpenTab(3)
-            Picture(oMain, "batch-information-tab")
             Dim oRow As ListViewItem = oMain.lstBIE.Items.Cast(Of ListViewItem).Single()
             Assert.Equal({"B5", "Invoices", "Scan", R.Ready}, oRow.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(i) i.Text))
             oRow.Selected = True
@@ -198,7 +195,6 @@ Public Class OtherTabsTests
         Dim strLog As String = Path.Combine(Galtarix.RENLETEC.Log.CaptureLog.GetLogFolder(), "ERR_" & DateTime.Now.ToString("yyMM") & ".txt")
         Dim nLogLines As Integer = If(File.Exists(strLog), File.ReadAllLines(strLog).Length, 0)
         Using oMain As frmMain = OpenTab(4)
-            Picture(oMain, "compact-repair-tab")
             Assert.Equal({"PubTypeTemplate/S", "ACSystem/S", "00000005/B"},
                          oMain.lstDBInfo.Items.Cast(Of ListViewItem).Select(Function(i) i.Text & "/" & i.SubItems(1).Text))
             Click(oMain.btnSelectAll)
@@ -215,7 +211,6 @@ Public Class OtherTabsTests
     <Fact>
     Public Sub SupportTabChangesTheCountersUnlessBatchesExist()
         Using oMain As frmMain = OpenTab(5)
-            Picture(oMain, "support-tab")
             Assert.Equal("1", oMain.txtSupSequenceNumber.Text)
             oMain.txtSupSequenceNumber.Text = "2000000001"
             Assert.Equal({R.ValueOutOfRange & " " & R.EnterValidValue}, Click(oMain.btnSupSequenceNumberChange))
