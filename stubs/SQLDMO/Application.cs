@@ -14,16 +14,6 @@ namespace SQLDMO
 			m_oNames = oNames;
 		}
 
-		public int Count
-		{
-			get { return m_oNames.Count; }
-		}
-
-		public string Item(int nIndex)
-		{
-			return m_oNames[nIndex - 1];
-		}
-
 		public IEnumerator GetEnumerator()
 		{
 			return m_oNames.GetEnumerator();
