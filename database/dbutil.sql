@@ -26,7 +26,7 @@ CREATE TABLE IF NOT EXISTS DocumentClass (
     PRIMARY KEY (BatchDefID, Name)
 );
 
--- A document class's release setups (release scripts): connection string and release folders.
+-- A document class's release setups (release scripts): connection string, release folders, script version.
 CREATE TABLE IF NOT EXISTS ReleaseSetup (
     ReleaseSetupID INTEGER PRIMARY KEY,
     BatchDefID INTEGER NOT NULL,
@@ -36,7 +36,8 @@ CREATE TABLE IF NOT EXISTS ReleaseSetup (
     ConnectString TEXT DEFAULT '',
     ReleaseDir TEXT DEFAULT '',
     TextFileDir TEXT DEFAULT '',
-    GaltarixPDFDir TEXT DEFAULT ''
+    GaltarixPDFDir TEXT DEFAULT '',
+    RelVersion INTEGER DEFAULT 1  -- release script version; 2: the utility does not check the folders
 );
 
 -- The patches applied to the system database by the database utility (-patch, -PatchCOD1292).

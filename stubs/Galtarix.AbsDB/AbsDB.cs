@@ -165,11 +165,8 @@ namespace Galtarix.AbsDB
 		public string BatchClassName { get; internal set; }
 		public int State { get; internal set; }
 
-		/// <summary>The release script version of the batch's release setups (1: folders are checked).</summary>
-		public int RelVersion
-		{
-			get { return 1; }
-		}
+		/// <summary>The release script version of the batch class's active release setups (ReleaseSetup.RelVersion).</summary>
+		public int RelVersion { get; internal set; }
 	}
 
 	/// <summary>An operations session: one connection to the administration database.</summary>
@@ -212,7 +209,8 @@ namespace Galtarix.AbsDB
 		/// <summary>The batch with the external batch ID, or null when the catalog has none.</summary>
 		public AbsBatchInfo GetBatchInfo(int nExternalBatchID)
 		{
-			KdoRecordset oRs = AbsData.Query(Database, "SELECT c.ExternalBatchID, c.BatchName, c.ClassName, c.State, COALESCE(d.BatchDefID, c.BatchDefID) AS DefID " +
+			KdoRecordset oRs = AbsData.Query(Database, "SELECT c.ExternalBatchID, c.BatchName, c.ClassName, c.State, COALESCE(d.BatchDefID, c.BatchDefID) AS DefID, " +
+				"(SELECT COALESCE(MAX(r.RelVersion), 1) FROM ReleaseSetup r WHERE r.BatchDefID = COALESCE(d.BatchDefID, c.BatchDefID) AND r.Active <> 0) AS RelVersion " +
 				"FROM BatchCatalog c LEFT JOIN BatchDef d ON d.BatchDefID = c.BatchDefID OR (c.BatchDefID = 0 AND d.Name = c.ClassName AND d.PublishedBatchDefID = 0) " +
 				"WHERE c.ExternalBatchID = @nID", "nID", nExternalBatchID);
 			AbsBatchInfo oInfo = null;
@@ -223,7 +221,8 @@ namespace Galtarix.AbsDB
 					Name = oRs.get_FieldValueString("BatchName"),
 					BatchClassName = oRs.get_FieldValueString("ClassName"),
 					State = oRs.get_FieldValueLong("State"),
-					BatchDefID = oRs.get_FieldValueLong("DefID")
+					BatchDefID = oRs.get_FieldValueLong("DefID"),
+					RelVersion = oRs.get_FieldValueLong("RelVersion")
 				};
 			oRs.Close();
 			return oInfo;

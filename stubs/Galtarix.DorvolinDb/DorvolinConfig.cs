@@ -37,11 +37,6 @@ namespace Galtarix.DorvolinDb
 			get { return Path.Combine(Path.Combine(AscentInfo.ServerPath, "Config"), "DorvolinConfig.xml"); }
 		}
 
-		public string FileName
-		{
-			get { return m_strFile; }
-		}
-
 		#region Storage
 
 		private XmlDocument Load()
