@@ -17,13 +17,18 @@ Friend Class KdoDatabaseRtc
     End Sub
 
     ''' <summary>
-    ''' Opens with the back end and logon of another configuration file (e.g. a temporary copy).
+    ''' Opens with the back end and logon of another configuration file (e.g. a temporary copy). A
+    ''' refused logon leaves the database closed (IsOpen False) instead of throwing.
     ''' </summary>
     Public Shadows Sub OpenWithConfig(ByVal strConfigFile As String)
         If Not System.IO.File.Exists(strConfigFile) Then
             MyBase.OpenWithConfig(strConfigFile)
         End If
-        Logon(New Galtarix.DorvolinDb.DorvolinConfig(strConfigFile))
+        Try
+            Logon(New Galtarix.DorvolinDb.DorvolinConfig(strConfigFile))
+        Catch ex As System.Runtime.InteropServices.COMException When ex.ErrorCode = KdoStore.KdoErrLoginFailed
+            Exit Sub
+        End Try
         MyBase.OpenWithConfig(strConfigFile)
     End Sub
 

@@ -158,7 +158,7 @@ Friend Module Utilities
         If Not Directory.Exists(strBatchDir) Then
             Exit Sub
         End If
-        Dim strCatalogDir As String = Path.Combine(CaptureDirectory, absCatalog.TrimEnd("\"c))
+        Dim strCatalogDir As String = Path.Combine(CaptureDirectory, Path.Combine(absCatalog.TrimEnd("\"c).Split("\"c)))
         For Each strFile As String In Directory.GetFiles(strBatchDir, "*.db", SearchOption.AllDirectories)
             Dim oItem As ListViewItem = oList.Items.Add(Path.GetFileNameWithoutExtension(strFile))
             oItem.SubItems.Add(If(strFile.StartsWith(strCatalogDir), "A", "B"))
@@ -306,6 +306,7 @@ Friend Module Utilities
             Dim oSiteInfo As AbsSiteInfo = oLogin.SiteInfo
             oSiteInfo.SiteID = CShort(oSite.SiteID)
             oSiteInfo.SiteName = oSite.SiteName
+            If oSite.SiteGuid <> "" Then oSiteInfo.SiteGUID = oSite.SiteGuid
             oSiteInfo.Update()
         End If
         oSite.CleanUp()

@@ -139,14 +139,14 @@ namespace Galtarix.AbsDB
 
 		public short SiteID { get; set; }
 		public string SiteName { get; set; }
-		public string SiteGUID { get; private set; }
+		public string SiteGUID { get; set; }
 
 		public void Update()
 		{
 			KdoDatabase oDatabase = AbsData.Open();
 			try
 			{
-				AbsData.Execute(oDatabase, "UPDATE SiteInfo SET SiteID = @nID, SiteName = @strName WHERE ID = 1", "nID", (int)SiteID, "strName", SiteName);
+				AbsData.Execute(oDatabase, "UPDATE SiteInfo SET SiteID = @nID, SiteName = @strName, SiteGUID = @strGUID WHERE ID = 1", "nID", (int)SiteID, "strName", SiteName, "strGUID", SiteGUID);
 			}
 			finally
 			{

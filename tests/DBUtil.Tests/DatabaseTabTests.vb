@@ -216,6 +216,18 @@ Public Class DatabaseTabTests
     End Sub
 
     <Fact>
+    Public Sub RefusedLogonWithAConfigFileLeavesTheDatabaseClosed()
+        Dim strStore As String = KdoStore.GetPath("SqlServer", "SRV6", "Capture")
+        Directory.CreateDirectory(Path.GetDirectoryName(strStore))
+        KdoStore.SetLogon(strStore, "sa", "right")
+        Call New DorvolinConfig().SetDbmsSqlServer("SRV6", "Capture", True, "sa", "wrong")
+        Using oDatabase As New KdoDatabaseRtc
+            oDatabase.OpenWithConfig(DorvolinConfig.DefaultFile)
+            Assert.False(oDatabase.IsOpen)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InstallModeCreatesTheSqlServerDatabaseAndCloses()
         Dim oMain As New frmMain With {.IsInstallingDatabase = True}
         oMain.Show()
@@ -235,6 +247,13 @@ Public Class DatabaseTabTests
         Assert.Equal("SRV5", oCfg.DatabaseServer)
         Assert.True(File.Exists(KdoStore.GetPath("SqlServer", "SRV5", "Capture")))
         Assert.True(File.Exists(Path.Combine(ServerPath, "BatchDB", "Catalog", "batchcat.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub InstalledSiteTakesTheGivenGuid()
+        File.WriteAllLines(Path.Combine(ServerPath, "Site.tmp"), {"42", "North Hub", "0f1e2d3c-4b5a-6978-8796-a5b4c3d2e1f0"})
+        GetType(Utilities).GetMethod("ApplyInstalledSite", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        Assert.Equal("0f1e2d3c-4b5a-6978-8796-a5b4c3d2e1f0", Sql("SELECT SiteGUID FROM SiteInfo"))
     End Sub
 
 End Class

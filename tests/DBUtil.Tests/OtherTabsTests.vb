@@ -209,6 +209,17 @@ Public Class OtherTabsTests
     End Sub
 
     <Fact>
+    Public Sub ArchivesUnderTheCatalogAreListedAsArchives()
+        Dim strArchive As String = Path.Combine(ServerPath, "BatchDB", "Catalog", "00000006.db")
+        Directory.CreateDirectory(Path.GetDirectoryName(strArchive))
+        File.WriteAllText(strArchive, "")
+        Dim oList As New ListView
+        Utilities.GetBatchCatItems(oList)
+        File.Delete(strArchive)
+        Assert.Equal("A", oList.Items.Cast(Of ListViewItem).Single(Function(i) i.Text = "00000006").SubItems(1).Text)
+    End Sub
+
+    <Fact>
     Public Sub SupportTabChangesTheCountersUnlessBatchesExist()
         Using oMain As frmMain = OpenTab(5)
             Assert.Equal("1", oMain.txtSupSequenceNumber.Text)
