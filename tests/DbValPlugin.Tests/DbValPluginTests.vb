@@ -134,6 +134,33 @@ Public Class DbValPluginTests
     End Sub
 
     <Fact>
+    Public Sub TheIndexFieldCellEditsThroughItsOwnControl()
+        Dim oData As New ValPluginSetupData With {.CustomStorageString = Profile()}
+        oData.IndexFieldDefinitions.Add("CustNo")
+        oData.IndexFieldDefinitions.Add("CustName")
+        Dim oEditor As Control = Nothing
+        WithAnswers(Sub(oForm)
+                        Dim oDialog As DbValPropertiesDialog = oForm
+                        oDialog.tabSettings.SelectedIndex = 1
+                        oDialog.dgvColumns.CurrentCell = oDialog.dgvColumns(1, 2)
+                        oDialog.dgvColumns.BeginEdit(True)
+                        oEditor = oDialog.dgvColumns.EditingControl
+                        If TypeOf oEditor Is DataGridViewDatabaseColumnEditingControl Then
+                            ' The button opens the menu; its second item, display-only, is clicked on the menu (Mono's
+                            ' PerformClick of an item raises only the item's own Click).
+                            oEditor.Controls.OfType(Of Button).Single().PerformClick()
+                            Dim oMenu As ToolStrip = GetType(DataGridViewDatabaseColumnEditingControl).GetField("_m_contextMenuStrip", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oEditor)
+                            GetType(ToolStrip).GetMethod("OnItemClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oMenu, {New ToolStripItemClickedEventArgs(oMenu.Items(1))})
+                        End If
+                        oDialog.cmdOK.PerformClick()
+                    End Sub,
+                    Sub() CType(New DbValPluginSetup(), IValPluginSetup).SetupEvent(DorvolinValPluginSetupEvent.DorvolinValCalledByLoad, oData))
+
+        Assert.IsType(Of DataGridViewDatabaseColumnEditingControl)(oEditor)
+        Assert.Equal({"Born"}, XElement.Parse(oData.CustomStorageString)...<Column>.Where(Function(c) c.@DisplayOnly = "1").Select(Function(c) c.@Name))
+    End Sub
+
+    <Fact>
     Public Sub ColumnsAreMarkedNumericOrDateByTheirSchemaType()
         Using oConnection As New DbValConnection(Nothing, DorvolinDbType.DorvolinDbTypeODBC, "DbValTest", "", "", "")
             Dim oTable As New DbValTable With {.Name = "Customers"}
