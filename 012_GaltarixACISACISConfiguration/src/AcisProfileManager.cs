@@ -292,6 +292,11 @@ namespace Galtarix.ACIS.ACISConfiguration
 					}
 					oProfile.Revision = oProfile.Revision + 1;
 					SaveProfile(oProfile);
+					foreach (AcisRemoteSiteInfo oSite in GetAssignedSites(oProfile))
+					{
+						oSite.LastACISAdminRevision = oSite.LastACISAdminRevision + 1;
+						SaveSite(oSite);
+					}
 				});
 				m_oProfileHash[oProfile.ProfileID] = oProfile;
 				return true;
@@ -433,6 +438,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 						if (oSite == null)
 							throw new AcisConfigException(this, AcisConfigExceptionEnum.DataMissing);
 						oSite.Profile = oNewProfile;
+						oSite.LastACISAdminRevision = oSite.LastACISAdminRevision + 1;
 						SaveSite(oSite);
 					}
 				});

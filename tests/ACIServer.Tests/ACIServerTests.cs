@@ -130,6 +130,27 @@ namespace ACIServer.Tests
         }
 
         [Fact]
+        public void AdminData_GivenAgainAfterTheProfileChangesOrIsReassigned()
+        {
+            var manager = (AcisProfileManager)ACISData.ACISProfileManager;
+            var site = new ACIRemoteInfo("Moved", Guid.NewGuid(), 6, "SCAN8", "10.0", 1, 1, "en-US");
+            var profile = new AcisSiteProfile { Name = "Polled " + Guid.NewGuid() };
+            profile.PollingSetting.RSAPollingInterval = 1800;
+            manager.AddProfile(profile);
+            manager.AssignProfileToSites(profile, new ArrayList { manager.GetACISRemoteSiteInfo(site, true) });
+            var data = (IACIProperties)F.Call(ACIClientOperationsEnum.GetAdminData, site, -1, DateTime.UtcNow);
+
+            profile.PollingSetting.RSAPollingInterval = 900;
+            manager.UpdateProfile(profile, false);
+            data = (IACIProperties)F.Call(ACIClientOperationsEnum.GetAdminData, site, (int)data["Revision"], DateTime.UtcNow);
+            Assert.Equal(900, ((IACIProperties)data["Polling Settings"])["RSA Polling Interval"]);
+
+            manager.AssignProfileToSites(manager.GetProfileByName("Branches"), new ArrayList { site.SiteGuidString });
+            data = (IACIProperties)F.Call(ACIClientOperationsEnum.GetAdminData, site, (int)data["Revision"], DateTime.UtcNow);
+            Assert.Equal("Branches", data["Profile"]);
+        }
+
+        [Fact]
         public void Files_PublishedClassAndCatalogAreFilteredForTheSite_PlainFilesOnlyWhenChanged()
         {
             ServerFixture.Query("INSERT OR REPLACE INTO BatchDef (BatchDefID, Name, PublishedBatchDefID, BatchDefGUID) VALUES (1, 'Invoices', 0, '{11111111-0000-0000-0000-000000000001}'), (2, 'Orders', 0, '{11111111-0000-0000-0000-000000000002}')");
