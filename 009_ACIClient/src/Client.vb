@@ -393,7 +393,8 @@ Namespace Global.Galtarix.ACIClient
 
         ''' <summary>
         ''' Runs an operation at the central site and returns its result; the server's exception is thrown here. No
-        ''' server set: COM error 4911; refused credentials: InvalidOperationException.
+        ''' server set: COM error 4911; refused credentials: InvalidOperationException; the central site not reached: a
+        ''' COMException with the failure's message.
         ''' </summary>
         Private Function Execute(ByVal eOperation As ACIClientOperationsEnum, ByVal ParamArray aoArgs() As Object) As Object
             If Setting("ServerName") = "" Then
@@ -423,6 +424,8 @@ Namespace Global.Galtarix.ACIClient
                  CType(CType(ex, Net.WebException).Response, Net.HttpWebResponse).StatusCode = Net.HttpStatusCode.Unauthorized)
                 m_bUnauthorized = True
                 Throw New InvalidOperationException(ex.Message, ex)
+            Catch ex As Exception
+                Throw New COMException(ex.Message, ex)
             End Try
             If oException IsNot Nothing Then Throw oException
             Return oReturn

@@ -11,12 +11,21 @@ Partial Friend Class ServerConnect
     ''' time, the interval polling flag and interval, and the retry flag, retry interval and retry
     ''' window. Also takes the status check interval. Raises absErrorInvalidSettings
     ''' for a polling or status interval that is not above zero, and absErrorInvalidPeriod for a
-    ''' retry interval or window that is not above zero.
+    ''' retry interval or window that is not above zero. Settings that can't be had are logged and give no connect time.
     ''' </summary>
     Private Sub GetConnectParams(ByRef dtConnectTimeSimple As Date, ByRef bCheckTime As Boolean, _
                                  ByRef dtPollInterval As TimeSpan, ByRef bRetryBeforeTime As Boolean, _
                                  ByRef dtRetryPeriod As TimeSpan, ByRef lRetryPeriod As TimeSpan)
-        Dim oPollingSettings As Galtarix.ACIClient.clsPollingSettings = ACIClientGetPollingSettings()
+        Dim oPollingSettings As Galtarix.ACIClient.clsPollingSettings
+        Try
+            oPollingSettings = ACIClientGetPollingSettings()
+        Catch ex As Exception
+            ' No settings yet (a new site that can't get them from the central site): logged, and no connect is
+            ' due; the next call asks again.
+            LogErrorMessage(0, ex.Message)
+            dtConnectTimeSimple = Date.MaxValue
+            Return
+        End Try
 
         dtConnectTimeSimple = oPollingSettings.RSAPollingStart
 

@@ -173,6 +173,25 @@ Public Class ClientTests
     End Sub
 
     <Fact>
+    Public Sub Client_WhenTheCentralSiteIsNotReached_RaisesACOMError()
+        Dim oListener As New TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        Dim nPort As Integer = CType(oListener.LocalEndpoint, Net.IPEndPoint).Port
+        oListener.Stop()
+        Using oClient As New Client()
+            Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Galtarix Image Products\Ascent Capture\3.0\ACI Client")
+                oKey.SetValue("ServerPort", nPort.ToString())
+                Try
+                    ' not the InvalidOperationException of refused credentials
+                    Assert.Throws(Of COMException)(Sub() oClient.GetBatches())
+                Finally
+                    oKey.SetValue("ServerPort", F.Port.ToString())
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Client_WithoutAServer_RaisesServerNotSet_AndTheLicenceIsRefused()
         Using oClient As New Client()
             Assert.False(oClient.CheckFeatureLicense(15))

@@ -275,6 +275,23 @@ Public Class ScheduleTests
     End Sub
 
     <Fact>
+    Public Sub NewSite_CentralSiteNotReached_IsLoggedEachTime_WithNoConnectDue()
+        File.Delete(Remote("ACIS/AdminData.xml"))
+        Dim strPort As String = CStr(Registry.GetValue("HKEY_LOCAL_MACHINE\" & ClientKey, "ServerPort", ""))
+        SetClient("ServerPort", FreePort().ToString())
+        Dim nErrors As Integer = Regex.Matches(Log(), "refused").Count
+        Try
+            Using oConnect As New ACIRsa.ServerConnect()
+                Assert.Equal(New Date(9999, 12, 31, 23, 59, 0), oConnect.GetNextConnectTime(Date.Now))
+                Assert.Equal(New Date(9999, 12, 31, 23, 59, 0), oConnect.GetNextConnectTime(Date.Now))
+            End Using
+        Finally
+            SetClient("ServerPort", strPort)
+        End Try
+        Assert.Equal(nErrors + 2, Regex.Matches(Log(), "refused").Count)
+    End Sub
+
+    <Fact>
     Public Sub RefusedCredentials_EndTheSynchronization()
         Dim nPort As Integer = FreePort()
         Dim nRequests As Integer = 0
