@@ -350,18 +350,14 @@ namespace Galtarix.AbsDB
 		public string Name { get; private set; }
 	}
 
-	public class AbsDocumentDefColl : IEnumerable
+	/// <summary>The items of an AbsDB collection, in the order read.</summary>
+	public class AbsColl<T> : IEnumerable
 	{
-		private readonly List<AbsDocumentDef> m_oItems = new List<AbsDocumentDef>();
+		private readonly List<T> m_oItems = new List<T>();
 
-		internal void Add(AbsDocumentDef oItem)
+		internal void Add(T oItem)
 		{
 			m_oItems.Add(oItem);
-		}
-
-		public int Count
-		{
-			get { return m_oItems.Count; }
 		}
 
 		public IEnumerator GetEnumerator()
@@ -370,25 +366,9 @@ namespace Galtarix.AbsDB
 		}
 	}
 
-	public class AbsReleaseSetupColl : IEnumerable
-	{
-		private readonly List<AbsReleaseSetup> m_oItems = new List<AbsReleaseSetup>();
+	public class AbsDocumentDefColl : AbsColl<AbsDocumentDef> { }
 
-		internal void Add(AbsReleaseSetup oItem)
-		{
-			m_oItems.Add(oItem);
-		}
-
-		public int Count
-		{
-			get { return m_oItems.Count; }
-		}
-
-		public IEnumerator GetEnumerator()
-		{
-			return m_oItems.GetEnumerator();
-		}
-	}
+	public class AbsReleaseSetupColl : AbsColl<AbsReleaseSetup> { }
 
 	/// <summary>A release setup: read from the database on every get; set only with batch class updates allowed.</summary>
 	public class AbsReleaseSetup
