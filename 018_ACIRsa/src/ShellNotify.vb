@@ -73,6 +73,9 @@ Public Class ShellNotify
             m_trayIcon = New NotifyIcon() With {.Icon = Icon.FromHandle(hIcon), .Text = toolTip, .Visible = True}
             AddHandler m_trayIcon.MouseDoubleClick, Sub(sender As Object, e As MouseEventArgs) Callback(WM_LBUTTONDBLCLK)
             AddHandler m_trayIcon.MouseUp, Sub(sender As Object, e As MouseEventArgs) If e.Button = MouseButtons.Right Then Callback(WM_RBUTTONUP)
+            ' Mono's Application.Exit disposes the form without raising FormClosed (and so Delete): the icon goes when the
+            ' message loop ends, on the form's thread while the X connection is still open.
+            AddHandler Application.ApplicationExit, Sub(sender As Object, e As EventArgs) m_trayIcon.Dispose()
             Return
         End If
         Using iconDataPtr As Memory = GetIconDataPtr()

@@ -51,6 +51,7 @@ Public Module Rsa
                 Thread.Sleep(3000)
                 File.WriteAllText(Path.Combine(AscentInfo.LocalPath, "RSAShutD.txt"), "")
                 Assert.True(oAgent.WaitForExit(30000))
+                Assert.Equal(0, oAgent.ExitCode)
             Finally
                 If Not oAgent.HasExited Then oAgent.Kill()
             End Try
@@ -84,6 +85,31 @@ Public Module Rsa
     End Function
 End Module
 
+''' <summary>A desktop's system tray for the agent's icon: this test's own X connection owns the tray selection.</summary>
+Public Class SystemTray
+    Implements IDisposable
+
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal name As IntPtr) As IntPtr
+    Private Declare Function XDefaultRootWindow Lib "libX11.so.6" (ByVal display As IntPtr) As IntPtr
+    Private Declare Function XCreateSimpleWindow Lib "libX11.so.6" (ByVal display As IntPtr, ByVal parent As IntPtr, ByVal x As Integer, ByVal y As Integer,
+        ByVal width As Integer, ByVal height As Integer, ByVal borderWidth As Integer, ByVal border As IntPtr, ByVal background As IntPtr) As IntPtr
+    Private Declare Ansi Function XInternAtom Lib "libX11.so.6" (ByVal display As IntPtr, ByVal name As String, ByVal onlyIfExists As Integer) As IntPtr
+    Private Declare Function XSetSelectionOwner Lib "libX11.so.6" (ByVal display As IntPtr, ByVal selection As IntPtr, ByVal owner As IntPtr, ByVal time As IntPtr) As Integer
+    Private Declare Function XFlush Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
+    Private Declare Function XCloseDisplay Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
+    Private ReadOnly m_display As IntPtr = XOpenDisplay(IntPtr.Zero)
+
+    Public Sub New()
+        XSetSelectionOwner(m_display, XInternAtom(m_display, "_NET_SYSTEM_TRAY_S0", 0),
+            XCreateSimpleWindow(m_display, XDefaultRootWindow(m_display), 0, 0, 1, 1, 0, IntPtr.Zero, IntPtr.Zero), IntPtr.Zero)
+        XFlush(m_display)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        XCloseDisplay(m_display)
+    End Sub
+End Class
+
 ''' <summary>The central site of the client's tests, whose default profile here polls every minute and checks a single batch's status every 2 seconds.</summary>
 Public Class CentralSite
     Inherits Global.ACIClient.Tests.CentralSite
@@ -107,7 +133,10 @@ Public Class AgentTests
     <Fact>
     Public Sub TrayAgent_SendsGetsClassesAndBatchesOnItsFirstTick_AndTheShutdownFileEndsIt()
         Outgoing(7)
-        RunUntil("", Function() Log().Contains("Batch 7 sent") AndAlso Log().Contains("Batch classes received") AndAlso Log().Contains("downloaded"), 120)
+        ' with a system tray, whose icon the agent removes as it ends
+        Using New SystemTray()
+            RunUntil("", Function() Log().Contains("Batch 7 sent") AndAlso Log().Contains("Batch classes received") AndAlso Log().Contains("downloaded"), 120)
+        End Using
         Assert.False(Directory.Exists(Remote("ACIS/Outgoing/7")))
         Assert.True(File.Exists(Remote("PubTypes/classes.xml")))
     End Sub
