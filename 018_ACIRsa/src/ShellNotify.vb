@@ -75,7 +75,7 @@ Public Class ShellNotify
             AddHandler m_trayIcon.MouseUp, Sub(sender As Object, e As MouseEventArgs) If e.Button = MouseButtons.Right Then Callback(WM_RBUTTONUP)
             ' Mono's Application.Exit disposes the form without raising FormClosed (and so Delete): the icon goes when the
             ' message loop ends, on the form's thread while the X connection is still open.
-            AddHandler Application.ApplicationExit, Sub(sender As Object, e As EventArgs) m_trayIcon.Dispose()
+            AddHandler Application.ApplicationExit, Sub(sender As Object, e As EventArgs) Delete()
             Return
         End If
         Using iconDataPtr As Memory = GetIconDataPtr()
