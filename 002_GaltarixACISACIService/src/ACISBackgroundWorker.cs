@@ -711,8 +711,6 @@ namespace Galtarix.ACIS.ACIService
             {
                 return;
             }
-            m_bStartupDone = true;
-
             //INIT datbase
             m_oDatabase = ACISData.OpenNewKdoDatabase();
             m_oStatsDatabase = ACISData.OpenNewStatsDatabase();
@@ -725,6 +723,7 @@ namespace Galtarix.ACIS.ACIService
             // of type ACIS_SERVER_APPLICATION.  This will be picked 
             // up by the System Monitor.
             CreateApplicationMonitor(); 
+            m_bStartupDone = true;
         }
 
         private ACITransferStatusEnum InsertBatch(string strTransferID, IACIRemoteInfo oRemoteInfo, string strTIDUploadFolder)
