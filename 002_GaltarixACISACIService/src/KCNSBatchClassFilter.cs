@@ -63,6 +63,7 @@ namespace Galtarix.ACIS.ACIService
             while (enumQueue != null && enumQueue.MoveNext())
             {
                 DataElement delQueue = (DataElement)enumQueue.Current;
+                enumProcs = m_delBatchClass.FindChildElementsByName("Processes");
                 string strProcUniqueID = this.GetProcessUniqueID(enumProcs, Int32.Parse(this.GetChildElementText(delQueue, IAcisXmlFile.cm_strProcessID)));
 
                 AcisProfileModule oModule = null;
