@@ -139,7 +139,7 @@ namespace Galtarix.ACService
 
             if (m_oServices != null && m_oServices.Length > 0)
             {
-                Array.Sort(m_oServices, new ServiceDependencyComparer());
+                m_oServices = OrderByDependencies(m_oServices);
                 foreach (IAscentCaptureService oService in m_oServices)
                 {
                     if (oService != null)
@@ -349,9 +349,17 @@ namespace Galtarix.ACService
 
                         if (bEnabled)
                         {
-                            IAscentCaptureService oService = LoadService(strAssemblyName, strClassName);
-                            if (oService != null)
-                                oServices.Add(oService);
+                            try
+                            {
+                                IAscentCaptureService oService = LoadService(strAssemblyName, strClassName);
+                                if (oService != null)
+                                    oServices.Add(oService);
+                            }
+                            catch (Exception oLoadExc)
+                            {
+                                m_oServiceUtil.WriteEventLogEntryError(oLoadExc.Message);
+                                m_oServiceUtil.WriteCaptureLogEntry(oLoadExc.Source, 0, 0, 0, 0, 0, oLoadExc.Message, "", oLoadExc.StackTrace);
+                            }
                         }
                     }
                 }
@@ -407,6 +415,37 @@ namespace Galtarix.ACService
             }
 
             return oRetVal;
+        }
+
+        private static IAscentCaptureService[] OrderByDependencies(IAscentCaptureService[] oServices)
+        {
+            ServiceDependencyComparer oComparer = new ServiceDependencyComparer();
+            ArrayList oPending = new ArrayList(oServices);
+            ArrayList oOrdered = new ArrayList();
+            while (oPending.Count > 0)
+            {
+                int nPick = 0;
+                for (int i = 0; i < oPending.Count; i++)
+                {
+                    bool bReady = true;
+                    for (int j = 0; j < oPending.Count; j++)
+                    {
+                        if (i != j && oComparer.Compare(oPending[i], oPending[j]) > 0)
+                        {
+                            bReady = false;
+                            break;
+                        }
+                    }
+                    if (bReady)
+                    {
+                        nPick = i;
+                        break;
+                    }
+                }
+                oOrdered.Add(oPending[nPick]);
+                oPending.RemoveAt(nPick);
+            }
+            return (IAscentCaptureService[])oOrdered.ToArray(typeof(IAscentCaptureService));
         }
 
         private bool NeedProtocol(string strProtocol)

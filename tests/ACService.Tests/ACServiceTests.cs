@@ -54,13 +54,30 @@ namespace ACService.Tests
         public override string Key => "ATest\\Dependent";
     }
 
+    // Depends on nothing and nothing depends on it; the host lists it between Dependent and Base.
+    public class UnrelatedPlugin : IAscentCaptureService
+    {
+        public void Init(IServiceUtil u) { }
+        public void Start() { }
+        public void Stop() { }
+        public string[] ValidateErrorResources() => new string[0];
+        public string[] ValidateWarningResources() => new string[0];
+        public string Protocol => "http";
+        public string[] Dependencies => null;
+        public string DisplayName => "Unrelated Service";
+        public long HelpID => 0;
+        public string Key => "MTest\\Unrelated";
+        public bool RequiredLogonUser => false;
+        public RequiredResource[] RequiredResources => null;
+    }
+
     public class NotAService { }
 
     // Seeds the host key (free HttpPort, only the Licensing plug-in plus the test plug-ins enabled) and starts the host.
     public class HostFixture : IDisposable
     {
         public const string ServiceKey = @"Software\Galtarix Image Products\Ascent Capture Service";
-        static readonly string[] TestGroups = { "ATest", "ZTest", "BTest", "CTest" };
+        static readonly string[] TestGroups = { "ATest", "MTest", "ZTest", "BTest", "CTest", "DTest" };
         public readonly int Port;
         public readonly RecordingServiceUtil Util = new RecordingServiceUtil();
         public readonly ACServiceImp Host;
@@ -88,18 +105,21 @@ namespace ACService.Tests
                             }
             }
             string asm = Path.GetFileName(typeof(HostFixture).Assembly.Location);
-            // the dependent plug-in goes under the group the host lists first, so only the sort can start Base before it
-            string[] groups = { "ATest", "ZTest" };
+            // the dependent plug-in goes under the group the host lists first and the unrelated one next, so only the sort can start Base before it
+            string[] groups = { "ATest", "MTest", "ZTest" };
             using (RegistryKey key = Registry.LocalMachine.CreateSubKey(ServiceKey))
             {
                 foreach (string group in groups) key.CreateSubKey(group).Close();
                 var listed = key.GetSubKeyNames().Select(n => n.ToLowerInvariant()).ToList();
-                if (listed.IndexOf("ztest") < listed.IndexOf("atest")) Array.Reverse(groups);
+                groups = groups.OrderBy(g => listed.IndexOf(g.ToLowerInvariant())).ToArray();
             }
             Entry(groups[0] + "\\Service", typeof(DependentPlugin).FullName, asm);
-            Entry(groups[1] + "\\Service", typeof(BasePlugin).FullName, asm);
+            Entry(groups[1] + "\\Service", typeof(UnrelatedPlugin).FullName, asm);
+            Entry(groups[2] + "\\Service", typeof(BasePlugin).FullName, asm);
             Entry("BTest\\Missing Service", "ACService.Tests.NoSuchPlugin", asm);
             Entry("CTest\\Plain Service", typeof(NotAService).FullName, asm);
+            // an assembly file that is missing keeps none of the other plug-ins from starting
+            Entry("DTest\\Lost Service", "ACService.Tests.LostPlugin", "NoSuchFile.dll");
 
             Host = new ACServiceImp(Util);
             Host.Start();
