@@ -74,7 +74,7 @@ namespace Galtarix.AscentCapture.BatchNotification
         /// <param name="keys">Repeated macro name list</param>
         /// <param name="values">Repeated macro values list</param>
         /// <param name="expandedValues">Ascent Capture resolved macro value list</param>
-        [return: MarshalAs(System.Runtime.InteropServices.UnmanagedType.SafeArray, SafeArraySubType = VarEnum.VT_BSTR)]
+        [return: MarshalAs(System.Runtime.InteropServices.UnmanagedType.BStr)]
         string KFSSetMacroValuesVB([MarshalAs(System.Runtime.InteropServices.UnmanagedType.SafeArray, SafeArraySubType = VarEnum.VT_BSTR)]ref string[] keys, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.SafeArray, SafeArraySubType = VarEnum.VT_BSTR)]ref string[] values, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.SafeArray, SafeArraySubType = VarEnum.VT_BSTR)]ref string[] expandedValues);
     }
 }
