@@ -397,6 +397,11 @@ namespace Galtarix.ACIS.ACISConfiguration
 		{
 			ACIProperties oSettings = new ACIProperties();
 
+			if (m_oProfile == null)
+			{
+				return oSettings;
+			}
+
 			AcisPolling oPolling = m_oProfile.PollingSetting;
 
 			oSettings.AddInt32("Central Control", Convert.ToInt32(oPolling.CentralControl));
@@ -422,7 +427,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 		{
 			get
 			{
-				return m_oProfile.SitePriorityList;
+				return (m_oProfile != null) ? m_oProfile.SitePriorityList : null;
 			}
 		}
 		
