@@ -104,8 +104,14 @@ namespace Galtarix.RENLETEC.Configuration
          {
             if (string.IsNullOrEmpty(sm_strLocalPath))
             {
+               string strLongPath = GetRegistrySetting(cm_strLocalPath);
                //Register can return a long name so convert LocalPath to short name
-               sm_strLocalPath = GetShortPath(GetRegistrySetting(cm_strLocalPath));
+               sm_strLocalPath = GetShortPath(strLongPath);
+               //If call to GetShortPath fails just use long path
+               if (string.IsNullOrEmpty(sm_strLocalPath))
+               {
+                  sm_strLocalPath = strLongPath;
+               }
             }
             return sm_strLocalPath;
          }
