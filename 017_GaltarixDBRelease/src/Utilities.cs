@@ -168,7 +168,7 @@ namespace Galtarix.DBRelease
                     }
                 case "Int64":
                     {
-                        m_dataType = Galtarix.ReleaseLib.DorvolinIndexFieldType.DorvolinIndexFieldTypeSmallInt;
+                        m_dataType = Galtarix.ReleaseLib.DorvolinIndexFieldType.DorvolinIndexFieldTypeInteger;
                         break;
                     }
                 case "SByte":
