@@ -331,7 +331,8 @@ namespace Galtarix.ACIS.ACIService
 			oData.AddInt32("Site ID", oSite.SiteID);
 			oData.AddString("Profile", oSite.ProfileName);
 			IACIProperties oPolling = oSite.GetPollingSettings();
-			((ACIProperties)oPolling).AddInt32("Interactive Polling Interval", oSite.Profile.PollingSetting.InteractivePollingInterval);
+			if (oSite.Profile != null)
+				((ACIProperties)oPolling).AddInt32("Interactive Polling Interval", oSite.Profile.PollingSetting.InteractivePollingInterval);
 			oData.AddAciProperties("Polling Settings", oPolling);
 			ACIProperties oClasses = new ACIProperties();
 			IKdoDatabase oDatabase = ACISData.OpenNewKdoDatabase();
