@@ -79,7 +79,6 @@ namespace Galtarix.ACIS.ACIService
 
                 if (oModule != null)
                 {
-                    // Fix for defect 19300
                     // If process is at local site, set GUID and SiteName of that process to local site GUID and Name.
                     // If process is at central site, set GUID and SiteName to central site GUID and Name.
                     // Else, take the name and GUID from the profile for that process.

@@ -550,7 +550,7 @@ namespace Galtarix.ACIS.ACIService
 				IKdoCommand oCommand = this.GetDatabase().GetNewCommand("procSetAcisCTransferStatus", CommandType.KdoCmdProcedure);
 				using (new KcCommand(ref oCommand))
 				{
-					// F22722, the transfer record does not disappear in replication-type transfer models, which is good.
+					// The transfer record does not disappear in replication-type transfer models, which is good.
 					KdoParameter oTID = oCommand.AddParameter("strTID", oTransferGuid.ToString("B"), 38, ParameterType.KdoParameterInput);
 					KdoParameter oStatus = oCommand.AddParameter("nTStatus", (int)eStatus, 0, ParameterType.KdoParameterInput);
 					KdoParameter oError = oCommand.AddParameter("strError", strErrorMessage, 400, ParameterType.KdoParameterInput);

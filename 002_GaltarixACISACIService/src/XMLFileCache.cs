@@ -79,7 +79,7 @@ namespace Galtarix.ACIS.ACIService
 					#region read and parse the file if it has changed
 					if (m_lLastUpdated != lLastWriteTimeTicks)
 					{
-						// 7493: load a temporary data element first to make sure all went well
+						// Load a temporary data element first to make sure all went well
 						int nTry = 0;
 						DataElement oTempElement = new DataElement();
 						while (oTempElement.IsNull())
@@ -88,7 +88,7 @@ namespace Galtarix.ACIS.ACIService
 							{
 								oTempElement.LoadFromFile(oFileInfo.FullName, m_eValidationType);
 
-								// 8148: The data element can be loaded without generating an exception, but it may not have any child elements.
+								// The data element can be loaded without generating an exception, but it may not have any child elements.
 								if (oTempElement.GetChildElements().MoveNext()==false)
 								{
 									if (nTry++ < nMaxTries)

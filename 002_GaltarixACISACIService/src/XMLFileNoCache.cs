@@ -32,7 +32,7 @@ namespace Galtarix.ACIS.ACIService
 		{
 			using (Galtarix.RENLETEC.Log.KdbLog log = new Galtarix.RENLETEC.Log.KdbLog()) 
 			{
-				// 8148: The data element can be loaded without generating an exception, but it may not have any child elements
+				// The data element can be loaded without generating an exception, but it may not have any child elements
 				int nTry = 0;
 				DataElement oTempElement = new DataElement();
 				while (oTempElement.IsNull())
@@ -71,7 +71,7 @@ namespace Galtarix.ACIS.ACIService
 		{
 			using (Galtarix.RENLETEC.Log.KdbLog log = new Galtarix.RENLETEC.Log.KdbLog()) 
 			{
-				// 8148: The data element can be loaded without generating an exception, but it may not have any child elements
+				// The data element can be loaded without generating an exception, but it may not have any child elements
 				int nTry = 0;
 				DataElement oTempElement = new DataElement();
 				while (oTempElement.IsNull())
