@@ -386,7 +386,7 @@ namespace Galtarix.ACService
         private IAscentCaptureService LoadService(string strAssemblyName, string strClass)
         {
             IAscentCaptureService oRetVal = null;
-            string strCallingAssemblyPath = Assembly.GetExecutingAssembly().Location.ToString();
+            string strCallingAssemblyPath = Assembly.GetExecutingAssembly().Location;
 
             // Determine which directory has the assemblies, and load the object assembly
             strCallingAssemblyPath = Path.GetDirectoryName(strCallingAssemblyPath);

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Net;
-using System.Resources;
 using System.Threading;
 using Galtarix.AscentCapture.BatchNotification;
 using Galtarix.ACService;
@@ -66,7 +65,7 @@ namespace Galtarix.AscentCapture.BatchNotification
 
 				sFile = frame.GetFileName();
 				nLineNumber = frame.GetFileLineNumber();
-				strTemp = ((ResourceManager)new BatchNotificationResources()).GetString("IDS_0001");
+				strTemp = new BatchNotificationResources().GetString("IDS_0001");
 
 				captureLog.LogError(
 					sFile,
@@ -192,7 +191,7 @@ namespace Galtarix.AscentCapture.BatchNotification
 
 					sFile = frame.GetFileName();
 					nLineNumber = frame.GetFileLineNumber();
-					strTemp = ((ResourceManager)new BatchNotificationResources()).GetString("IDS_0002");
+					strTemp = new BatchNotificationResources().GetString("IDS_0002");
 
 					captureLog.LogError(
 						sFile,
@@ -328,7 +327,7 @@ namespace Galtarix.AscentCapture.BatchNotification
 
 		public string[] Dependencies { get { return null; } }
 
-		public string DisplayName{get{return ((ResourceManager)new BatchNotificationResources()).GetString("DisplayName");}}
+		public string DisplayName{get{return new BatchNotificationResources().GetString("DisplayName");}}
 
 		public long HelpID{get{return 25708;}}
 
