@@ -191,7 +191,7 @@ Partial Friend Class ServerConnect
             frmMain.SetTip(My.Resources.Resources.CheckingStatus)
             Return m_oACIClient.CheckStatus(0)
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -533,7 +533,7 @@ Partial Friend Class ServerConnect
         Try
             Return m_oACIClient.GetPollingSettings
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -551,7 +551,7 @@ Partial Friend Class ServerConnect
         Try
             Return m_oACIClient.SendBatch(lBatchID, bDialogsVisible)
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -571,7 +571,7 @@ Partial Friend Class ServerConnect
         Try
             Return m_oACIClient.CheckStatus(lBatchID)
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -586,7 +586,7 @@ Partial Friend Class ServerConnect
         Try
             Return m_oACIClient.SendBatches(False)
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -605,7 +605,7 @@ Partial Friend Class ServerConnect
         Try
             m_oACIClient.GetClasses()
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -620,7 +620,7 @@ Partial Friend Class ServerConnect
         Try
             Return m_oACIClient.GetBatches
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -640,7 +640,7 @@ Partial Friend Class ServerConnect
         Try
             m_oACIClient.SynchronizeVolume()
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw
@@ -656,7 +656,7 @@ Partial Friend Class ServerConnect
         Try
             m_oACIClient.SynchronizeAdminIfNeeded(True)
         Catch ex As COMException
-            If ex.ErrorCode = -2146823377 Then
+            If ex.ErrorCode = Galtarix.ACIClient.Client.ServerNotSetError Then
                 Throw New ServerNotSetException(ex.Message, ex)
             End If
             Throw

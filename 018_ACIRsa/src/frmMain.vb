@@ -212,13 +212,13 @@ Friend Class frmMain
         MyBase.OnMouseMove(e)
         ' Only X values 515 and 517 act; every other move is ignored.
         Select Case e.X
-            Case 515
+            Case WM_LBUTTONDBLCLK
                 'BEGIN USER EDIT
                 Me.Show()
                 SetStatus(m_serverConnect.GetLastAttemptStatus)
                 'END USER EDIT
 
-            Case 517
+            Case WM_RBUTTONUP
                 If Environment.OSVersion.Platform = PlatformID.Win32NT Then SetForegroundWindow(Me.Handle)
                 'Display
                 mainContextMenuStrip.Show(Cursor.Position)

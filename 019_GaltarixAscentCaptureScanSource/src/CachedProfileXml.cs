@@ -102,7 +102,7 @@ namespace Galtarix.AscentCapture.ScanSource
             // Otherwise, read the file and set the supplied disable value on its contents.
             SharedProfileFolders oSharedProfileFolders = new SharedProfileFolders { DisableSharingProfiles = nDisableSharingProfiles };
             long cachedFileTimeTicks = 0;
-            if (oSharedProfileFolders.DisableSharingProfiles != 1)
+            if (oSharedProfileFolders.DisableSharingProfiles != ScanSource.cm_nSharingProfilesDisabled)
             {
                 // do not access the file if there is no shared profile configured
                 if (File.Exists(m_strFilePath))

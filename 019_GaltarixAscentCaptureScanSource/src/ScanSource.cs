@@ -2135,7 +2135,7 @@ namespace Galtarix.AscentCapture.ScanSource
 		private const string cm_strProfileFolderValue		= "Path";
 		private const string AC_CONFIG_ACISERVER_ATTR		= "ACIServer";
 		private const string AC_CONFIG_SHARING_PROFILES_ATTR	= "DisableSharingProfiles";
-		private const int cm_nSharingProfilesDisabled		= 1;
+		internal const int cm_nSharingProfilesDisabled		= 1;
 
 		//
 		// Registry data
