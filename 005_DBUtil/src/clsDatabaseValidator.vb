@@ -65,17 +65,17 @@ Friend Module clsDatabaseValidator
             Return False
         End If
 
-        Dim strAC As String
-        Dim l As Integer
-        strAC = Mid(strDatabaseName, 1, 1)
-        l = AscW(strAC)
+        Dim strFirstChar As String
+        Dim nFirstCharCode As Integer
+        strFirstChar = Mid(strDatabaseName, 1, 1)
+        nFirstCharCode = AscW(strFirstChar)
 
         ' Only an ASCII first character is checked, and it must be a letter or underscore. Other
         ' characters pass, so "1db" fails while "_db" and "db-1" pass.
-        If l < 128 Then
-            strAC = UCase(strAC)
-            Dim bA As Boolean = ((strAC >= "A") And (strAC <= "Z"))
-            Dim bOK As Boolean = ((strAC = "_")) Or bA
+        If nFirstCharCode < 128 Then
+            strFirstChar = UCase(strFirstChar)
+            Dim bIsLetter As Boolean = ((strFirstChar >= "A") And (strFirstChar <= "Z"))
+            Dim bOK As Boolean = ((strFirstChar = "_")) Or bIsLetter
             If Not bOK Then Return False
         End If
 
@@ -85,7 +85,7 @@ Friend Module clsDatabaseValidator
 
     Public Function CheckBatchesInProgress(ByRef oDorvolinConfig As Galtarix.IDorvolinDb.IDorvolinConfig, ByVal bBatchStorageOption As Boolean) As Boolean
 
-        Dim bValidate As Boolean
+        Dim bSkipBatchCheck As Boolean
         Dim bBatchStorage As Boolean
         Dim lBatchesInProgress As Long
 
@@ -94,9 +94,9 @@ Friend Module clsDatabaseValidator
         ' case.
         bBatchStorage = oDorvolinConfig.IsDBMSOracle Or oDorvolinConfig.IsDBMSIbmDb2
         bBatchStorage = bBatchStorage Or oDorvolinConfig.BatchStorageOption
-        bValidate = ((Not bBatchStorageOption) And (Not bBatchStorage))
+        bSkipBatchCheck = ((Not bBatchStorageOption) And (Not bBatchStorage))
 
-        If Not bValidate Then
+        If Not bSkipBatchCheck Then
             lBatchesInProgress = Utilities.GetBatchesCount()
             ' Even one batch still in progress blocks the change.
             If lBatchesInProgress > 0 Then

@@ -102,16 +102,16 @@ Friend Class ctlIbmDb2
     'Returns False if Move should be cancelled.
     'VB 6 - srkContinueWithMove(False, "dbcfgIbmDb2")
 
-    Dim fBatchInProgress As Boolean
+    Dim fOkToContinue As Boolean
     Dim fDatabaseNameMatch As Boolean
     Dim fServerNameMatch As Boolean
     Dim fUserIDMatch As Boolean
 
     'First, make sure there are no Batches currently in progress.
-    fBatchInProgress = clsDatabaseValidator.CheckBatchesInProgress(m_oDorvolinConfig, True)
+    fOkToContinue = clsDatabaseValidator.CheckBatchesInProgress(m_oDorvolinConfig, True)
 
     'If Batches were found and user doesn't want to continue, return False.
-    If Not (fBatchInProgress) Then
+    If Not (fOkToContinue) Then
       ' A False batch check cancels before any setting is compared.
       Return False
     End If

@@ -88,13 +88,13 @@ Friend Class ctlOracle
     'Returns False if Move should be cancelled.
     'VB 6 - srkContinueWithMove(False, "dbcfgOracle")
 
-    Dim fBatchInProgress As Boolean
+    Dim fOkToContinue As Boolean
 
     'First, make sure there are no Batches currently in progress.
-    fBatchInProgress = clsDatabaseValidator.CheckBatchesInProgress(m_oDorvolinConfig, True)
+    fOkToContinue = clsDatabaseValidator.CheckBatchesInProgress(m_oDorvolinConfig, True)
 
     'If Batches were found and user didn't want to continue, return False.
-    If Not (fBatchInProgress) Then
+    If Not (fOkToContinue) Then
       Return False
     End If
 

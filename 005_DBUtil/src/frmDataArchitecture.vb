@@ -44,10 +44,10 @@ Friend Class frmDataArchitecture
         ' configuration unchanged.
         CheckWinAuthentication()
 
-        Dim IDorvolinConfig As Galtarix.IDorvolinDb.IDorvolinConfig = Utilities.GetIDorvolinConfig
-        IDorvolinConfig.SqlAuthentication = bSqlAuthentication
-        IDorvolinConfig.SqlUserID = strLoginID
-        IDorvolinConfig.SqlPassword = strPassword
+        Dim oDorvolinConfig As Galtarix.IDorvolinDb.IDorvolinConfig = Utilities.GetIDorvolinConfig
+        oDorvolinConfig.SqlAuthentication = bSqlAuthentication
+        oDorvolinConfig.SqlUserID = strLoginID
+        oDorvolinConfig.SqlPassword = strPassword
     End Sub
 
     Private Function CheckEnterpriseLicense() As Boolean
@@ -100,8 +100,8 @@ Friend Class frmDataArchitecture
                 If (oBatchCatDbClient.GetBatchCount > 0) Then
                     Throw New UnableToChangeDatabaseConfigurationException
                 End If
-                Dim IDorvolinConfig As Galtarix.IDorvolinDb.IDorvolinConfig = Utilities.GetIDorvolinConfig
-                IDorvolinConfig.BatchStorageOption = bBatchStorageOptionNewState
+                Dim oDorvolinConfig As Galtarix.IDorvolinDb.IDorvolinConfig = Utilities.GetIDorvolinConfig
+                oDorvolinConfig.BatchStorageOption = bBatchStorageOptionNewState
             End Using
         End If
     End Sub

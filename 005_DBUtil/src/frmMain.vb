@@ -1148,15 +1148,15 @@ Friend Class frmMain
 
         Dim bRet As Boolean
         Dim bUseSQLValidation As Boolean
-        Dim oTmpCfg As Galtarix.IDorvolinDb.IDorvolinConfig
+        Dim oCfg As Galtarix.IDorvolinDb.IDorvolinConfig
         Dim oKEx As DorvolinException
         Dim sMethodName As String
         Dim oThisMethod As System.Reflection.MethodBase
 
         bRet = False
-        oTmpCfg = GetIDorvolinConfig()
+        oCfg = GetIDorvolinConfig()
         Try
-            bUseSQLValidation = Not oTmpCfg.IsAscentCaptureInstance And (oTmpCfg.SqlAuthentication Or Not oTmpCfg.IsDBMSSqlServer)
+            bUseSQLValidation = Not oCfg.IsAscentCaptureInstance And (oCfg.SqlAuthentication Or Not oCfg.IsDBMSSqlServer)
         Catch oKEx
             oThisMethod = Reflection.MethodInfo.GetCurrentMethod
             sMethodName = oThisMethod.DeclaringType.Name & "." & oThisMethod.Name
@@ -1577,13 +1577,13 @@ Friend Class frmMain
     Private Sub txtSiteID_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtSiteID.TextChanged
 
         Dim sStr As String
-        Dim nLen As Integer
+        Dim nCaretPos As Integer
 
         sStr = txtSiteID.Text
-        nLen = txtSiteID.SelectionStart
+        nCaretPos = txtSiteID.SelectionStart
         If Regex.IsMatch(sStr, "\D") Then sStr = Regex.Replace(sStr, "\D", "")
         txtSiteID.Text = sStr
-        txtSiteID.SelectionStart = nLen
+        txtSiteID.SelectionStart = nCaretPos
     End Sub
 
     Private Sub mnuExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExit.Click

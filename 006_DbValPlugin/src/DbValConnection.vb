@@ -188,20 +188,20 @@ Friend Class DbValConnection
                 doc.LoadXml(oACConfig.Read())
                 Dim oElement As New Galtarix.ACXmlUtl.DataElement
 
-                Dim xtblName As System.Xml.XmlNode = doc.SelectSingleNode("//ACConfig/DBValRestrictions")
-                If xtblName IsNot Nothing Then
+                Dim xRestrictionsNode As System.Xml.XmlNode = doc.SelectSingleNode("//ACConfig/DBValRestrictions")
+                If xRestrictionsNode IsNot Nothing Then
                     ' Restrictions turn on only when Enable is exactly "1".
-                    If Not xtblName.Attributes("Enable") Is Nothing And xtblName.Attributes("Enable").Value.Equals("1") Then
+                    If Not xRestrictionsNode.Attributes("Enable") Is Nothing And xRestrictionsNode.Attributes("Enable").Value.Equals("1") Then
                         m_bEnableRetrictions = True
-                        If Not xtblName.Attributes("Schema") Is Nothing Then
-                            m_strRestrictionSchema = xtblName.Attributes("Schema").Value.Trim
+                        If Not xRestrictionsNode.Attributes("Schema") Is Nothing Then
+                            m_strRestrictionSchema = xRestrictionsNode.Attributes("Schema").Value.Trim
                         End If
                         ' Precedence is: Schema attribute first, then the Restriction child
                         ' elements, then the trimmed user name. The user name is used only when
                         ' the element has no children at all.
                         If String.IsNullOrEmpty(m_strRestrictionSchema) Then
-                            If xtblName.ChildNodes.Count > 0 Then
-                                For Each xNode As System.Xml.XmlNode In xtblName.ChildNodes
+                            If xRestrictionsNode.ChildNodes.Count > 0 Then
+                                For Each xNode As System.Xml.XmlNode In xRestrictionsNode.ChildNodes
                                     If xNode.Name.Equals("Restriction") Then
                                         m_oRestrictionAr.Add(xNode.InnerText.Trim)
                                     End If
@@ -250,15 +250,15 @@ Friend Class DbValConnection
 
                 ReadConfigSettings() 'Look for restrictions if any in the Config file
                 If m_bEnableRetrictions Then
-                    Using oINDEXPAGEdt As System.Data.DataTable = GetSchema("Tables", BuildUpRestrictions())
+                    Using oTablesDt As System.Data.DataTable = GetSchema("Tables", BuildUpRestrictions())
 
                         ' Tables are read before views. Because duplicate names are skipped, a
                         ' table wins over a view with the same name.
-                        ExtractTableInfo(oTableCollection, oINDEXPAGEdt)
+                        ExtractTableInfo(oTableCollection, oTablesDt)
                     End Using
                 Else
-                    Using oINDEXPAGEdt As System.Data.DataTable = GetSchema("Tables")
-                        ExtractTableInfo(oTableCollection, oINDEXPAGEdt)
+                    Using oTablesDt As System.Data.DataTable = GetSchema("Tables")
+                        ExtractTableInfo(oTableCollection, oTablesDt)
                     End Using
                 End If
 
