@@ -429,8 +429,7 @@ namespace Galtarix.RENLETEC.ACLicSrv
                     }
                     catch (Exception oException)
                     {
-                        var buffer = LicConnection.SerializeObject(oException);
-                        return buffer;
+                        return LicConnection.SerializeObject(oException);
                     }
                 }
                 

@@ -316,9 +316,7 @@ namespace Galtarix.AscentCapture.BatchNotification
             try
             {
                 // Check log for last failure
-                var strFailureLog = FailureLog;
-
-                using (var fs = File.Open(strFailureLog, FileMode.Open, FileAccess.Read, FileShare.Read))
+                using (var fs = File.Open(FailureLog, FileMode.Open, FileAccess.Read, FileShare.Read))
                 using (var read = new StreamReader(fs))
                 {
                     var lastEntry = "";
@@ -456,9 +454,7 @@ namespace Galtarix.AscentCapture.BatchNotification
                     Directory.CreateDirectory(strFolder, dSecurity);
                 }
 
-                var strFailureLog = FailureLog;
-
-                using (var fs = File.Open(strFailureLog, FileMode.Append, FileAccess.Write))
+                using (var fs = File.Open(FailureLog, FileMode.Append, FileAccess.Write))
                 using (var write = new StreamWriter(fs))
                 {
                     write.WriteLine(DateTime.UtcNow.Ticks);
@@ -477,8 +473,7 @@ namespace Galtarix.AscentCapture.BatchNotification
                 var programData = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData);
                 // Off Windows (Mono) that folder is the read-only /usr/share: keep the data in the local folder
                 if (System.Environment.OSVersion.Platform == PlatformID.Unix) programData = RENLETEC.Configuration.AscentInfo.LocalPath;
-                var folder = Path.Combine(programData, @"Galtarix\Front Office Server");
-                return folder;
+                return Path.Combine(programData, @"Galtarix\Front Office Server");
             }
         }
 
@@ -486,8 +481,7 @@ namespace Galtarix.AscentCapture.BatchNotification
         {
             get
             {
-                var path = Path.Combine(DataFolder, "notify.txt");
-                return path;
+                return Path.Combine(DataFolder, "notify.txt");
             }
         }
 
@@ -599,13 +593,11 @@ namespace Galtarix.AscentCapture.BatchNotification
 
         private NotificationRequest BuildRequest(NotificationConfig config)
         {
-            var request = new NotificationRequest
+            return new NotificationRequest
             {
                 apiKey = config.APIKey,
                 notifications = config.Notifications.ToArray()
             };
-
-            return request;
         }
 
         private static bool OnValidationCallback(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors errors)

@@ -114,9 +114,7 @@ namespace Galtarix.AscentCapture.BatchNotification
         public void NotifyKFS(string reason)
         {
             
-            KFSNotifier kfsNotifier = KFSNotifier.Instance;
-
-            kfsNotifier.ScheduleNotification(m_KFSNotification, reason);
+            KFSNotifier.Instance.ScheduleNotification(m_KFSNotification, reason);
         }
 
         /// <summary>

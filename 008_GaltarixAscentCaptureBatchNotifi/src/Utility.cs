@@ -15,8 +15,7 @@ namespace Galtarix.AscentCapture.BatchNotification
             var rule = new EventWaitHandleAccessRule(new SecurityIdentifier(WellKnownSidType.WorldSid, null), EventWaitHandleRights.FullControl, AccessControlType.Allow);
             eventSecurity.AddAccessRule(rule);
 
-            var handle = new EventWaitHandle(true, EventResetMode.ManualReset, eventName, out created, eventSecurity);
-            return handle;
+            return new EventWaitHandle(true, EventResetMode.ManualReset, eventName, out created, eventSecurity);
         }
     }
 }

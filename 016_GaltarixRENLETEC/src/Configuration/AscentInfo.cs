@@ -588,8 +588,7 @@ namespace Galtarix.RENLETEC.Configuration
 
       string IAscentInfo.GetSubKeyValueString(string strSubKey, string strValueName, string strDefaultValue, bool bCurrentUserKey)
       {
-         object oResult = GetSubKeyValue(strSubKey, strValueName, strDefaultValue, bCurrentUserKey);
-         return oResult.ToString();
+         return GetSubKeyValue(strSubKey, strValueName, strDefaultValue, bCurrentUserKey).ToString();
       }
 
       void IAscentInfo.SetSubKeyValueString(string strSubKey, string strValueName, string strValue, bool bCurrentUserKey)
@@ -599,8 +598,7 @@ namespace Galtarix.RENLETEC.Configuration
 
       string IAscentInfo.GetRegistrySettingString(string strSetting, string strDefaultValue, bool bCurrentUserKey)
       {
-         object oResult = GetRegistrySetting(strSetting, strDefaultValue, bCurrentUserKey);
-         return oResult.ToString();
+         return GetRegistrySetting(strSetting, strDefaultValue, bCurrentUserKey).ToString();
       }
 
       void IAscentInfo.SetRegistrySettingString(string strSetting, string strValue, bool bCurrentUserKey)
