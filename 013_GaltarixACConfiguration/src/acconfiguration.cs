@@ -609,12 +609,12 @@ namespace Galtarix.ACConfiguration
 				strSource = strSource.Substring(1);
 
 				string strHashType = null;
-				SymmetricAlgorithm oObject = null;
+				SymmetricAlgorithm oCryptoService = null;
 
 				// used: ABCDEF-9, a-p, G-V
-				if (!CheckAndSet_RC2_MD5(strRandom, ref strHashType, ref oObject) &&
-					!CheckAndSet_FIPS(strRandom, ref strHashType, ref oObject) &&
-					!CheckAndSet_DES_MD5(strRandom, ref strHashType, ref oObject))
+				if (!CheckAndSet_RC2_MD5(strRandom, ref strHashType, ref oCryptoService) &&
+					!CheckAndSet_FIPS(strRandom, ref strHashType, ref oCryptoService) &&
+					!CheckAndSet_DES_MD5(strRandom, ref strHashType, ref oCryptoService))
 				{	// Nothing worked
 					return string.Empty;
 				}
@@ -622,14 +622,14 @@ namespace Galtarix.ACConfiguration
 				try 
 				{
 					strResults = DeriveKeyAndDecrypt(strRandom, strSource, 
-											strHashType, oObject);
+											strHashType, oCryptoService);
 				}
 				// encrypted with 100% FIPS compliant vs. 99%
 				catch (System.Security.Cryptography.CryptographicException)
 				{
 					strResults = DeriveKeyAndDecrypt(strRandom,
 											 strSource, cm_strSHA1, 
-											 oObject);
+											 oCryptoService);
 				}
 			}
 			else

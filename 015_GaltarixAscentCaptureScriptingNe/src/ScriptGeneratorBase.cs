@@ -8,7 +8,7 @@ using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.FileIO;
 using Microsoft.Win32;
 
-using ACConfiguration = Galtarix.RENLETEC.Configuration.AscentInfo;
+using AscentInfo = Galtarix.RENLETEC.Configuration.AscentInfo;
 
 namespace Galtarix.AscentCapture.Scripting.NetScript
 {
@@ -40,7 +40,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 
 		protected string GetAdminScriptsFolder()
 		{
-			return ACConfiguration.ServerPath + "\\AdminDB\\Scripts";
+			return AscentInfo.ServerPath + "\\AdminDB\\Scripts";
 		}
 
 		internal static string ReplaceNonAlphanumericCharacters(string strSource)
@@ -130,7 +130,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 			}
 
 			// setup macro expansion values
-			string strStartModulePath = Path.Combine(ACConfiguration.ExePath, strStartModule);
+			string strStartModulePath = Path.Combine(AscentInfo.ExePath, strStartModule);
 
 			Guid oAssemblyGuid = Guid.NewGuid();
 			Guid oProjectGuid = Guid.NewGuid();

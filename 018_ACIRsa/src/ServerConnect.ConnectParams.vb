@@ -15,7 +15,7 @@ Partial Friend Class ServerConnect
     ''' </summary>
     Private Sub GetConnectParams(ByRef dtConnectTimeSimple As Date, ByRef bCheckTime As Boolean, _
                                  ByRef dtPollInterval As TimeSpan, ByRef bRetryBeforeTime As Boolean, _
-                                 ByRef dtRetryPeriod As TimeSpan, ByRef lRetryPeriod As TimeSpan)
+                                 ByRef dtRetryInterval As TimeSpan, ByRef dtRetryWindow As TimeSpan)
         Dim oPollingSettings As Galtarix.ACIClient.clsPollingSettings
         Try
             oPollingSettings = ACIClientGetPollingSettings()
@@ -39,8 +39,8 @@ Partial Friend Class ServerConnect
         If bRetryBeforeTime And (oPollingSettings.RSARetryMax <= 0 Or oPollingSettings.RSARetryInterval <= 0) Then
             Err.Raise(absErrorInvalidPeriod, "ServerConnect", "The retry period is invalid: the retry interval and period must be above zero.")
         End If
-        dtRetryPeriod = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSARetryInterval, 0))
-        lRetryPeriod = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSARetryMax, 0))
+        dtRetryInterval = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSARetryInterval, 0))
+        dtRetryWindow = TimeSpan.FromSeconds(Math.Max(oPollingSettings.RSARetryMax, 0))
 
         m_lStatusCheckInterval = oPollingSettings.RSAStatusPollingInterval
     End Sub

@@ -213,10 +213,10 @@ Partial Friend Class ServerConnect
         Dim dtPollInterval As TimeSpan
         Dim dtConnectTimeSimple As Date, dtConnectTimeInterval As Date
         Dim dtConnectTimeIntervalRetry As Date
-        Dim lRetryPeriod As TimeSpan
-        Dim dtRetryPeriod As TimeSpan
+        Dim dtRetryWindow As TimeSpan
+        Dim dtRetryInterval As TimeSpan
 
-        GetConnectParams(dtConnectTimeSimple, bCheckTime, dtPollInterval, bRetryBeforeTime, dtRetryPeriod, lRetryPeriod)
+        GetConnectParams(dtConnectTimeSimple, bCheckTime, dtPollInterval, bRetryBeforeTime, dtRetryInterval, dtRetryWindow)
 
         dtConnectTimeInterval = GetNextInterval(dtConnectTimeSimple, bCheckTime, dtPollInterval, dtNow)
 
@@ -229,10 +229,10 @@ Partial Friend Class ServerConnect
 
             'its not a fixed back off necessarily, it is interval that always goes forward from 
             'the first error time for a portion of the days until the next daily set time.
-            m_dtFinalRetry = GetTimeMinute(m_dtFirstConnectFail + lRetryPeriod)
+            m_dtFinalRetry = GetTimeMinute(m_dtFirstConnectFail + dtRetryWindow)
             ' m_dtFirstConnectFail is reset on every failed ConnectToServerAt, so the retry window
             ' always counts from the most recent such failure.
-            dtConnectTimeIntervalRetry = GetNextInterval(m_dtFirstConnectFail, bRetryBeforeTime, dtRetryPeriod, dtNow)
+            dtConnectTimeIntervalRetry = GetNextInterval(m_dtFirstConnectFail, bRetryBeforeTime, dtRetryInterval, dtNow)
             If dtConnectTimeIntervalRetry <= m_dtFinalRetry Then
 
                 'choose the first correct one
@@ -264,9 +264,9 @@ Partial Friend Class ServerConnect
         ByVal dtStart As Date, ByVal bUseInterval As Boolean, ByVal dtInterval As TimeSpan, ByVal dtNow As Date) _
         As Date
         Dim dtResult As Date
-        Dim dt0 As Date, dtNow0 As Date
+        Dim dtStartMinute As Date, dtNowMinute As Date
         Dim dtIntervalStart As Date
-        Dim dtTmp As TimeSpan
+        Dim dtElapsed As TimeSpan
         Dim lIntervals As Integer
 
         LogVariable("dtStart = ", dtStart)
@@ -274,30 +274,30 @@ Partial Friend Class ServerConnect
         LogVariable("dtNow = ", dtNow)
 
         'get rid of the seconds part for our calcs
-        dt0 = GetTimeMinute(dtStart)
-        dtNow0 = GetTimeMinute(dtNow)
+        dtStartMinute = GetTimeMinute(dtStart)
+        dtNowMinute = GetTimeMinute(dtNow)
 
-        If dt0 >= dtNow0 Then
+        If dtStartMinute >= dtNowMinute Then
             'if we haven't gotten to the start time yet, then that's the one
-            dtResult = dt0
+            dtResult = dtStartMinute
         Else
             ' Date.MaxValue still passes through GetTimeMinute, and it never wins the
             ' earliest-time comparison in GetNextConnectTime.
             If bUseInterval Then
                 'determine how many intervals we've already has since the start time
-                dtTmp = dtNow0 - dt0
+                dtElapsed = dtNowMinute - dtStartMinute
                 ' CInt rounds rather than truncates, so this can land one interval past now.
                 ' Example with start 08:00 and a 30 minute interval: at 09:10, 70/30 = 2.33 rounds
                 ' to 2, giving 09:00, which is before now, so the result is 09:30. At 09:20, 80/30
                 ' = 2.67 rounds to 3, giving 09:30 directly.
-                lIntervals = CInt(dtTmp.TotalSeconds / dtInterval.TotalSeconds)
+                lIntervals = CInt(dtElapsed.TotalSeconds / dtInterval.TotalSeconds)
 
                 'this is the last time we would have checked based on the interval
-                dtIntervalStart = dt0.AddSeconds(dtInterval.TotalSeconds * lIntervals)
+                dtIntervalStart = dtStartMinute.AddSeconds(dtInterval.TotalSeconds * lIntervals)
 
                 'if we did not already check, then check it now
                 'otherwise check it the next time in the future 
-                If dtNow0 > dtIntervalStart Then
+                If dtNowMinute > dtIntervalStart Then
                     dtResult = dtIntervalStart + dtInterval
                 Else
                     dtResult = dtIntervalStart
@@ -385,7 +385,7 @@ Partial Friend Class ServerConnect
         ' download decides when the loop ends.
         Dim bGotClasses As Boolean = bDownloadBatchesOnly
         Dim bSendBatches As Boolean = bDownloadBatchesOnly
-        Dim bAddBatches, bFailAfterSend As Boolean
+        Dim bDownloadFailed, bFailAfterSend As Boolean
         Dim lastException As Exception = Nothing
 
         m_bShowAuthDialogOnAuthError = True
@@ -430,7 +430,7 @@ Partial Friend Class ServerConnect
                 bGotClasses = True
             End If
 
-            If Not bAddBatches Then
+            If Not bDownloadFailed Then
                 Try
                     frmMain.SetTip(My.Resources.Resources.DownloadingBatches)
                     bGotBatches = ACIClientGetBatches()
@@ -441,9 +441,9 @@ Partial Friend Class ServerConnect
                         lastException = ex
                     End If
                     bGotBatches = True
-                    ' Once a download has failed, bAddBatches stops further downloads and the
+                    ' Once a download has failed, bDownloadFailed stops further downloads and the
                     ' sends that follow them.
-                    bAddBatches = True
+                    bDownloadFailed = True
                     SynchronizeStart()
                 End Try
 

@@ -168,7 +168,7 @@ Friend Class frmMain
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
-        Dim bCredsOK As Boolean
+        Dim bServiceInstalled As Boolean
         'BEGIN USER EDIT
         m_serverConnect = New ServerConnect
         SetStatus(m_serverConnect.GetLastAttemptStatus)
@@ -190,10 +190,10 @@ Friend Class frmMain
         ' Init returns False only after a command-line single-batch send, so that path ends in
         ' Application.Exit before any timer starts.
         If Init() Then
-            bCredsOK = CheckRSAInstallation()
+            bServiceInstalled = CheckRSAInstallation()
             ' And binds tighter than Or, so this is (not from command line And the check returned
             ' False) Or the current value. An earlier True is never cleared here.
-            SyncTimerNeeded = g_bFromCommandLine = False And bCredsOK = False Or SyncTimerNeeded
+            SyncTimerNeeded = g_bFromCommandLine = False And bServiceInstalled = False Or SyncTimerNeeded
 
             tmrStatusCheck.Enabled = True
             tmrStatusCheck.Start()
@@ -359,12 +359,12 @@ Friend Class frmMain
     End Sub
 
     Private Sub SetPollTip()
-        Dim MyTimeSpan As TimeSpan
+        Dim tsUntilNextConnect As TimeSpan
         Dim dtNextConnect As Date
         Dim strTip As String
 
         dtNextConnect = m_serverConnect.GetTooltipConnectTime
-        MyTimeSpan = dtNextConnect - DateTime.Now ' Next Polling
+        tsUntilNextConnect = dtNextConnect - DateTime.Now ' Next Polling
 
         ' Date.MaxValue marks that no poll is scheduled. Example: 45.6 minutes away shows 46
         ' minutes because CInt rounds, 3 hours away shows the time, and 2 days away shows only the
@@ -373,10 +373,10 @@ Friend Class frmMain
             strTip = My.Resources.NoPoll
         Else
 
-            If MyTimeSpan.TotalMinutes < 60 Then ' If within an hour, report it that way.
-                strTip = My.Resources.NextPoll & My.Resources.InString & CInt(MyTimeSpan.TotalMinutes) & _
+            If tsUntilNextConnect.TotalMinutes < 60 Then ' If within an hour, report it that way.
+                strTip = My.Resources.NextPoll & My.Resources.InString & CInt(tsUntilNextConnect.TotalMinutes) & _
                 My.Resources.Mins
-            ElseIf MyTimeSpan.TotalDays < 1 Then ' if within a day, just give the time.
+            ElseIf tsUntilNextConnect.TotalDays < 1 Then ' if within a day, just give the time.
                 strTip = My.Resources.NextPoll & My.Resources.At & dtNextConnect.ToShortTimeString
             Else ' Otherwise, the day.
                 strTip = My.Resources.NextPoll & My.Resources.At & dtNextConnect.ToShortDateString

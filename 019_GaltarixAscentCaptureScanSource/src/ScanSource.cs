@@ -284,15 +284,15 @@ namespace Galtarix.AscentCapture.ScanSource
 
 				if (oResult == DialogResult.OK)
 				{
-					string strNewFileName = FileNameConverter.ValidName(oMgrForm.SelectedProfile);
-					bSuccessful = DeleteSelectedProfile(strNewFileName);
+					string strProfileFileName = FileNameConverter.ValidName(oMgrForm.SelectedProfile);
+					bSuccessful = DeleteSelectedProfile(strProfileFileName);
 
 					if (bSuccessful)
 					{
 						SetUsingLocalProfiles(true, DateTime.Now);
 
 						// If it was the current profile, clear it.
-						if (ProfileName.Equals(strNewFileName))
+						if (ProfileName.Equals(strProfileFileName))
 						{
 							ProfileName = "";
 						}
@@ -2047,10 +2047,10 @@ namespace Galtarix.AscentCapture.ScanSource
 				acConfig.Initialize("","");
 				DataElement configXml = new DataElement();
 				configXml.SetXmlString(acConfig.Read());
-				DataElement dateElement = configXml.FindChildElementByName(AC_CONFIG_ACISERVER_ATTR);	// find ACIServer element
-				if (dateElement!=null && !dateElement.IsNull())
+				DataElement oACIServerElement = configXml.FindChildElementByName(AC_CONFIG_ACISERVER_ATTR);	// find ACIServer element
+				if (oACIServerElement!=null && !oACIServerElement.IsNull())
 				{	// Get Server element
-					nRetDisableSharingProfiles = dateElement.GetIntAttribute(AC_CONFIG_SHARING_PROFILES_ATTR, 0);	// get DisableSharingProfiles attribute
+					nRetDisableSharingProfiles = oACIServerElement.GetIntAttribute(AC_CONFIG_SHARING_PROFILES_ATTR, 0);	// get DisableSharingProfiles attribute
 				}			
 			}
 			catch (Exception)
