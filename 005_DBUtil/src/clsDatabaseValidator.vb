@@ -28,12 +28,8 @@ Friend Module clsDatabaseValidator
     End Function
 
     Public Function ValidateNotNull(ByVal strValue As String, ByVal strMessage As String) As Boolean
-        Dim strTemp As String
-
         ' Whitespace-only text or Nothing counts as empty and fails the check.
-        strTemp = Trim(strValue)
-
-        If strTemp = vbNullString Then
+        If Trim(strValue) = vbNullString Then
             Utilities.ShowMsgBox(strMessage, MsgBoxStyle.Exclamation)
             Return False
         Else
@@ -100,8 +96,7 @@ Friend Module clsDatabaseValidator
             lBatchesInProgress = Utilities.GetBatchesCount()
             ' Even one batch still in progress blocks the change.
             If lBatchesInProgress > 0 Then
-                Dim sMsgNoBatches As String = My.Resources.Resources.InProgressBatchesInSql
-                Utilities.ShowMsgBox(sMsgNoBatches, MsgBoxStyle.Critical)
+                Utilities.ShowMsgBox(My.Resources.Resources.InProgressBatchesInSql, MsgBoxStyle.Critical)
                 Return False
             End If
         End If

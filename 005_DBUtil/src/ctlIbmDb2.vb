@@ -36,12 +36,7 @@ Friend Class ctlIbmDb2
   ''' database names are trimmed; user ID and password are not.
   ''' </summary>
   Public Sub Install(ByVal oDorvolinConfig As IDorvolinConfig)
-    Dim strTmpServerName As String
-    Dim strTmpDatabaseName As String
-
-    strTmpServerName = Trim(txtServerName.Text)
-    strTmpDatabaseName = Trim(txtDatabaseName.Text)
-    oDorvolinConfig.SetDbmsIbmDb2(strTmpServerName, strTmpDatabaseName, txtUserID.Text, txtPassword.Text)
+    oDorvolinConfig.SetDbmsIbmDb2(Trim(txtServerName.Text), Trim(txtDatabaseName.Text), txtUserID.Text, txtPassword.Text)
 
     Using dbInstaller As New clsDatabaseInstaller
       dbInstaller.InstallExistingDatabase(oDorvolinConfig)

@@ -26,10 +26,7 @@ Friend Class ctlOracle
   ''' Only the service name is trimmed; user ID and password are saved as typed.
   ''' </summary>
   Public Sub Install(ByVal oDorvolinConfig As IDorvolinConfig)
-    Dim strTmpServiceName As String
-
-    strTmpServiceName = Trim(txtServiceName.Text)
-    oDorvolinConfig.SetDbmsOracle(strTmpServiceName, txtUserID.Text, txtPassword.Text)
+    oDorvolinConfig.SetDbmsOracle(Trim(txtServiceName.Text), txtUserID.Text, txtPassword.Text)
 
     Using dbInstaller As New clsDatabaseInstaller
       dbInstaller.InstallExistingDatabase(oDorvolinConfig)

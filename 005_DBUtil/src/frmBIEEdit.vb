@@ -306,11 +306,8 @@ Friend Class frmBIEEdit
     End Sub
 
     Private Sub SetChanges(ByRef bFlag As Boolean)
-        Dim bChange As Boolean
-
         'Changes only occcurred if value of bFlag is different than g_bChangesMade
-        bChange = (bFlag <> g_bChangesMade)
-        If bChange Then
+        If bFlag <> g_bChangesMade Then
             'Reset g_bChangesMade and update Apply button availability
             g_bChangesMade = bFlag
             ' OK and Apply are enabled only while there are unsaved changes.

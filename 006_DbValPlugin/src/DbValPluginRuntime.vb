@@ -319,7 +319,6 @@ Imports System.Data.Odbc
     Private Function HandleMultipleMatch(ByVal dataTable As DataTable) As Boolean
 
         Dim frmChoose As DbValChooseResultDialog
-        Dim strError As String
 
         Select Case m_oValidation.MultipleMatchBehavior
             Case DorvolinDbValMultipleMatch.DorvolinDbValMultipleMatchChoose
@@ -332,8 +331,7 @@ Imports System.Data.Odbc
                     Return True
                 Else
                     ' Cancel, report error to QC - selection was not made.
-                    strError = My.Resources.strUserCancel
-                    m_oRuntimeData.ErrorMessage = strError
+                    m_oRuntimeData.ErrorMessage = My.Resources.strUserCancel
                     Return False
                 End If
 

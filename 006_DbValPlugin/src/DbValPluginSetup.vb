@@ -117,8 +117,7 @@ Public Class DbValPluginSetup
 
         Return True
 errMissingIndexField:
-        Dim errMesg As String = My.Resources.strMissingIndexField
-        oSetupData.ReturnMessage(errMesg)
+        oSetupData.ReturnMessage(My.Resources.strMissingIndexField)
 
         Return False
 

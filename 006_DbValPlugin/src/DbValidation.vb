@@ -386,7 +386,6 @@ Friend Class DbValidation
         Dim strPassword As String
         Dim oCfgUtil As New Galtarix.ACConfiguration.ACConfigUtil
         Dim oTable As DbValTable
-        Dim strTableName As String
         With oDatabaseElement
             eType = CType(.LongAttribute(m_strXmlType), DorvolinDbType)
             strConnection = .StringAttribute(m_strXmlConnection)
@@ -412,8 +411,7 @@ Friend Class DbValidation
         ' runtime.
         If bCheckErrorOnly Then
             oTable = New DbValTable
-            strTableName = m_oLookupTableElement.StringAttribute(m_strXmlName)
-            oTable.Name = strTableName
+            oTable.Name = m_oLookupTableElement.StringAttribute(m_strXmlName)
             oTable.Owner = strUserName
         Else
             oTable = Nothing
@@ -615,8 +613,7 @@ Friend Class DbValidation
                 .StringAttribute(m_strXmlName) = m_oLookupTable.Name
                 .StringAttribute(m_strXmlTableOwner) = m_oLookupTable.Owner
                 oColumnsElement = .CreateChildElement(m_strXmlColumns)
-                For Each oColum As DbValColumn In m_oLookupTable.Columns.Values
-                    oColumn = oColum
+                For Each oColumn In m_oLookupTable.Columns.Values
                     blnSelectedColumn = (oColumn.Name = m_oLookupTable.MatchColumn)
                     ' Only the match column and mapped or display-only columns are written. Other
                     ' columns are not stored and will not exist in runtime mode after reload.

@@ -122,8 +122,7 @@ namespace Galtarix.IDorvolinDb
 				strLen = "(" + m_nLength + ")";
 			}
 			string strFormat = "{0}={1} [{2} {3}{4}]";
-			string str = string.Format(strFormat, m_strName, m_oValue, Enum.GetName(m_eDirection.GetType(), m_eDirection), Enum.GetName(m_eParameterDataType.GetType(), m_eParameterDataType), strLen);
-			return str;
+			return string.Format(strFormat, m_strName, m_oValue, Enum.GetName(m_eDirection.GetType(), m_eDirection), Enum.GetName(m_eParameterDataType.GetType(), m_eParameterDataType), strLen);
 		}
 	}
 }
