@@ -36,13 +36,13 @@ namespace Galtarix.ACIS.ACISInterface
             //
             // Create the ACConfig object
             //
-            IACConfig m_ACConfig = new ACConfig();
+            IACConfig oConfig = new ACConfig();
 
             //Instantiate the config object
-            m_ACConfig.Initialize(strACServerPath, strACLocalPath);
+            oConfig.Initialize(strACServerPath, strACLocalPath);
 
             //Load and parse the config file.
-            strACConfigXml = m_ACConfig.Read();
+            strACConfigXml = oConfig.Read();
             XmlDocument oACConfig = new XmlDocument();
             oACConfig.LoadXml(strACConfigXml);
 

@@ -176,7 +176,7 @@ namespace Galtarix.ACIS.ACIService
                 oLog.LogVariable("strTIDUploadFolder", (object) strTIDUploadFolder);
                 string strTransferID = oTransferID.ToString("B");
 
-                bool limitReached = false;
+                bool bUploadFolderExists = false;
 
                 Galtarix.DorvolinFileSys.DorvolinRobustFilesystem fileSystem = new Galtarix.DorvolinFileSys.DorvolinRobustFilesystemClass();
                 bool filesystemNeedsRestart = false;
@@ -189,7 +189,7 @@ namespace Galtarix.ACIS.ACIService
                     {
                         try
                         {
-                            limitReached = fileSystem.DirectoryExists(strTIDUploadFolder, true);
+                            bUploadFolderExists = fileSystem.DirectoryExists(strTIDUploadFolder, true);
                             filesystemNeedsRestart = false;
                         }
                         catch (Exception)
@@ -199,7 +199,7 @@ namespace Galtarix.ACIS.ACIService
                     } while (filesystemNeedsRestart);
                 }
 
-                if (!limitReached)
+                if (!bUploadFolderExists)
                 {
                     if (eAction == ACIActionEnum.ACI_ACTION_INSERT)
                     {
@@ -917,8 +917,8 @@ namespace Galtarix.ACIS.ACIService
                         string strBatchClassXml = string.Format(@"{0}\BatchClass.xml", strTIDUploadFolder);
                         Galtarix.RENLETEC.Xml.DataElement batchClassXml = new Galtarix.RENLETEC.Xml.DataElement();
                         batchClassXml.LoadFromFile(strBatchClassXml, System.Xml.ValidationType.None);
-                        Galtarix.RENLETEC.Xml.DataElement strBatchDef = batchClassXml.FindChildElementByName("BatchDef", true);
-                        strBatchDefName = strBatchDef.FindChildElementByName("Name", true).ElementText;
+                        Galtarix.RENLETEC.Xml.DataElement oBatchDef = batchClassXml.FindChildElementByName("BatchDef", true);
+                        strBatchDefName = oBatchDef.FindChildElementByName("Name", true).ElementText;
                     }
 
                     bool bBatchDefReplication = ACISData.ReplicationSetting.CanReplicate(strBatchDefName) && 
@@ -965,7 +965,7 @@ namespace Galtarix.ACIS.ACIService
                                 bool bCentralSite = false;
 
                                 int nBatchDefID = 0;
-                                string strSisteGUID = "";
+                                string strSiteGUID = "";
 
                                 IKdoDatabase oDatabase = ACISData.NewKdoDatabase();
 
@@ -976,14 +976,14 @@ namespace Galtarix.ACIS.ACIService
                                     KdoRecordset oRecordset = oDatabase.OpenRecordset("SELECT BatchDefID, SiteGUID FROM BatchDef");
                                     using (new DBCopy.KcRecordset(ref oRecordset))
                                     {
-                                        strSisteGUID = oRecordset.get_FieldValueString("SiteGUID");
+                                        strSiteGUID = oRecordset.get_FieldValueString("SiteGUID");
                                         nBatchDefID = oRecordset.get_FieldValueLong("BatchDefID");
 
                                         oRecordset.Close();
                                     }
 
-                                    bCentralSite = (strSisteGUID.Length > 0 &&
-                                                    ACISData.CentralSiteGUID == new Guid(strSisteGUID));
+                                    bCentralSite = (strSiteGUID.Length > 0 &&
+                                                    ACISData.CentralSiteGUID == new Guid(strSiteGUID));
                                     if (bCentralSite)
                                     {
                                         DorvolinDatabaseVersion eBatchClassDbVersion;

@@ -42,17 +42,17 @@ namespace Galtarix.ACIS.ACIService {
 			try {
 				Galtarix.ACConfiguration.ACConfig xmlCfg = new Galtarix.ACConfiguration.ACConfig ();
 				xmlCfg.Initialize ( Galtarix.RENLETEC.Configuration.AscentInfo.ServerPath, Galtarix.RENLETEC.Configuration.AscentInfo.LocalPath );
-				Galtarix.RENLETEC.Xml.DataElement oParentace = new Galtarix.RENLETEC.Xml.DataElement ();
-				oParentace.SetXmlString ( xmlCfg.Read () );
-				Galtarix.RENLETEC.Xml.DataElement oChildace = oParentace.FindChildElementByName ( "ACIServer" );
-				if ( oChildace != null ) {
-					string strRetryCount = oChildace.GetStringAttribute ( "LogRetryCount" );
+				Galtarix.RENLETEC.Xml.DataElement oConfigRoot = new Galtarix.RENLETEC.Xml.DataElement ();
+				oConfigRoot.SetXmlString ( xmlCfg.Read () );
+				Galtarix.RENLETEC.Xml.DataElement oACIServerElement = oConfigRoot.FindChildElementByName ( "ACIServer" );
+				if ( oACIServerElement != null ) {
+					string strRetryCount = oACIServerElement.GetStringAttribute ( "LogRetryCount" );
 					if ( !String.IsNullOrEmpty ( strRetryCount ) ) {
 						if ( !Int32.TryParse ( strRetryCount, out nRetryCount ) ) {
 							nRetryCount = 50;
 						}
 					}
-					string strInterval = oChildace.GetStringAttribute ( "LogRetryInterval" );
+					string strInterval = oACIServerElement.GetStringAttribute ( "LogRetryInterval" );
 					if ( !String.IsNullOrEmpty ( strInterval ) ) {
 						if ( !Int32.TryParse ( strInterval, out nInterval ) || -1 >= nInterval ) {
 							nInterval = 100;

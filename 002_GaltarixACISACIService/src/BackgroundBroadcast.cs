@@ -43,8 +43,8 @@ namespace Galtarix.ACIS.ACIService {
                         if ( strCacheFolder.Length > cm_nMaxCacheFolderLength ) {
                             oErrors.Add ( oEntry.Value.ToString () );
                         } else {
-                            ACISInternalException oPathTooLongException = new ACISInternalException ( this, ACIServerExceptionsEnum.ERR_8012_ACIS_PATH_ERROR, strCacheFolder );
-                            oErrors.Add ( oPathTooLongException.MessageWithNumber );
+                            ACISInternalException oPathErrorException = new ACISInternalException ( this, ACIServerExceptionsEnum.ERR_8012_ACIS_PATH_ERROR, strCacheFolder );
+                            oErrors.Add ( oPathErrorException.MessageWithNumber );
                         }   // end if length is ok
                     }   // end foreach
                 } catch ( DorvolinException eException ) {

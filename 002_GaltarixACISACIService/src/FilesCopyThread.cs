@@ -191,10 +191,10 @@ namespace Galtarix.ACIS.ACIService   {
             foreach (BatchPropertiesFile.FileInfo oInfo in oFileInfoList)   {
                 string  strFilePath = Path.Combine(strPath, oInfo.RelativeName);
                 if (IsPathInsideFolder(strFilePath, strPath) && File.Exists(strFilePath))   {
-                    DateTime dtUtcxTime = oInfo.UtcLastUpdateTime;
+                    DateTime dtUtcLastUpdate = oInfo.UtcLastUpdateTime;
                     if (HasFileAttribute(strFilePath, FileAttributes.ReadOnly))
                         File.SetAttributes(strFilePath, FileAttributes.Normal);
-                    File.SetLastWriteTime(strFilePath, dtUtcxTime.ToLocalTime());
+                    File.SetLastWriteTime(strFilePath, dtUtcLastUpdate.ToLocalTime());
                     if (oInfo.ReadOnly)
                         File.SetAttributes(strFilePath, FileAttributes.ReadOnly);
                 }

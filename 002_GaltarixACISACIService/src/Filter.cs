@@ -405,11 +405,11 @@ namespace Galtarix.ACIS.ACIService
 					DataElement oACI = oData.FindChildElementByName("ACIServer");
 					if (oACI != null)
 					{
-						IEnumerator i = oACI.FindChildElementsByName("ExcludeKTMProject");
+						IEnumerator oEnumItems = oACI.FindChildElementsByName("ExcludeKTMProject");
                         
-						while (i != null && i.MoveNext())
+						while (oEnumItems != null && oEnumItems.MoveNext())
 						{
-							DataElement oItem = (DataElement) i.Current;
+							DataElement oItem = (DataElement) oEnumItems.Current;
 
 							//Default: LCI.Mailroom
 							string	strFolder = oItem.GetStringAttribute("Folder", "LCI.Mailroom").Trim().ToLower();  

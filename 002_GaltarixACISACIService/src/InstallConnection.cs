@@ -282,14 +282,14 @@ namespace Galtarix.ACIS.ACIService
 					int nRemoteSiteSetting;
 					StringCollection sErrorList;
 					string[] sReturnList;
-					IACConfig m_oACConfig;
+					IACConfig oACConfig;
 
 					// Read the configuration
                     try
 					{
-						m_oACConfig = new ACConfig();
-                        m_oACConfig.Initialize(AscentInfo.ServerPath, AscentInfo.LocalPath);
-						oConfigDoc.SetXmlString(m_oACConfig.Read());
+						oACConfig = new ACConfig();
+                        oACConfig.Initialize(AscentInfo.ServerPath, AscentInfo.LocalPath);
+						oConfigDoc.SetXmlString(oACConfig.Read());
 					}
 					catch (Exception e)
 					{
@@ -541,18 +541,18 @@ namespace Galtarix.ACIS.ACIService
 			{
 				oPolling.RSAPollingStart = (DateTime)oData["RescheduleDate"];
 
-				String strData1 = ((string)oData["RescheduleFrequency"]).ToUpper();
-				oPolling.RSAPollingInterval = ParseInterval(strData1.Substring(1));
-				if (strData1.Substring(0, 1).CompareTo("-") == 0)
+				String strFrequency = ((string)oData["RescheduleFrequency"]).ToUpper();
+				oPolling.RSAPollingInterval = ParseInterval(strFrequency.Substring(1));
+				if (strFrequency.Substring(0, 1).CompareTo("-") == 0)
 					oPolling.RSAPollingInterval *= -1;
 
-				String strData2 = ((string)oData["RetryTime"]).ToUpper();
-                int nSepIndex = strData2.IndexOfAny(new char[] { cm_cPeriodDays, cm_cPeriodHours, cm_cPeriodMinutes });
-                oPolling.RSARetryUpto = ParseInterval(strData2.Substring(1, nSepIndex));
-                oPolling.RSARetryInterval = ParseInterval(strData2.Substring(nSepIndex + 1));
+				String strRetryTime = ((string)oData["RetryTime"]).ToUpper();
+                int nSepIndex = strRetryTime.IndexOfAny(new char[] { cm_cPeriodDays, cm_cPeriodHours, cm_cPeriodMinutes });
+                oPolling.RSARetryUpto = ParseInterval(strRetryTime.Substring(1, nSepIndex));
+                oPolling.RSARetryInterval = ParseInterval(strRetryTime.Substring(nSepIndex + 1));
 				if (oPolling.RSARetryUpto < oPolling.RSARetryInterval)
 					oPolling.RSARetryInterval = oPolling.RSARetryUpto;
-				if (strData2.Substring(0, 1).CompareTo("-") == 0)
+				if (strRetryTime.Substring(0, 1).CompareTo("-") == 0)
 					oPolling.RSARetryInterval *= -1;
 			}
 			ACISData.ACISProfileManager.UpdateProfile((AcisSiteProfile)oSystem, false);

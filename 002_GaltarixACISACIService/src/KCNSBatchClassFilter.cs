@@ -94,9 +94,9 @@ namespace Galtarix.ACIS.ACIService
                     }
                     else if (oModule.Location == ACIProcessLocationEnum.ACI_PROC_REMOTE)
                     {
-                        string strSiteID = oModule.SiteGUID;
-                        IAcisRemoteSiteInfo oInfo = ACISProfileManager.GetSiteByID(strSiteID);
-                        this.SetChildElementText(delQueue, cm_strSiteGUID, strSiteID);
+                        string strRemoteSiteGUID = oModule.SiteGUID;
+                        IAcisRemoteSiteInfo oInfo = ACISProfileManager.GetSiteByID(strRemoteSiteGUID);
+                        this.SetChildElementText(delQueue, cm_strSiteGUID, strRemoteSiteGUID);
                         this.SetChildElementText(delQueue, cm_strSiteName, oInfo.SiteName);
                     }
                 }

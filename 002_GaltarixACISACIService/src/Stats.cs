@@ -187,16 +187,16 @@ namespace Galtarix.ACIS.ACIService
                         {
                             bool bUpdated = false;
 
-                            KdoCommand oObdcCommand = oStatsDatabase.GetNewCommand(c_strProcUpdateStatsBatchModule,
+                            KdoCommand oCommand = oStatsDatabase.GetNewCommand(c_strProcUpdateStatsBatchModule,
                                 CommandType.dbCmdStoredProc);
 
-                            using (new KcCommand(ref oObdcCommand))
+                            using (new KcCommand(ref oCommand))
                             {
-                                IKdoParameter oIKdoParameter = oObdcCommand.AddParameter("strGuidID", strBatchModuleID,
+                                IKdoParameter oIKdoParameter = oCommand.AddParameter("strGuidID", strBatchModuleID,
                                     38, ParameterType.dbParamInput);
                                 using (new KcParameter(ref oIKdoParameter))
                                 {
-                                    KdoRecordset oRs = oObdcCommand.OpenRecordset();
+                                    KdoRecordset oRs = oCommand.OpenRecordset();
                                     using (new KcRecordset(ref oRs))
                                     {
                                         if (oRs.EOF == false)
@@ -324,16 +324,16 @@ namespace Galtarix.ACIS.ACIService
                         {
                             if (IsUserTrackingEnabled(oKdoDbACSystem))
                             {
-                                IKdoCommand oObdcCommand = oKdoDbStats.GetNewCommand(c_strProcUpdateStatsModuleLaunch,
+                                IKdoCommand oCommand = oKdoDbStats.GetNewCommand(c_strProcUpdateStatsModuleLaunch,
                                     CommandType.dbCmdStoredProc);
-                                using (new KcCommand(ref oObdcCommand))
+                                using (new KcCommand(ref oCommand))
                                 {
-                                    KdoParameter oIKdoParameter = oObdcCommand.AddParameter("strGuidID",
+                                    KdoParameter oIKdoParameter = oCommand.AddParameter("strGuidID",
                                         sm_strModuleLaunchID, 38,
                                         ParameterType.dbParamInput);
                                     using (new KcParameter(ref oIKdoParameter))
                                     {
-                                        IKdoRecordset oRs = oObdcCommand.OpenRecordset();
+                                        IKdoRecordset oRs = oCommand.OpenRecordset();
                                         using (new KcRecordset(ref oRs))
                                         {
                                             if (oRs.EOF == false)
@@ -372,11 +372,11 @@ namespace Galtarix.ACIS.ACIService
 
                 try
                 {
-                    IKdoCommand oObdcCommand = oKdoDatabase.GetNewCommand(c_strProcIsUserTrackingEnabled,
+                    IKdoCommand oCommand = oKdoDatabase.GetNewCommand(c_strProcIsUserTrackingEnabled,
                         CommandType.dbCmdStoredProc);
-                    using (new KcCommand(ref oObdcCommand))
+                    using (new KcCommand(ref oCommand))
                     {
-                        IKdoRecordset oRs = oObdcCommand.OpenRecordset();
+                        IKdoRecordset oRs = oCommand.OpenRecordset();
                         using (new KcRecordset(ref oRs))
                         {
                             bEnableUserTracking = oRs.get_FieldValueShort(c_strEnableUserTracking) != 0;
@@ -436,27 +436,27 @@ namespace Galtarix.ACIS.ACIService
 
             internal void AddFormTypes()
             {
-                IKdoCommand oObdcCommandDocumentStats = m_oBatchDb.GetNewCommand(c_strFuncDocumentStats,
+                IKdoCommand oDocumentStatsCommand = m_oBatchDb.GetNewCommand(c_strFuncDocumentStats,
                     CommandType.dbCmdDbFunction);
 
-                using (new KcCommand(ref oObdcCommandDocumentStats))
+                using (new KcCommand(ref oDocumentStatsCommand))
                 {
-                    IKdoRecordset oRsDocumentStats = oObdcCommandDocumentStats.OpenRecordset();
+                    IKdoRecordset oRsDocumentStats = oDocumentStatsCommand.OpenRecordset();
                     using (new KcRecordset(ref oRsDocumentStats))
                     {
-                        IKdoCommand oObdcCommandPageStats = m_oBatchDb.GetNewCommand(c_strFuncDocumentPageStats,
+                        IKdoCommand oPageStatsCommand = m_oBatchDb.GetNewCommand(c_strFuncDocumentPageStats,
                             CommandType.dbCmdDbFunction);
 
-                        using (new KcCommand(ref oObdcCommandPageStats))
+                        using (new KcCommand(ref oPageStatsCommand))
                         {
-                            IKdoRecordset oRsDocumentPageStats = oObdcCommandPageStats.OpenRecordset();
+                            IKdoRecordset oRsDocumentPageStats = oPageStatsCommand.OpenRecordset();
 
-                            IKdoCommand oObdcCommandFormAndDocnames =
+                            IKdoCommand oFormAndDocNamesCommand =
 m_oBatchDb.GetNewCommand(c_strFuncFormAndDocNames, CommandType.dbCmdDbFunction);
 
-                            using (new KcCommand(ref oObdcCommandFormAndDocnames))
+                            using (new KcCommand(ref oFormAndDocNamesCommand))
                             {
-                                IKdoRecordset oRsFormAndDocNames = oObdcCommandFormAndDocnames.OpenRecordset();
+                                IKdoRecordset oRsFormAndDocNames = oFormAndDocNamesCommand.OpenRecordset();
 
                                 using (new KcRecordset(ref oRsFormAndDocNames))
                                 {
@@ -528,15 +528,15 @@ m_oBatchDb.GetNewCommand(c_strFuncFormAndDocNames, CommandType.dbCmdDbFunction);
 
             private void AddLoosePageRecord()
             {
-                IKdoCommand oObdcCommand = m_oBatchDb.GetNewCommand(c_strFuncLoosePageStats,
+                IKdoCommand oCommand = m_oBatchDb.GetNewCommand(c_strFuncLoosePageStats,
                     CommandType.dbCmdDbFunction);
 
-                using (new KcCommand(ref oObdcCommand))
+                using (new KcCommand(ref oCommand))
                 {
                     int nRejectedPages = 0;
                     int nPageCount = 0;
 
-                    IKdoRecordset oDbRecordSet = oObdcCommand.OpenRecordset();
+                    IKdoRecordset oDbRecordSet = oCommand.OpenRecordset();
                     using (new KcRecordset(ref oDbRecordSet))
                     {
                         nRejectedPages = oDbRecordSet.get_FieldValueLong(c_strRejPageCount);

@@ -311,10 +311,10 @@ namespace Galtarix.ACIS.ACIService
 					KdoCommand oCommand = this.GetDatabase().GetNewCommand("#", CommandType.KdoCmdText);
 					using (new KcCommand(ref oCommand))
 					{
-						string strTimestamp = this.GetDatabase().FormatCommandValue("AcisCTransfer", "TID", oTransferGUID.ToString("B"), oCommand);
+						string strTID = this.GetDatabase().FormatCommandValue("AcisCTransfer", "TID", oTransferGUID.ToString("B"), oCommand);
 						string strSiteGUID = this.GetDatabase().FormatCommandValue("AcisCTransfer", "SiteGUID", oInfo.SiteGuidString, oCommand);
 
-						string strCommand = string.Format("DELETE FROM AcisCTransfer WHERE TID={0} AND SiteGUID={1}", strTimestamp, strSiteGUID);
+						string strCommand = string.Format("DELETE FROM AcisCTransfer WHERE TID={0} AND SiteGUID={1}", strTID, strSiteGUID);
 						oCommand.Command = strCommand;
 						this.GetDatabase().ExecuteCommand(oCommand);
 					}
@@ -921,11 +921,11 @@ namespace Galtarix.ACIS.ACIService
 						int nBatchDBVersion = (int) (oBatchDBVersion.Value == null ? 0 : oBatchDBVersion.Value);
 						int nBatchCatDBVersion = (int) (oBatchCatVersion.Value == null ? 0 : oBatchCatVersion.Value);
 						string strCultureName = TransferManagerHelper.ToSafeString ( oCultureInfo.Value );
-						string uatsStationID = TransferManagerHelper.ToSafeString ( oStationID.Value );
+						string strStationID = TransferManagerHelper.ToSafeString ( oStationID.Value );
 
 						IACIRemoteInfo oInfo = new ACIRemoteInfo(
 							strSiteName, new Guid(strSiteGUID), nSiteID,
-							uatsStationID, strACVersion, nBatchDBVersion, nBatchCatDBVersion,
+							strStationID, strACVersion, nBatchDBVersion, nBatchCatDBVersion,
 							strCultureName);
 
 						int nAction = (int) oActionOrderNum.Value;

@@ -293,10 +293,10 @@ namespace Galtarix.ACIS.ACISConfiguration
                         if (!oRow.Deleted)
                         {
                             //only add this if it's found
-                            int nUniqueID = Int32.Parse(oRow.RightID);
-                            if (m_oModuleIDHash.Contains(nUniqueID))
+                            int nProcessID = Int32.Parse(oRow.RightID);
+                            if (m_oModuleIDHash.Contains(nProcessID))
                             {
-                                string strModuleUniqueID = m_oModuleIDHash[nUniqueID].ToString();
+                                string strModuleUniqueID = m_oModuleIDHash[nProcessID].ToString();
 
                                 ACModule oModule = GetModuleByID(strModuleUniqueID);
                                 if (oModule != null)
@@ -325,10 +325,10 @@ namespace Galtarix.ACIS.ACISConfiguration
                                 if (!oRow.Deleted)
                                 {
                                     //only add this if it's found
-                                    int nUniqueID = Int32.Parse(oRow.RightID);
-                                    if (m_oModuleIDHash.Contains(nUniqueID))
+                                    int nProcessID = Int32.Parse(oRow.RightID);
+                                    if (m_oModuleIDHash.Contains(nProcessID))
                                     {
-                                        string strModuleUniqueID = m_oModuleIDHash[nUniqueID].ToString();
+                                        string strModuleUniqueID = m_oModuleIDHash[nProcessID].ToString();
                                         ACModule oModule = GetModuleByID(strModuleUniqueID);
                                         if (oModule != null && !oReturn.ContainsKey(oModule.UniqueID))
                                         {

@@ -16,7 +16,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 	{
 		#region Private fields
 		private int m_nRevision;
-		private ProfileEnum m_nSystemProfile;
+		private ProfileEnum m_eSystemProfile;
 		private bool m_bAllBatchClasses;
 		private AcisPolling m_oPollingSetting;
 		private Galtarix.ACIS.ACISInterface.ACIProcessLocationEnum m_eRescanLocation;
@@ -69,7 +69,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 			m_strProfileID = oRecordset.get_FieldValueString(AcisConstant.Profile_Fld_ProfileID.FieldName);
 			m_strName = oRecordset.get_FieldValueString(AcisConstant.Profile_Fld_Name.FieldName);
 			m_nRevision = (int)oRecordset.get_FieldValueLong(AcisConstant.Profile_Fld_Revision.FieldName);
-			m_nSystemProfile = (ProfileEnum)oRecordset.get_FieldValueLong(AcisConstant.Profile_Fld_SystemProfile.FieldName);
+			m_eSystemProfile = (ProfileEnum)oRecordset.get_FieldValueLong(AcisConstant.Profile_Fld_SystemProfile.FieldName);
 			m_bAllBatchClasses = (oRecordset.get_FieldValueShort(AcisConstant.Profile_Fld_AllBatchClasses.FieldName)==0?false:true);
 			m_oPollingSetting = new AcisPolling(oRecordset);
 			m_eRescanLocation = (Galtarix.ACIS.ACISInterface.ACIProcessLocationEnum)oRecordset.get_FieldValueLong(AcisConstant.Profile_Fld_RescanLocation.FieldName);
@@ -121,8 +121,8 @@ namespace Galtarix.ACIS.ACISConfiguration
 		/// </summary>
 		public ProfileEnum SystemProfile
 		{
-			get{return m_nSystemProfile;}
-			set{m_nSystemProfile = value;}
+			get{return m_eSystemProfile;}
+			set{m_eSystemProfile = value;}
 		}
 
 		/// <summary>
@@ -401,8 +401,8 @@ namespace Galtarix.ACIS.ACISConfiguration
 		/// <returns>True if overridden.</returns>
 		public bool IsBatchRoutingOverridden(int nOriginalBatchClassID)
 		{
-			AcisProfileBatchClass oProfile = (AcisProfileBatchClass)m_oBatchClassHash[nOriginalBatchClassID];
-			return (oProfile != null)&&(oProfile.IsOverriden());
+			AcisProfileBatchClass oBatchClass = (AcisProfileBatchClass)m_oBatchClassHash[nOriginalBatchClassID];
+			return (oBatchClass != null)&&(oBatchClass.IsOverriden());
 		}
 		
 		/// <summary>
@@ -414,10 +414,10 @@ namespace Galtarix.ACIS.ACISConfiguration
 		{
 			// Gets all the module instances of the batch class.
 			ICollection oModuleList = null;
-			AcisProfileBatchClass oProfile = (AcisProfileBatchClass)m_oBatchClassHash[nOriginalBatchClassID];
-			if (oProfile != null)
+			AcisProfileBatchClass oBatchClass = (AcisProfileBatchClass)m_oBatchClassHash[nOriginalBatchClassID];
+			if (oBatchClass != null)
 			{
-				oModuleList = oProfile.OverriddenModuleList;
+				oModuleList = oBatchClass.OverriddenModuleList;
 			}
 			return oModuleList;
 		}
@@ -512,7 +512,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 			oRs.set_FieldValue(AcisConstant.Profile_Fld_ProfileID.FieldName, m_strProfileID);
 			oRs.set_FieldValue(AcisConstant.Profile_Fld_Name.FieldName, m_strName);
 			oRs.set_FieldValue(AcisConstant.Profile_Fld_Revision.FieldName, m_nRevision);
-			oRs.set_FieldValue(AcisConstant.Profile_Fld_SystemProfile.FieldName, m_nSystemProfile);
+			oRs.set_FieldValue(AcisConstant.Profile_Fld_SystemProfile.FieldName, m_eSystemProfile);
 			oRs.set_FieldValue(AcisConstant.Profile_Fld_AllBatchClasses.FieldName, m_bAllBatchClasses);
 			oRs.set_FieldValue(AcisConstant.Profile_Fld_RescanLocation.FieldName, (int)m_eRescanLocation);
 			oRs.set_FieldValue(AcisConstant.Profile_Fld_RetainImages.FieldName, m_bRetainImages);
@@ -530,7 +530,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 		private void CopyProfileSettings(IAcisSiteProfile oProfile)
 		{
 			m_nRevision = oProfile.Revision;
-			m_nSystemProfile = oProfile.SystemProfile;
+			m_eSystemProfile = oProfile.SystemProfile;
 			m_bAllBatchClasses = oProfile.AllBatchClasses;
 			m_eRescanLocation = oProfile.RescanLocation;
 			m_bRetainImages = oProfile.RetainImages;
