@@ -492,7 +492,7 @@ namespace Galtarix.RENLETEC.ACLicSrv
         {
             try
             {
-                var men = new StringCollection();
+                var oHostNames = new StringCollection();
                 
                 lock (m_oLicConnHash.SyncRoot)
                 {
@@ -502,9 +502,9 @@ namespace Galtarix.RENLETEC.ACLicSrv
                         if((oConn.Disposed == false) && (oConn.GetFeatureCountCurrent() > 0))
                         {
                             var strName = oConn.GetHostName();
-                            if(!men.Contains(strName))
+                            if(!oHostNames.Contains(strName))
                             {
-                                men.Add(strName);
+                                oHostNames.Add(strName);
                             }
                         }
                     }
@@ -529,14 +529,14 @@ namespace Galtarix.RENLETEC.ACLicSrv
                         {
                             // NOT: Even if HostKey is different, we might need to add HostName multiple times as there
                             // can be multiple instances of same LicSession.
-                            men.Add(strHostName);
+                            oHostNames.Add(strHostName);
                         }
                     }
                 }
-                var alm = new string[men.Count];
-                men.CopyTo(alm, 0);
+                var astrHostNames = new string[oHostNames.Count];
+                oHostNames.CopyTo(astrHostNames, 0);
                 
-                return alm;
+                return astrHostNames;
             }
             catch (Exception oException)
             {

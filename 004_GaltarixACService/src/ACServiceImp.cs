@@ -278,20 +278,20 @@ namespace Galtarix.ACService
         // We cannot use BindIP
         private IDictionary GetChannelProperties(int nPort, string strName)
         {
-            ListDictionary dctTcpProp = new ListDictionary();
+            ListDictionary dctChannelProps = new ListDictionary();
 
-            dctTcpProp.Add("port", nPort);
-            dctTcpProp.Add("name", strName);
+            dctChannelProps.Add("port", nPort);
+            dctChannelProps.Add("name", strName);
 
             string machineName = AscentInfo.GetRegistrySetting("MachineName").ToString();
             if (HasMultipleIPs() || machineName.Length > 0)
             {
                 if (machineName.Length == 0)
                     machineName = System.Environment.MachineName;
-                dctTcpProp.Add("machineName", machineName);
+                dctChannelProps.Add("machineName", machineName);
             }
 
-            return dctTcpProp;
+            return dctChannelProps;
         }
 
         private void UnregisterChannel()
@@ -386,12 +386,12 @@ namespace Galtarix.ACService
         private IAscentCaptureService LoadService(string strAssemblyName, string strClass)
         {
             IAscentCaptureService oRetVal = null;
-            string strCallingAssemblyPath = Assembly.GetExecutingAssembly().Location;
+            string strExecutingAssemblyPath = Assembly.GetExecutingAssembly().Location;
 
             // Determine which directory has the assemblies, and load the object assembly
-            strCallingAssemblyPath = Path.GetDirectoryName(strCallingAssemblyPath);
+            strExecutingAssemblyPath = Path.GetDirectoryName(strExecutingAssemblyPath);
 
-            Assembly oAssembly = Assembly.LoadFrom(Path.Combine(strCallingAssemblyPath, strAssemblyName));
+            Assembly oAssembly = Assembly.LoadFrom(Path.Combine(strExecutingAssemblyPath, strAssemblyName));
             object oObject = oAssembly.CreateInstance(strClass);
 
             if (oObject == null)

@@ -61,18 +61,18 @@ namespace Galtarix.AscentCapture.BatchNotification
 					
 				string sFile;
 				int nLineNumber;
-				string strTemp;
+				string strMessage;
 
 				sFile = frame.GetFileName();
 				nLineNumber = frame.GetFileLineNumber();
-				strTemp = new BatchNotificationResources().GetString("IDS_0001");
+				strMessage = new BatchNotificationResources().GetString("IDS_0001");
 
 				captureLog.LogError(
 					sFile,
 					nLineNumber,
 					0, 0, 0,	// batchid, docid, pageid
 					0,			// error id
-					strTemp,
+					strMessage,
 					exception.Message,
 					""
 					);
@@ -187,18 +187,18 @@ namespace Galtarix.AscentCapture.BatchNotification
 					
 					string sFile;
 					int nLineNumber;
-					string strTemp;
+					string strMessage;
 
 					sFile = frame.GetFileName();
 					nLineNumber = frame.GetFileLineNumber();
-					strTemp = new BatchNotificationResources().GetString("IDS_0002");
+					strMessage = new BatchNotificationResources().GetString("IDS_0002");
 
 					captureLog.LogError(
 						sFile,
 						nLineNumber,
 						0, 0, 0,	// batchid, docid, pageid
 						0,			// error id
-						strTemp,
+						strMessage,
 						"",
 						""
 						);

@@ -19,7 +19,7 @@ namespace Galtarix.AscentCapture.BatchNotification
         private const int MaxQueueSize = 10;
 
         private const int DefaultRetryCount = 3;
-        private const int DefaultRetryCeasefireSeconds = 300;
+        private const int DefaultRetryBackoffSeconds = 300;
         private const int DefaultConfigUpdateSeconds = 60;
 
         private bool _enabled = true;
@@ -68,7 +68,7 @@ namespace Galtarix.AscentCapture.BatchNotification
         private int _servicePort;
         private string _servicePath;
         private int _retryCount;
-		private int _retryCeasefireSeconds;
+		private int _retryBackoffSeconds;
         private int _configUpdateSeconds;
         private long _lastConfigCheckTicks;
 
@@ -85,7 +85,7 @@ namespace Galtarix.AscentCapture.BatchNotification
         {
             _enabled = true;
             _retryCount = DefaultRetryCount;
-			_retryCeasefireSeconds = DefaultRetryCeasefireSeconds;
+			_retryBackoffSeconds = DefaultRetryBackoffSeconds;
             _configUpdateSeconds = DefaultConfigUpdateSeconds;
 
             InitializeConfiguration();
@@ -148,10 +148,10 @@ namespace Galtarix.AscentCapture.BatchNotification
                             break;
 
                         case "RetryBackoffSeconds":
-                            int.TryParse(node.InnerText, out _retryCeasefireSeconds);
-                            if (_retryCeasefireSeconds < 0)
+                            int.TryParse(node.InnerText, out _retryBackoffSeconds);
+                            if (_retryBackoffSeconds < 0)
                             {
-                                _retryCeasefireSeconds = 0;
+                                _retryBackoffSeconds = 0;
                             }
                             break;
 
@@ -330,7 +330,7 @@ namespace Galtarix.AscentCapture.BatchNotification
                     long ticks;
                     if (numEntries >= _retryCount && long.TryParse(lastEntry, out ticks))
                     {
-                        var notificationBackoff = new TimeSpan(0,0,_retryCeasefireSeconds);
+                        var notificationBackoff = new TimeSpan(0,0,_retryBackoffSeconds);
 
                         isBackoffPeriod = notificationBackoff > TimeSpan.FromTicks(DateTime.UtcNow.Ticks - ticks);
                         resetFailureCounters = !isBackoffPeriod;
@@ -437,16 +437,16 @@ namespace Galtarix.AscentCapture.BatchNotification
             try
             {
                 var sid = new SecurityIdentifier(WellKnownSidType.AuthenticatedUserSid, null);
-                var allowEveryoneRule =
+                var allowAuthenticatedUsersRule =
                     new FileSystemAccessRule(sid,
                                              FileSystemRights.FullControl,
                                              AccessControlType.Allow);
 
                 var dSecurity = new DirectorySecurity();
-                dSecurity.AddAccessRule(allowEveryoneRule);
+                dSecurity.AddAccessRule(allowAuthenticatedUsersRule);
 
                 var fSecurity = new FileSecurity();
-                fSecurity.AddAccessRule(allowEveryoneRule);
+                fSecurity.AddAccessRule(allowAuthenticatedUsersRule);
 
                 var strFolder = DataFolder;
                 if (!Directory.Exists(strFolder))

@@ -75,20 +75,20 @@ namespace Galtarix.RENLETEC.Configuration
             //First look at the current user key
             if (string.IsNullOrEmpty(sm_strServerPath))
             {
-               string strHKCUPath = GetRegistrySetting(cm_strServerPath, true);
-               if (string.IsNullOrEmpty(strHKCUPath))
+               string strRegistryPath = GetRegistrySetting(cm_strServerPath, true);
+               if (string.IsNullOrEmpty(strRegistryPath))
                {
                   //Next look at the local machine key
-                  strHKCUPath = GetRegistrySetting(cm_strServerPath);
+                  strRegistryPath = GetRegistrySetting(cm_strServerPath);
                }
-               if (!string.IsNullOrEmpty(strHKCUPath))
+               if (!string.IsNullOrEmpty(strRegistryPath))
                {
                   //Register can return a long name so convert ServerPath to short name
-                  sm_strServerPath = GetShortPath(strHKCUPath);
+                  sm_strServerPath = GetShortPath(strRegistryPath);
                   //If call to GetShortPath fails just use long path
                   if (string.IsNullOrEmpty(sm_strServerPath))
                   {
-                     sm_strServerPath = strHKCUPath;
+                     sm_strServerPath = strRegistryPath;
                   }
                }
             }
