@@ -496,7 +496,7 @@ namespace Galtarix.ACConfiguration
 		private static void XmlValidationHandler(object sender, 
 			System.Xml.Schema.ValidationEventArgs args)
 		{
-			throw new DorvolinException(ACConfigRes.cm_strModuleID, (Exception)args.Exception);
+			throw new DorvolinException(ACConfigRes.cm_strModuleID, args.Exception);
 		}
 
 		// ThrowIfNotInitialized()

@@ -719,7 +719,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
                                     {
                                         oFieldScript = new FieldScript();
                                         SetIndexField(oFieldScript,
-                                                      (IndexField) oIndexFields[(object) oAttribute.Name]);
+                                                      (IndexField) oIndexFields[oAttribute.Name]);
                                         SetApplicationField(oFieldScript,
                                                             typeof (FieldScript),
                                                             eApplication);
@@ -816,7 +816,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 
             try
             {
-                oIndexField = (IndexField) oIndexFields[(object) strIndexFieldName];
+                oIndexField = (IndexField) oIndexFields[strIndexFieldName];
             }
             catch (Exception)
             {
@@ -927,12 +927,12 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
                     {
                         bool bIndexFieldFound = false;
                         TableRows oTableRows = ((Table) oIndexField.Table).TableRows;
-                        foreach (TableRow oTableRow in (TableRows) oTableRows)
+                        foreach (TableRow oTableRow in oTableRows)
                         {
                             if (oTableRow.RowNumber == lRowNumber)
                             {
                                 IndexFields oIndexFields = oTableRow.IndexFields;
-                                foreach (IndexField oItem in (IndexFields) oIndexFields)
+                                foreach (IndexField oItem in oIndexFields)
                                 {
                                     if (oItem.Name.CompareTo(strIndexFieldName) == 0)
                                     {
