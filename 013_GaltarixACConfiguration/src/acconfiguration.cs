@@ -234,14 +234,11 @@ namespace Galtarix.ACConfiguration
 
 		public DateTime FileDateTime()
 		{
-			DateTime	dtmFileTime;
-
 			this.ThrowIfNotInitialized();
 
 			try 
 			{
-				dtmFileTime = File.GetLastWriteTime(m_strServerXmlFile);
-				return dtmFileTime;
+				return File.GetLastWriteTime(m_strServerXmlFile);
 			}
 			catch (Exception e)
 			{
@@ -375,8 +372,6 @@ namespace Galtarix.ACConfiguration
 
 		private void InternalRead()
 		{	
-			string strFilePath;
-
 			try
 			{
 				DateTime		dtmStart = DateTime.Now;
@@ -389,8 +384,7 @@ namespace Galtarix.ACConfiguration
 					{
 						// Read XML file to memory if newer date/time
 							
-						strFilePath = m_strServerXmlFile;
-						this.ReadXmlFile(strFilePath);
+						this.ReadXmlFile(m_strServerXmlFile);
 						
 						// Return now
 
@@ -520,10 +514,7 @@ namespace Galtarix.ACConfiguration
 		{
 			get
 			{
-				bool bContents = (ACConfig.sm_strContents != null) &&
-						(m_dtmFileTime != ACConfig.NULL_DATE_TIME);
-
-				return bContents;
+				return (ACConfig.sm_strContents != null) && (m_dtmFileTime != ACConfig.NULL_DATE_TIME);
 			}
     }    }
 
@@ -717,9 +708,7 @@ namespace Galtarix.ACConfiguration
 			//
 			
 			StreamReader reader = new StreamReader(decStream, Encoding.Unicode);
-			string strResults = reader.ReadToEnd();
-
-			return strResults;
+			return reader.ReadToEnd();
 		}
 
 		// DeriveKeyAndEncrypt(strRandom, strSource, strHash, oCryptoService)

@@ -791,8 +791,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 
         private void SetIndexField(object oFieldScriptObject, IndexField oIndexField)
         {
-            Type eFieldType = typeof (FieldScript);
-            FieldInfo oField = GetFieldFromType(eFieldType, typeof (IndexField));
+            FieldInfo oField = GetFieldFromType(typeof (FieldScript), typeof (IndexField));
             oField.SetValue(oFieldScriptObject, oIndexField);
         }
 
@@ -919,8 +918,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
                 }
                 if (oIndexFieldVariable != null)
                 {
-                    Type eFieldScriptType = typeof (FieldScript);
-                    FieldInfo oIndexFieldVariableField = GetFieldFromType(eFieldScriptType, typeof (IndexField));
+                    FieldInfo oIndexFieldVariableField = GetFieldFromType(typeof (FieldScript), typeof (IndexField));
                     oIndexField = (IndexField) oIndexFieldVariableField.GetValue(oIndexFieldVariable);
 
                     if (!string.IsNullOrEmpty(strTableName))
@@ -982,9 +980,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
         {
             MethodInfo oMethod = oType.GetMethod(strMethodName, BindingFlags.Instance | BindingFlags.NonPublic);
 
-            object retValue = oMethod.Invoke(oObject, oParams);
-
-            return retValue;
+            return oMethod.Invoke(oObject, oParams);
         }
 
         private bool HandleFieldException(TargetInvocationException oEx,
@@ -1012,8 +1008,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 
         private void RethrowExceptionWithPrefix(Exception oEx)
         {
-            string ExceptionMessage = string.Format("[ {0} ] {1}", m_stScriptAssembly, oEx.InnerException.Message);
-            throw new Exception(ExceptionMessage);
+            throw new Exception(string.Format("[ {0} ] {1}", m_stScriptAssembly, oEx.InnerException.Message));
         }
 
         private IndexFieldTableInfo ParseTableInfo(string strName)

@@ -46,8 +46,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 		internal static string ReplaceNonAlphanumericCharacters(string strSource)
 		{
 			Regex oRegex = new Regex(@"\W");
-			string strResult = oRegex.Replace(strSource, "_");
-			return strResult;
+			return oRegex.Replace(strSource, "_");
 		}
 
 		#endregion

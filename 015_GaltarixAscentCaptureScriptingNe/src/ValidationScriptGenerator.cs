@@ -66,8 +66,7 @@ namespace Galtarix.AscentCapture.Scripting.NetScript
 				oBuilder.Append("\t\t");
 				oBuilder.AppendFormat("Dim WithEvents {0} As FieldScript", strSafeName);
 
-				CodeSnippetTypeMember oField2 = new CodeSnippetTypeMember(oBuilder.ToString());
-				oClass.Members.Add(oField2);
+				oClass.Members.Add(new CodeSnippetTypeMember(oBuilder.ToString()));
 			} // foreach
 		}
 	}

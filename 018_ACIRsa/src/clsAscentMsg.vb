@@ -27,10 +27,7 @@ Friend Class clsAscentMsg
         ' Windows of other programs can be reached only on Windows.
         If WindowHandle = 0 Or Environment.OSVersion.Platform <> PlatformID.Win32NT Then Exit Sub
 
-        Dim lWParam As Integer
-        lWParam = 0
-
-        Call PostMessage(WindowHandle, MessageNum, 0, lWParam)
+        Call PostMessage(WindowHandle, MessageNum, 0, 0)
 
     End Sub
 	

@@ -408,8 +408,6 @@ Friend Class frmMain
                 ' Example: with a wait period of 180, the value goes 60, 120, 180, and the check
                 ' runs on the third tick.
                 If m_lStatusCheckInterval >= m_serverConnect.StatusCheckWaitPeriod Then
-                    Dim lStatusCheck As Integer
-
                     Try
                         btnCheckLater.Visible = False
                         btnCheckLater.Enabled = False
@@ -441,7 +439,7 @@ Friend Class frmMain
 
                         'Request the status information from the server for all batches
 
-                        lStatusCheck = m_serverConnect.CheckBatchStatus
+                        m_serverConnect.CheckBatchStatus()
 
                         ' These re-enables are skipped if CheckBatchStatus throws, but the outer
                         ' Finally still calls EnableButtons(True).

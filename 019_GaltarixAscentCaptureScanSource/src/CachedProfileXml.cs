@@ -101,7 +101,6 @@ namespace Galtarix.AscentCapture.ScanSource
             // If the file does not exist or sharing is disabled, use an empty object with the supplied disable value.
             // Otherwise, read the file and set the supplied disable value on its contents.
             SharedProfileFolders oSharedProfileFolders = new SharedProfileFolders { DisableSharingProfiles = nDisableSharingProfiles };
-            long cachedFileTimeTicks = 0;
             if (oSharedProfileFolders.DisableSharingProfiles != ScanSource.cm_nSharingProfilesDisabled)
             {
                 // do not access the file if there is no shared profile configured
@@ -132,8 +131,7 @@ namespace Galtarix.AscentCapture.ScanSource
             try
             {
                 m_strCachedContents = strNewCachedContents;
-                cachedFileTimeTicks = this.SafeGetLastFileTime().Ticks;
-                Interlocked.Exchange(ref m_lFileTimeTicks, cachedFileTimeTicks);
+                Interlocked.Exchange(ref m_lFileTimeTicks, this.SafeGetLastFileTime().Ticks);
                 m_nDisableSharingProfiles = nDisableSharingProfiles;
 
                 return oSharedProfileFolders;
