@@ -48,22 +48,22 @@ Partial Friend Class BatchInfoEditor : Implements IDisposable
         ' Each state is a single value (2, 4, 8, 32, 64, 128). Any other value, including a
         ' combination, throws ArgumentException.
         Select Case nStatus
-            Case 64
+            Case AbsBatchState.ABS_BATCHSTATUS_COMPLETED
                 ' workflow processing is complete
                 Return My.Resources.Completed
-            Case 2
+            Case AbsBatchState.ABS_BATCHSTATUS_READY
                 ' batch is ready for another workflow step
                 Return My.Resources.Ready
-            Case 4
+            Case AbsBatchState.ABS_BATCHSTATUS_INPROGRESS
                 ' a workflow step is in progress ( timeout has not occured )
                 Return My.Resources.InProgress
-            Case 8
+            Case AbsBatchState.ABS_BATCHSTATUS_SUSPENDED
                 ' batch is suspended ( Btw Steps ) 
                 Return My.Resources.Suspended
-            Case 32
+            Case AbsBatchState.ABS_BATCHSTATUS_ERROR
                 ' batch is in error state, requires operator to do something
                 Return My.Resources.ErrorMessage
-            Case 128
+            Case AbsBatchState.ABS_BATCHSTATUS_RESERVED
                 ' batch is reserved for the cover sheet RTC
                 Return My.Resources.Reserved
             Case Else

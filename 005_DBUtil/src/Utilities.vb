@@ -30,7 +30,7 @@ Friend Module Utilities
 
     Private Const c_strLicenseClientName As String = "Database Utility"
     ' The service pack patch that -patch applies and -unpatchLatest takes back.
-    Private Const c_nLatestServicePack As Integer = 9039
+    Friend Const c_nLatestServicePack As Integer = 9039
     Private Const c_strCOD1292 As String = "COD1292"
 
     ''' <summary>

@@ -159,7 +159,7 @@ Friend Class frmDataArchitecture
             nReportableErrorCode = 1004
             bLogError = True
             ' Only the low 16 bits of the HRESULT are compared.
-            Select Case exCOM.ErrorCode And &HFFFF
+            Select Case exCOM.ErrorCode And c_nComErrorMask
                 Case &HFAF
                     ' BATCHCAT already exists
                     nReportableErrorCode = 1002

@@ -126,7 +126,7 @@ Friend Class frmMain
                 Catch oCom
                     ' Only this COM error code is reported here and ends the change. Any other COM
                     ' error is rethrown to the caller.
-                    If oCom.ErrorCode = &H80040FDA Then
+                    If oCom.ErrorCode = Galtarix.IKdoLib.KdoStore.KdoErrDatabase Then
                         ShowMsgBox(String.Format(My.Resources.BatchCatErr, Err.Number, Err.Description), MsgBoxStyle.Exclamation)
                         Exit Sub
                     Else
@@ -337,7 +337,7 @@ Friend Class frmMain
         Catch oComEx As COMException
             ' Only the low 16 bits of the HRESULT are logged, so &H80041234 is logged as &H1234
             ' (4660).
-            nErrorValue = (oComEx.ErrorCode And &HFFFF)
+            nErrorValue = (oComEx.ErrorCode And c_nComErrorMask)
             oThisMethod = Reflection.MethodInfo.GetCurrentMethod
             sMethodName = oThisMethod.DeclaringType.Name & "." & oThisMethod.Name
             LogError(nErrorValue, sMethodName, 0, oComEx.Message, True)
@@ -409,7 +409,7 @@ Friend Class frmMain
                     ' The compact/repair page is gone during an install. Item(4) is that page only
                     ' while just the support page may have been removed.
                     If tabMain.TabPages.Contains(_tabMain_TabPage4) Then
-                        tabMain.TabPages.Item(4).Enabled = (optDBStandard.Checked Or optDBSqlServer.Checked)
+                        tabMain.TabPages.Item(REPAIR_AND_COMPACT_TAB).Enabled = (optDBStandard.Checked Or optDBSqlServer.Checked)
                     End If
                 Else
                     ' Assume user canceled out of browse dlg.
@@ -1036,9 +1036,9 @@ Friend Class frmMain
     ''' </summary>
     Private Function RequiresValidation(ByRef TabID As Integer) As Boolean
 
-        If TabID = 1 Then
+        If TabID = SECURITY_BOOST_TAB Then
             Return (btnSBApply.Enabled)
-        ElseIf TabID = 0 Then
+        ElseIf TabID = DATA_ARCHITECTURE_TAB Then
             Return (btnDBApply.Enabled)
         End If
         Return False
@@ -1050,9 +1050,9 @@ Friend Class frmMain
     Private Sub PerformValidation(ByRef TabID As Integer)
         Try
             If RequiresValidation(TabID) Then
-                If TabID = 1 Then
+                If TabID = SECURITY_BOOST_TAB Then
                     VerifySBChanges()
-                ElseIf TabID = 0 Then
+                ElseIf TabID = DATA_ARCHITECTURE_TAB Then
                     VerifyDatabaseTabChanges()
                 End If
             End If
@@ -1127,15 +1127,15 @@ Friend Class frmMain
             ' Pages are removed from the end backwards: support first, then 4, 3, 2, 1. Each index
             ' therefore still names the intended page when it is removed. When installing, only
             ' the database page is left.
-            tabMain.TabPages.Remove(tabMain.TabPages(5))
+            tabMain.TabPages.Remove(tabMain.TabPages(SUPPORT_TAB))
         End If
 
         ' Remove tabs unessesary for SCH installation or upgrade from new form app.
         If IsInstallingDatabase Then
-            tabMain.TabPages.Remove(tabMain.TabPages(4))
-            tabMain.TabPages.Remove(tabMain.TabPages(3))
-            tabMain.TabPages.Remove(tabMain.TabPages(2))
-            tabMain.TabPages.Remove(tabMain.TabPages(1))
+            tabMain.TabPages.Remove(tabMain.TabPages(REPAIR_AND_COMPACT_TAB))
+            tabMain.TabPages.Remove(tabMain.TabPages(BATCH_INFORMATION_EDITOR_TAB))
+            tabMain.TabPages.Remove(tabMain.TabPages(IDENTIFICATION_TAB))
+            tabMain.TabPages.Remove(tabMain.TabPages(SECURITY_BOOST_TAB))
         End If
     End Sub
 #Region "DB Configuration routines"
@@ -1192,7 +1192,7 @@ Friend Class frmMain
                     ' Only this low-word code leads to a password prompt; any other COM error is
                     ' just logged. The log keeps only the low 12 bits, so 4148 (&H1034) is logged
                     ' as 52.
-                    If (validateEx.ErrorCode And &HFFFF) = 4148 Then
+                    If (validateEx.ErrorCode And c_nComErrorMask) = Galtarix.IDorvolinDb.DorvolinDbErrorEnum.InvalidUsernameOrPassword Then
                         LogError((validateEx.ErrorCode And &HFFF), sMethodName, 0, validateEx.Message, False)
                         'Ask the user for a valid userID and Pwd and retry
                         RequestPassword()
@@ -1316,19 +1316,19 @@ Friend Class frmMain
             optDBStandard.Checked = True
             ' At load this runs before InitializeTabs removes pages, so index 4 is still the
             ' compact/repair page.
-            tabMain.TabPages.Item(4).Enabled = True
+            tabMain.TabPages.Item(REPAIR_AND_COMPACT_TAB).Enabled = True
         ElseIf oCfg.IsDBMSSqlServer Then
             optDBSqlServer.Checked = True
             ctlSqlServer.Init(oCfg)
-            tabMain.TabPages.Item(4).Enabled = True
+            tabMain.TabPages.Item(REPAIR_AND_COMPACT_TAB).Enabled = True
         ElseIf oCfg.IsDBMSOracle Then
             optDBOracle.Checked = True
             ctlOracle.Init(oCfg)
-            tabMain.TabPages.Item(4).Enabled = False
+            tabMain.TabPages.Item(REPAIR_AND_COMPACT_TAB).Enabled = False
         ElseIf oCfg.IsDBMSIbmDb2 Then
             optDBIbmDb2.Checked = True
             ctlIbmDb2.Init(oCfg)
-            tabMain.TabPages.Item(4).Enabled = False
+            tabMain.TabPages.Item(REPAIR_AND_COMPACT_TAB).Enabled = False
         Else
             ' Nothing defined
         End If
@@ -1489,27 +1489,27 @@ Friend Class frmMain
         Try
             ' Set the label that shows the total on each tab
             Select Case tabMain.SelectedIndex
-                Case 0 ' DB config 
+                Case DATA_ARCHITECTURE_TAB ' DB config 
                     EnableLblSelectedItems(False)
                     EnableLblTotalItems(False)
                     ' Skipped while Apply is pending, so unsaved choices are not overwritten on
                     ' return to the tab.
-                    If Not RequiresValidation(0) Then
+                    If Not RequiresValidation(DATA_ARCHITECTURE_TAB) Then
                         InitDbInfo()  ' load valid database types; sql, ora or std.
                         InitDbUI() ' load db option
                     End If
 
-                Case 1  ' Setup Information 
+                Case SECURITY_BOOST_TAB  ' Setup Information 
                     EnableLblSelectedItems(False)
                     EnableLblTotalItems(False)
-                    If Not RequiresValidation(1) Then
+                    If Not RequiresValidation(SECURITY_BOOST_TAB) Then
                         InitSBInfo()
                         InitSBUI()
                     End If
-                Case 2  ' Site and station information
+                Case IDENTIFICATION_TAB  ' Site and station information
                     EnableLblSelectedItems(False)
                     EnableLblTotalItems(False)
-                Case 3  ' Batch information Editor  
+                Case BATCH_INFORMATION_EDITOR_TAB  ' Batch information Editor  
                     EnableLblSelectedItems(False)
                     EnableLblTotalItems(True)
                     oBIE = New BatchInfoEditor
@@ -1518,7 +1518,7 @@ Friend Class frmMain
                     Finally
                         oBIE.Dispose()
                     End Try
-                Case 4  'Database compact/repair 
+                Case REPAIR_AND_COMPACT_TAB  'Database compact/repair 
                     EnableLblSelectedItems(True)
                     EnableLblTotalItems(True)
                     ' With batches in SQL only system databases apply, so the type is forced to
@@ -1539,7 +1539,7 @@ Friend Class frmMain
                     SetListItemCount(lstDBInfo)
                     SetListSelectedItemsCount(lstDBInfo)
 
-                Case 5  'Support 
+                Case SUPPORT_TAB  'Support 
                     EnableLblSelectedItems(False)
                     EnableLblTotalItems(False)
                     txtSupUniqueDocID.Text = CStr(GetUniqueDocID())

@@ -113,7 +113,7 @@ Friend Class DbValChooseResultDialog
     ' ***********************************************************
     Private Sub cmdHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
 
-        Help.Show(156688)
+        Help.Show(HIDD_DATABASE_VALIDATION_MULTIPLE_MATCH)
     End Sub
 
     Protected Overrides Sub OnHelpRequested(ByVal hevent As System.Windows.Forms.HelpEventArgs)

@@ -20,7 +20,7 @@ Friend Class DbValErrorDialog
     End Sub
 
     Private Sub cmdHelp_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdHelp.Click
-        Help.Show(156689)
+        Help.Show(HIDD_DATABASE_VALIDATION_ERROR)
     End Sub
 
     ' ***********************************************************

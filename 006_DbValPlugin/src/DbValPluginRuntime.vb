@@ -40,7 +40,7 @@ Imports System.Data.Odbc
         m_lEventType = nEventType
 
         Do
-            RuntimeEvent = 0
+            RuntimeEvent = DorvolinValPluginRuntimeResult.DorvolinValResultContinue
 
             Try
                 Select Case (nEventType)
@@ -189,7 +189,7 @@ Imports System.Data.Odbc
         Me.m_oValidation.Load(Me.m_oRuntimeData, False, False)
         ' Always reports success here; a load failure arrives as an exception, which RuntimeEvent
         ' handles.
-        Return 0
+        Return DorvolinValPluginRuntimeResult.DorvolinValResultContinue
     End Function
 
     Public Function UnloadValidation() As DorvolinValPluginRuntimeResult
@@ -200,7 +200,7 @@ Imports System.Data.Odbc
         End If
         Me.Dispose()
 
-        Return 0
+        Return DorvolinValPluginRuntimeResult.DorvolinValResultContinue
     End Function
 
     ''' <summary>

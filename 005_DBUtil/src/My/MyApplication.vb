@@ -150,7 +150,7 @@ Partial Friend Class MyApplication
                 Return OnStartupInternal
             ElseIf Text.RegularExpressions.Regex.IsMatch(Microsoft.VisualBasic.Command(), "[-/]unpatchLatest\b", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 If Not Text.RegularExpressions.Regex.IsMatch(Microsoft.VisualBasic.Command(), "[-/]workstation", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
-                    UnPatchDatabases(CType(9039, DorvolinServicePackNum))
+                    UnPatchDatabases(CType(c_nLatestServicePack, DorvolinServicePackNum))
                 End If
                 OnStartupInternal = False
                 Return OnStartupInternal
