@@ -173,7 +173,7 @@ namespace Galtarix.ACIS.ACIService
     
             using (KdbLog oLog = new KdbLog())
             {
-                oLog.LogVariable("strTIDUploadFolder", (object) strTIDUploadFolder);
+                oLog.LogVariable("strTIDUploadFolder", strTIDUploadFolder);
                 string strTransferID = oTransferID.ToString("B");
 
                 bool bUploadFolderExists = false;

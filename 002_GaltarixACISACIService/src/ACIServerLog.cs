@@ -183,7 +183,7 @@ namespace Galtarix.ACIS.ACIService {
 			if ( ACISData.ReplicationDebugLog () ) {
 				TimeSpan tmElapsed = DateTime.Now - dtStart;
 				string strMSec = tmElapsed.TotalMilliseconds.ToString ();
-				LogInfo ( 1000, string.Format ( "{0}: {1}", strOperation, strMSec ), (IACIRemoteInfo)null );
+				LogInfo ( 1000, string.Format ( "{0}: {1}", strOperation, strMSec ), null );
 			}
 		}	// end DebugLogMillisecondsFrom ()
 

@@ -157,7 +157,7 @@ namespace Galtarix.ACIS.ACIService {
 
     public string DisplayName {
       get {
-        return ( (System.Resources.ResourceManager)new ACIServiceRes () ).GetString ( "DisplayName" );
+        return new ACIServiceRes ().GetString ( "DisplayName" );
       }
     }   // end DisplayName accessor
 

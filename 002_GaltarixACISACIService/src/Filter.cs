@@ -70,7 +70,7 @@ namespace Galtarix.ACIS.ACIService
 					Galtarix.IKdoLib.IKdoDatabase	oDB = ACISData.OpenNewKdoDatabase();
 					using (new Galtarix.DBCopy.KcDatabase(ref oDB))
 					{
-						Galtarix.IKdoLib.IKdoSemaphore	oSemApplyPub	= (Galtarix.IKdoLib.IKdoSemaphore) oDB.GetSemaphore(Galtarix.IKdoLib.SemaphoreType.kdoSemaphore, cm_strAdminPublishSemaphoreName);
+						Galtarix.IKdoLib.IKdoSemaphore	oSemApplyPub	= oDB.GetSemaphore(Galtarix.IKdoLib.SemaphoreType.kdoSemaphore, cm_strAdminPublishSemaphoreName);
 						using (new ComDisposer(oSemApplyPub))
 						{
 							try
@@ -560,8 +560,8 @@ namespace Galtarix.ACIS.ACIService
 			int nBatchDefID = oBatchClassElem.GetIntAttribute(cm_strOriginalBatchDefID);
 			bool bOverridden = oProfile.IsBatchRoutingOverridden(nBatchDefID);
 			AcisProfileBatchClass oProfileBatchClass = oProfile.GetBatchClass(nBatchDefID);
-			ACIProcessLocationEnum eRescanLocation = bOverridden ? oProfileBatchClass.RescanLocation : ((IAcisSiteProfile_v7)oProfile).RescanLocation;
-			bool bRetainImages = bOverridden ? oProfileBatchClass.RetainImages : ((IAcisSiteProfile_v7)oProfile).RetainImages;
+			ACIProcessLocationEnum eRescanLocation = bOverridden ? oProfileBatchClass.RescanLocation : oProfile.RescanLocation;
+			bool bRetainImages = bOverridden ? oProfileBatchClass.RetainImages : oProfile.RetainImages;
 			oBatchClassElem.SetIntAttribute(cm_strRescanLocation, (int)eRescanLocation);
 			oBatchClassElem.SetBooleanAttribute(cm_strRetainImages, bRetainImages);
 
@@ -577,7 +577,7 @@ namespace Galtarix.ACIS.ACIService
 			{
 				oModule = (DataElement)oEnumModules.Current;
 				strModuleID = oModule.GetStringAttribute(cm_strModuleID);
-				AcisProfileModule oModuleLocation = bOverridden ? oProfileBatchClass.GetOverriddenModuleByID(strModuleID) : ((IAcisSiteProfile_v7)oProfile).GetModuleByID(strModuleID);
+				AcisProfileModule oModuleLocation = bOverridden ? oProfileBatchClass.GetOverriddenModuleByID(strModuleID) : oProfile.GetModuleByID(strModuleID);
 				if(oModuleLocation == null)
 				{
 					continue;

@@ -130,10 +130,10 @@ namespace Galtarix.ACIS.ACIService
 					KdoCommand oCommand = sm_oDb.GetNewCommand("procUpdateNextAcisCTransferID", CommandType.stored);
 					using (new KcCommand(ref oCommand))
 					{
-						IKdoParameter oParameter = ((IKdoCommand)oCommand).AddParameter("MinNextAcisCTransferID", sm_nNextTransferID, 0, ParameterType.input);
+						IKdoParameter oParameter = oCommand.AddParameter("MinNextAcisCTransferID", sm_nNextTransferID, 0, ParameterType.input);
 						using (new KcParameter(ref oParameter))
 						{
-							((IKdoCommand)oCommand).Execute(false);
+							oCommand.Execute(false);
 						}
 					}
 					sm_oDb.CommitTransaction();

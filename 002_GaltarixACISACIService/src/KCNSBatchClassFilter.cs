@@ -74,7 +74,7 @@ namespace Galtarix.ACIS.ACIService
                 }
                 else
                 {
-                    oModule = ((IAcisSiteProfile_v7)m_oProfile).GetModuleByID(strProcUniqueID);
+                    oModule = m_oProfile.GetModuleByID(strProcUniqueID);
                 }
 
                 if (oModule != null)
@@ -131,7 +131,7 @@ namespace Galtarix.ACIS.ACIService
                 }
                 else
                 {
-                    return ((IAcisSiteProfile_v7)m_oProfile).RescanLocation;
+                    return m_oProfile.RescanLocation;
                 }
             }
         }
@@ -146,7 +146,7 @@ namespace Galtarix.ACIS.ACIService
                 }
                 else
                 {
-                    return ((IAcisSiteProfile_v7)m_oProfile).RetainImages;
+                    return m_oProfile.RetainImages;
                 }
             }
         }

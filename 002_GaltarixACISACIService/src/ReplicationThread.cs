@@ -116,7 +116,7 @@ namespace Galtarix.ACIS.ACIService
 				}
 				catch(Exception ex)
 				{
-                    ACIServerLog.LogError(ex, oLog, (ACISInterface.IACIRemoteInfo)null);
+                    ACIServerLog.LogError(ex, oLog, null);
 				}
 			}
 		}

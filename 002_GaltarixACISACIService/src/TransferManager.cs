@@ -1,6 +1,5 @@
 using System;
 using System.Collections;
-using System.Resources;
 using System.Runtime.InteropServices;
 
 using Galtarix.RENLETEC.Error;
@@ -303,7 +302,7 @@ namespace Galtarix.ACIS.ACIService
 					throw new ACISInternalException(
 						this,
 						ACIServerExceptionsEnum.ACISIntExceptTIDNotFound,
-						string.Format(((ResourceManager)new ACIServiceRes()).GetString("TIDNotInProgress"), oTransferGUID));
+						string.Format(new ACIServiceRes().GetString("TIDNotInProgress"), oTransferGUID));
 				}
 
 				try
@@ -476,7 +475,7 @@ namespace Galtarix.ACIS.ACIService
 					throw new ACISInternalException(
 						this,
 						ACIServerExceptionsEnum.ACISIntExceptTIDNotFound,
-						string.Format(((ResourceManager)new ACIServiceRes()).GetString("TIDNotInProgress"), oTransferGuid));
+						string.Format(new ACIServiceRes().GetString("TIDNotInProgress"), oTransferGuid));
 				}
 				try
 				{
@@ -850,7 +849,7 @@ namespace Galtarix.ACIS.ACIService
 		{
 			// This gets thrown back to ITransferProcess.Watchdog, which in turn catches it for detecting
 			// that its sleeping thread was screwed up.
-			string strResource = ((ResourceManager)new ACIServiceRes()).GetString("TIDNotFound");
+			string strResource = new ACIServiceRes().GetString("TIDNotFound");
 			string strErrorMessage = string.Format(strResource, oTransferGUID);
 			throw new ACISInternalException(
 				this, ACIServerExceptionsEnum.ACISIntExceptTIDNotFound, strErrorMessage);
@@ -864,7 +863,7 @@ namespace Galtarix.ACIS.ACIService
 				using (new KcCommand(ref oCommand))
 				{
 					// Try to get the next TID in the queue.
-					KdoParameter oComputer = oCommand.AddParameter("strComputerName", @"\\" + System.Environment.MachineName.ToString() + @"\", 67, ParameterType.KdoParameterInput);
+					KdoParameter oComputer = oCommand.AddParameter("strComputerName", @"\\" + System.Environment.MachineName + @"\", 67, ParameterType.KdoParameterInput);
 					KdoParameter oLock = oCommand.AddParameter("strLockID", System.Guid.NewGuid().ToString("B"), 38, ParameterType.KdoParameterInput);
 					KdoParameter oTID = oCommand.AddParameter("strTID", string.Empty, 38, ParameterType.KdoParameterOutput);
 					KdoParameter oSiteName = oCommand.AddParameter("strSiteName", string.Empty, 32, ParameterType.KdoParameterOutput);

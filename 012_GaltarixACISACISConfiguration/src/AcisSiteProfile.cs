@@ -68,7 +68,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 
 			m_strProfileID = oRecordset.get_FieldValueString(AcisConstant.Profile_Fld_ProfileID.FieldName);
 			m_strName = oRecordset.get_FieldValueString(AcisConstant.Profile_Fld_Name.FieldName);
-			m_nRevision = (int)oRecordset.get_FieldValueLong(AcisConstant.Profile_Fld_Revision.FieldName);
+			m_nRevision = oRecordset.get_FieldValueLong(AcisConstant.Profile_Fld_Revision.FieldName);
 			m_eSystemProfile = (ProfileEnum)oRecordset.get_FieldValueLong(AcisConstant.Profile_Fld_SystemProfile.FieldName);
 			m_bAllBatchClasses = (oRecordset.get_FieldValueShort(AcisConstant.Profile_Fld_AllBatchClasses.FieldName)==0?false:true);
 			m_oPollingSetting = new AcisPolling(oRecordset);
