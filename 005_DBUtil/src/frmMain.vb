@@ -18,7 +18,7 @@ Friend Class frmMain
     Private bValidatingTab As Boolean
 
     ' stuff for tab 0 database config
-    ' RFD 784 High PowerPack
+    ' High PowerPack
     Private m_bBatchStorageOptionEnabled As Boolean
     Private m_bIsInstallingDatabase As Boolean
     Private m_bIsRemoteSiteInstallation As Boolean
@@ -139,7 +139,6 @@ Friend Class frmMain
                     oSiteInfo.SiteName = txtSiteName.Text
                     oSiteInfo.SiteID = iSiteID
                     'We want to retrieve sitename and site id incase of Site guid is empty after upgrade and write it to install.ini file.
-                    'RFD 783
 
                     oSiteInfo.Update()
                     ' The paths are joined by plain concatenation, so CaptureDirectory must end in
@@ -237,7 +236,6 @@ Friend Class frmMain
             FileClose(intFile)
         End If
 
-        'RFD 42340 
         'This is switching in registry StationID to new value
         oACInfo = New AscentInfo()
         ' StationID and SIDCheck always receive the same new value.
@@ -280,7 +278,6 @@ Friend Class frmMain
 
             ' show status screen
             frmStatus.Show()
-            ' RFD 49467 FIX
             If eType = DatabaseRepairTypes.Compact Then
                 frmStatus.Text = My.Resources.Compact
             ElseIf eType = DatabaseRepairTypes.Repair Then
@@ -301,10 +298,9 @@ Friend Class frmMain
 
                     Application.DoEvents()
 
-                    ' RFD 20113 removed > 16
                     If oItem.SubItems(1).Text = "S" And oItem.Text <> "PubTypeTemplate" Then
 
-                        'per case 41971, finally unhook jet properly here, too.
+                        ' finally unhook jet properly here, too.
                         If eType = DatabaseRepairTypes.Compact Then
                             CompactBCDB()
                         ElseIf eType = DatabaseRepairTypes.Repair Then
@@ -316,7 +312,7 @@ Friend Class frmMain
                         If (Not (oItem.Tag Is Nothing)) Then
                             ' A row with no Tag gets a job count of 0.
                             nJobCount = CInt(oItem.Tag)
-                            'per case 48272, for darabase option dialog crashing
+                            ' for darabase option dialog crashing
                         Else
                             nJobCount = 0
                         End If
@@ -470,7 +466,7 @@ Friend Class frmMain
         Dim nNextId As Integer
         Dim oExc As OverflowException
 
-        ' RFD 13862 new validation prior to changing IDs
+        ' new validation prior to changing IDs
         Try
             bcClient = New BatchCatDbClientRtc(True)
             Using bcClient
@@ -578,7 +574,6 @@ Friend Class frmMain
         For Each oItem In lstDBInfo.SelectedItems
             oItem.Selected = False
         Next oItem
-        ' RFD 10358 fix
         SetListSelectedItemsCount(lstDBInfo)
         lstDBInfo.Focus()
         SetButtons()
@@ -703,14 +698,14 @@ Friend Class frmMain
             If eResult = MsgBoxResult.Yes Then
                 eResult = ShowMsgBox(My.Resources.DbConfigConfirm, MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
                 If eResult = MsgBoxResult.Yes Then
-                    'RFD 233 If user canceled DBConfig then abort tab change.
+                    ' If user canceled DBConfig then abort tab change.
                     ApplyDbChanges()
                 Else
                     ' Cancel the change if user turns down confirmation message.
                     Throw New OperationCanceledException()
                 End If
             Else
-                'RFD 233 Reset Apply option
+                ' Reset Apply option
                 btnDBApply.Enabled = False
             End If
         End If
@@ -792,7 +787,6 @@ Friend Class frmMain
             If (Not (oItem Is Nothing)) Then
                 Try
                     oBIE.SetSelectedBatch(CInt(oItem.Tag))
-                    'RFD 43062
                     If oBIE.GetSelBatchState = AbsBatchState.absBatchClosed Or oBIE.GetSelBatchState = AbsBatchState.absBatchReindexed Then
                         sMsg = String.Format(My.Resources.CannotEditBatch, oItem.Text, oBIE.GetSelBatchStatusString())
                         ShowMsgBox(sMsg, MsgBoxStyle.Exclamation)

@@ -183,7 +183,7 @@ Imports System.Data.Odbc
         m_oValidation.Mode = DorvolinDbValMode.DorvolinDbValModeRuntime
         m_oValidation.Name = m_oRuntimeData.Name
 
-        'M334 - Call the internal Load method of the DbValidation object, passing in
+        ' Call the internal Load method of the DbValidation object, passing in
         ' the runtime data (equivalent to setup data in Setup Mode) & 2 "false" parameters
         '(one for PublishErrors, the other for PublishWarnings)
         Me.m_oValidation.Load(Me.m_oRuntimeData, False, False)

@@ -660,7 +660,7 @@ Friend Class DbValidation
             If m_eMode = DorvolinDbValMode.DorvolinDbValModeSetup Then
                 ' Using closes and disposes the wait form once LoadTables returns or throws.
                 Using oWaitForm As New frmWait
-                    'CAR 117234 Set the parent of the wait form to be the active window
+                    ' Set the parent of the wait form to be the active window
                     oWaitForm.Show(UnsafeNativeMethods.GetActiveWindow())
                     m_oConnection.LoadTables(m_oTables, Nothing)
                 End Using
