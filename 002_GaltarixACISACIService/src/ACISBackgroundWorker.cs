@@ -954,8 +954,7 @@ namespace Galtarix.ACIS.ACIService
                                     oReplication.DeleteReplicatedData();
 
                                     //Rethrow the error
-                                    ACISInternalException oClient = new ACISInternalException(oReplication.Error);
-                                    throw oClient;                                    
+                                    throw new ACISInternalException(oReplication.Error);
                                 }
                             }
 

@@ -75,8 +75,7 @@ namespace Galtarix.ACIS.ACIService
                 if(ex.InnerException != null && ex.InnerException is System.IO.InvalidDataException)
                 {
                     string strUserMsg   = string.Format(new ACIServiceRes().GetString("IDS_8023"), ex.InnerException.Message);
-                    Exception newException = new Exception( strUserMsg );
-                    throw newException;
+                    throw new Exception( strUserMsg );
                 }
                 else
                     throw;

@@ -51,8 +51,7 @@ namespace Galtarix.ACIS.ACIService {
                 bool runForgroundFlag = true;
 
                 try {
-                    string value = ACISData.GetACISRegistryValue("RunForeground", 1).ToString();
-                    runForgroundFlag = int.Parse(value) == 1;
+                    runForgroundFlag = int.Parse(ACISData.GetACISRegistryValue("RunForeground", 1).ToString()) == 1;
                 } catch {
                 }
 

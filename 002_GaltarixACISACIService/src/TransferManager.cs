@@ -313,8 +313,7 @@ namespace Galtarix.ACIS.ACIService
 						string strTID = this.GetDatabase().FormatCommandValue("AcisCTransfer", "TID", oTransferGUID.ToString("B"), oCommand);
 						string strSiteGUID = this.GetDatabase().FormatCommandValue("AcisCTransfer", "SiteGUID", oInfo.SiteGuidString, oCommand);
 
-						string strCommand = string.Format("DELETE FROM AcisCTransfer WHERE TID={0} AND SiteGUID={1}", strTID, strSiteGUID);
-						oCommand.Command = strCommand;
+						oCommand.Command = string.Format("DELETE FROM AcisCTransfer WHERE TID={0} AND SiteGUID={1}", strTID, strSiteGUID);
 						this.GetDatabase().ExecuteCommand(oCommand);
 					}
 					m_oInProgressLock.Relinquish();
@@ -354,8 +353,7 @@ namespace Galtarix.ACIS.ACIService
 					ThrowNotFound(oTransferGUID);
 				}
 
-				string strDescription = oRs.get_FieldValueString("ErrorDescription");
-				return strDescription;
+				return oRs.get_FieldValueString("ErrorDescription");
 			}
 		}
 
@@ -927,8 +925,7 @@ namespace Galtarix.ACIS.ACIService
 							strStationID, strACVersion, nBatchDBVersion, nBatchCatDBVersion,
 							strCultureName);
 
-						int nAction = (int) oActionOrderNum.Value;
-						eAction = EnumAction(nAction);
+						eAction = EnumAction((int) oActionOrderNum.Value);
 
 						return oInfo;
 					}

@@ -197,8 +197,7 @@ namespace Galtarix.ACIS.ACISConfiguration
 		{
 			get
 			{
-				ArrayList list = new ArrayList(m_oSitePriorityList);
-				return list;
+				return new ArrayList(m_oSitePriorityList);
 			}
 		}
 
