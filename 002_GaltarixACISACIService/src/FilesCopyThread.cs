@@ -230,7 +230,7 @@ namespace Galtarix.ACIS.ACIService   {
                         m_oRobustFileSys.SetFileAttributes(strFile, nAttr);
                         break;
                     default:
-                        string strMessage = string.Format(new Galtarix.ACIS.ACIService.ACIServiceRes().GetString(8200), oElement.GetElementName());
+                        string strMessage = string.Format(new Galtarix.ACIS.ACIService.ACIServiceRes().GetString((int)Galtarix.ACIS.ACISInterface.ACIServerExceptionsEnum.XmlInvalidNodeName), oElement.GetElementName());
                         throw new Exception(strMessage);
                 }   
             }

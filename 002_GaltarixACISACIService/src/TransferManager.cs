@@ -655,7 +655,7 @@ namespace Galtarix.ACIS.ACIService
 								CleanupFromAction(oInfo, oRs, oTIDSemaphoreName.TID);
 
 								SetError(oInfo, oTIDSemaphoreName.TID, 
-									string.Format(new ACIServiceRes().GetString(2006), oTIDSemaphoreName.TID));
+									string.Format(new ACIServiceRes().GetString((int)ACIServerExceptionsEnum.WarningServerCrashed), oTIDSemaphoreName.TID));
 							}
 						}
 					}
