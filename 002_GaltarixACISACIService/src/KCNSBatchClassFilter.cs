@@ -57,13 +57,12 @@ namespace Galtarix.ACIS.ACIService
 
             string strSiteName = ACISData.ACISData.CentralSiteName;
             string strSiteGUID = ACISData.ACISData.CentralSiteGUID.ToString("B");
-            IEnumerator enumProcs = m_delBatchClass.FindChildElementsByName("Processes");
             IEnumerator enumQueue = m_delBatchClass.FindChildElementsByName("Queue");
 
             while (enumQueue != null && enumQueue.MoveNext())
             {
                 DataElement delQueue = (DataElement)enumQueue.Current;
-                enumProcs = m_delBatchClass.FindChildElementsByName("Processes");
+                IEnumerator enumProcs = m_delBatchClass.FindChildElementsByName("Processes");
                 string strProcUniqueID = this.GetProcessUniqueID(enumProcs, Int32.Parse(this.GetChildElementText(delQueue, IAcisXmlFile.cm_strProcessID)));
 
                 AcisProfileModule oModule = null;
