@@ -85,11 +85,6 @@ namespace Galtarix.RENLETEC.Configuration
                {
                   //Register can return a long name so convert ServerPath to short name
                   sm_strServerPath = GetShortPath(strRegistryPath);
-                  //If call to GetShortPath fails just use long path
-                  if (string.IsNullOrEmpty(sm_strServerPath))
-                  {
-                     sm_strServerPath = strRegistryPath;
-                  }
                }
             }
             return sm_strServerPath;
@@ -104,14 +99,8 @@ namespace Galtarix.RENLETEC.Configuration
          {
             if (string.IsNullOrEmpty(sm_strLocalPath))
             {
-               string strLongPath = GetRegistrySetting(cm_strLocalPath);
                //Register can return a long name so convert LocalPath to short name
-               sm_strLocalPath = GetShortPath(strLongPath);
-               //If call to GetShortPath fails just use long path
-               if (string.IsNullOrEmpty(sm_strLocalPath))
-               {
-                  sm_strLocalPath = strLongPath;
-               }
+               sm_strLocalPath = GetShortPath(GetRegistrySetting(cm_strLocalPath));
             }
             return sm_strLocalPath;
          }
@@ -660,14 +649,14 @@ namespace Galtarix.RENLETEC.Configuration
       /// <param name="strPath">
       ///    Long name path
       /// </param> 
-      /// <returns>Short name path</returns> 
+      /// <returns>Short name path, or the long path when the call fails</returns> 
       private static string GetShortPath(string strPath)
       {
          // kernel32 exists only on Windows: elsewhere the path stays as it is
          if (Environment.OSVersion.Platform != PlatformID.Win32NT) return strPath;
          StringBuilder strShortPath = new StringBuilder(1024);
          GetShortPathName(strPath, strShortPath, strShortPath.Capacity);
-         return strShortPath.ToString();
+         return strShortPath.Length > 0 ? strShortPath.ToString() : strPath;
       }
       #endregion private helper methods
    }
