@@ -55,7 +55,7 @@ Friend Class frmAnonUser
 			lstUsers.Items.Clear()
 			colUsers = clsSysUtil.GetUsers(cboServers.Text)
 			If colUsers.Count = 0 Then
-				Utilities.ShowMsgBox(My.Resources.Resources.ErrCantGetUsers, MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.MsgBoxSetForeground)
+				Utilities.ShowMsgBox(My.Resources.Resources.ErrCantGetUsers, MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground)
 
 				' This returns to the last server that gave users and re-raises the event, which
 				' reloads its list. m_lLastSelected starts at 0.
