@@ -182,7 +182,8 @@ Partial Friend Class DataGridViewDatabaseColumnEditingControl
         End If
         ' Refreshes the label from the cell so it shows the same text the grid will display.
         m_label.Text = m_cell.FormattedValue
-        m_dataGridView.NotifyCurrentCellDirty(True)
+        ' The display-only caption is not an index field name, so it is not committed.
+        m_dataGridView.NotifyCurrentCellDirty(Not m_column.DisplayOnly)
     End Sub
 
 End Class
