@@ -92,6 +92,9 @@ Friend Class DbValChooseResultDialog
         '       User double-clicked on a match.  Accept the dialog
         '       with the current row selected
         ' ***********************************************************
+        If e.RowIndex < 0 Then
+            Return
+        End If
         Me.AcceptButton.PerformClick()
     End Sub
 
