@@ -12,10 +12,9 @@ Friend Class DbValConnection
     ' Password Protection constants
     Private Const cm_lAccessPwdLen = 14 ' Length of the encoded Access DB password
     ''' <summary>
-    ''' Shared by every instance, so it holds the string built by the most recently constructed
-    ''' connection. AppendAliases reads it from here, not from its own instance.
+    ''' Holds the string built by this instance's constructor. AppendAliases reads it from here.
     ''' </summary>
-    Private Shared csm_strConnectionString As String
+    Private csm_strConnectionString As String
 #End Region
 
 #Region "Properties"
