@@ -426,7 +426,7 @@ Friend Class DbValidation
     Public Sub LoadLookupTable()
         ' The table is loaded only when the connection is valid and the profile contained a Table
         ' element.
-        If m_oConnection.IsValid And Not (m_oLookupTableElement Is Nothing) Then
+        If m_oConnection.IsValid And Not (m_oLookupTableElement Is Nothing OrElse m_oLookupTableElement.IsNull) Then
             LoadTable(m_oLookupTableElement)
         End If
     End Sub
