@@ -162,8 +162,9 @@ Partial Friend Class MyApplication
         Else ' If not running as a service
             ' Watcher events arrive on a worker thread, so Exit is marshalled to the form's thread
             ' once it has a handle.
-            If frmMain.IsHandleCreated AndAlso frmMain.InvokeRequired Then
-                frmMain.Invoke(New Action(AddressOf System.Windows.Forms.Application.Exit))
+            Dim appMainForm As Form = Me.MainForm
+            If appMainForm IsNot Nothing AndAlso appMainForm.IsHandleCreated AndAlso appMainForm.InvokeRequired Then
+                appMainForm.Invoke(New Action(AddressOf System.Windows.Forms.Application.Exit))
             Else
                 System.Windows.Forms.Application.Exit()
             End If
