@@ -36,6 +36,6 @@ Friend Class clsAscentMsg
         m_lMessageNum = messageNum
     End Sub
 
-    Private Declare Unicode Sub PostMessage Lib "user32" Alias "PostMessage" (ByVal hwnd As Integer, ByVal msg As Integer, ByVal wp As Integer, ByVal lp As Integer)
+    Private Declare Unicode Sub PostMessage Lib "user32" Alias "PostMessageW" (ByVal hwnd As Integer, ByVal msg As Integer, ByVal wp As Integer, ByVal lp As Integer)
 	
 End Class
