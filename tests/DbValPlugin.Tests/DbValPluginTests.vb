@@ -103,6 +103,16 @@ Public Class DbValPluginTests
         Assert.Equal("1", oColumns(0).@IsNumeric)
         Assert.Equal("CustName", oColumns(1).@IndexField)
         Assert.Equal("1", oColumns(2).@DisplayOnly)
+
+        ' A profile with no Table element opens with no error shown.
+        Dim strStatus As String = Nothing
+        Dim oNoTable As New ValPluginSetupData With {.CustomStorageString = Text.RegularExpressions.Regex.Replace(Profile(), "<Table.*</Table>", "")}
+        WithAnswers(Sub(oForm)
+                        strStatus = CType(oForm, DbValPropertiesDialog).lblStatus.Text
+                        CType(oForm, DbValPropertiesDialog).cmdCancel.PerformClick()
+                    End Sub,
+                    Sub() oSetup.SetupEvent(DorvolinValPluginSetupEvent.DorvolinValCalledByLoad, oNoTable))
+        Assert.Equal("", strStatus)
     End Sub
 
     <Fact>
