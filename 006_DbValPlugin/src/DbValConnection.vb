@@ -14,7 +14,7 @@ Friend Class DbValConnection
     ''' <summary>
     ''' Holds the string built by this instance's constructor. AppendAliases reads it from here.
     ''' </summary>
-    Private csm_strConnectionString As String
+    Private m_strConnectionString As String
 #End Region
 
 #Region "Properties"
@@ -141,30 +141,30 @@ Friend Class DbValConnection
             dbFactory = System.Data.OleDb.OleDbFactory.Instance
             ' Mode=Read opens the Access file read-only. The workgroup and password parts below
             ' are appended only when they are non-empty.
-            csm_strConnectionString = String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0};Mode=Read;User ID={1}",
+            m_strConnectionString = String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0};Mode=Read;User ID={1}",
                                                     m_strName, m_strUserName)
             If Not String.IsNullOrEmpty(m_strWorkgroup) Then
-                csm_strConnectionString &= ";Jet OLEDB:System Database=" & m_strWorkgroup
+                m_strConnectionString &= ";Jet OLEDB:System Database=" & m_strWorkgroup
             End If
             If Not String.IsNullOrEmpty(m_strPassword) Then
-                csm_strConnectionString &= ";Password=" & m_strPassword
+                m_strConnectionString &= ";Password=" & m_strPassword
             End If
         Else
             dbFactory = System.Data.Odbc.OdbcFactory.Instance
             ' User id and password are appended only when non-empty, so a DSN can rely on its own
             ' stored credentials.
-            csm_strConnectionString = "DSN=" & m_strName
+            m_strConnectionString = "DSN=" & m_strName
             'store SQL password as plain text 
             If Not String.IsNullOrEmpty(m_strUserName) Then
-                csm_strConnectionString &= ";uid=" & m_strUserName
+                m_strConnectionString &= ";uid=" & m_strUserName
             End If
             If Not String.IsNullOrEmpty(m_strPassword) Then
-                csm_strConnectionString &= ";pwd=" & m_strPassword
+                m_strConnectionString &= ";pwd=" & m_strPassword
             End If
         End If
 
         dbConnection = dbFactory.CreateConnection()
-        dbConnection.ConnectionString = csm_strConnectionString
+        dbConnection.ConnectionString = m_strConnectionString
 
     End Sub
 #End Region
@@ -388,7 +388,7 @@ Friend Class DbValConnection
         ' collected are then kept without aliases.
         Try
 
-            oConnection.ConnectionString = csm_strConnectionString
+            oConnection.ConnectionString = m_strConnectionString
             oConnection.Open()
             oConnectionOpen = True
 
