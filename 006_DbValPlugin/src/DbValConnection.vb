@@ -142,7 +142,7 @@ Friend Class DbValConnection
             ' Mode=Read opens the Access file read-only. The workgroup and password parts below
             ' are appended only when they are non-empty.
             m_strConnectionString = String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0};Mode=Read;User ID={1}",
-                                                    m_strName, m_strUserName)
+                                                  m_strName, m_strUserName)
             If Not String.IsNullOrEmpty(m_strWorkgroup) Then
                 m_strConnectionString &= ";Jet OLEDB:System Database=" & m_strWorkgroup
             End If
