@@ -578,6 +578,8 @@ Partial Friend Class ServerConnect
         Catch ex As InvalidOperationException
             If GetAuthenticationAfterError() Then
                 Return m_oACIClient.CheckStatus(lBatchID)
+            Else
+                Throw
             End If
         End Try
     End Function
@@ -612,6 +614,8 @@ Partial Friend Class ServerConnect
         Catch ex As InvalidOperationException
             If GetAuthenticationAfterError() Then
                 m_oACIClient.GetClasses()
+            Else
+                Throw
             End If
         End Try
     End Sub

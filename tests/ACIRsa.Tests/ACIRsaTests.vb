@@ -344,6 +344,7 @@ Public Class ScheduleTests
         SetClient("ServerPort", nPort.ToString())
         Polling("2026-01-01 08:00:00", 60, 600, -1)
         Outgoing(5)
+        Dim nRefused As Integer = Regex.Matches(Log(), "\(401\)").Count
         Try
             ' silent (/s): the credentials dialog counts as cancelled
             RunUntil("/s", Function() nRequests >= 3, 60)
@@ -352,5 +353,7 @@ Public Class ScheduleTests
             oListener.Stop()
             Directory.Delete(Remote("ACIS/Outgoing/5"), True)
         End Try
+        ' the synchronization failed: the classes that were not fetched are in the status log
+        Assert.True(Regex.Matches(Log(), "\(401\)").Count > nRefused)
     End Sub
 End Class
