@@ -1083,6 +1083,7 @@ namespace Galtarix.ACIS.ACIService
             catch (Exception)
             {
                 oSeizedSemaphore = null;
+                throw;
             }
             return oSeizedSemaphore;
 

@@ -297,6 +297,16 @@ namespace ACIService.Tests
             Assert.Equal(site.ToString("B"), def.get_FieldValueString("SiteGUID"));
             Assert.Equal(-1, Status(tid));
             Assert.False(Directory.Exists(upload) || Directory.Exists(upload + ".working"));
+
+            // a batch class whose semaphore a live process (this one) holds: the import fails and says so
+            Guid held = Guid.NewGuid();
+            Upload(info, held, "BatchClass.xml", "<BatchClass><BatchDef BatchDefID=\"78\"><Name>Held Class</Name></BatchDef></BatchClass>");
+            AciFixture.Exec("INSERT INTO KdoSemaphore (SemType, Name, LockID, Holder) VALUES (2, @n, @l, @h)", "n", held.ToString("B"),
+                "l", Guid.NewGuid().ToString("B"), "h", Environment.MachineName + ":" + System.Diagnostics.Process.GetCurrentProcess().Id);
+            Queue(info, ACIActionEnum.ACI_ACTION_BATCHCLASS_INSERT, held);
+            Assert.True(F.Pass());
+            AciFixture.Exec("DELETE FROM KdoSemaphore WHERE Name = @n", "n", held.ToString("B"));
+            Assert.True(F.Util.Has("Capture:", "held by another process"));
         }
 
         [Fact]
