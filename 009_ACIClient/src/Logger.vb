@@ -256,13 +256,13 @@ Public Class Logger
 		For i As Integer = 0 To 15
 			strLine = If(i < astrLines.Length, astrLines(i), "")
 			If 0 < Len(strLine) Then
-				' Get the error value contained within the brackets.
-				nParenStart = InStr(1, strLine, "(") + 1
+				' Get the error value contained within the brackets after the time stamp.
+				nParenStart = InStr(1, strLine, ", (") + 3
 				nParenEnd = InStr(nParenStart, strLine, ")")
-				If 0 < nParenStart And nParenStart < nParenEnd Then
-					' The first parenthesised number decides the colour. UserLogWriteString
-					' with number 0 writes no parentheses, so such entries get -1 and show
-					' red.
+				If 3 < nParenStart And nParenStart < nParenEnd AndAlso IsNumeric(Mid(strLine, nParenStart, nParenEnd - nParenStart)) Then
+					' The number in parentheses after the time stamp decides the colour.
+					' UserLogWriteString with number 0 writes no parentheses there, so such
+					' entries get -1 and show red, whatever parentheses their text holds.
 					nErrVal = CType(Mid(strLine, nParenStart, nParenEnd - nParenStart), Integer)
 				Else
 					nErrVal = -1

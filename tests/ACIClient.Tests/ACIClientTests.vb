@@ -25,6 +25,10 @@ Public Class LoggerTests
             Dim strHtml As String = oLog.LogReadStatusHtml()
             Assert.Equal({"green", "yellow", "red"}, strHtml.Split({"<BR>"}, StringSplitOptions.RemoveEmptyEntries).
                 Select(Function(s) s.Substring(s.IndexOf("bullet_") + 7).Split("."c)(0)).ToArray())
+            ' no number: whatever the text holds in parentheses, the entry shows red
+            oLog.UserLogWriteString(0, "The remote server returned an error: (401) Unauthorized.")
+            oLog.UserLogWriteString(0, "sent again, (by hand)")
+            Assert.Matches("bullet_red\.gif""> [^<]*\(401\) Unauthorized\.<BR><img src=""images/bullet_red\.gif""> [^<]*\(by hand\)<BR>$", oLog.LogReadStatusHtml())
         End Using
         Directory.Delete(strDir, True)
     End Sub
