@@ -107,9 +107,10 @@ Friend Class frmMain
             ShowMsgBox(My.Resources.InvalidSiteID, MsgBoxStyle.Exclamation)
         Else
             ' site number must be betweeen 1 and 9999
-            iSiteID = txtSiteID.Text
+            Short.TryParse(txtSiteID.Text, iSiteID)
             ' TextChanged strips non-digits, so a minus sign cannot be typed. A value of 0 still
-            ' reaches this check and is rejected.
+            ' reaches this check and is rejected, as is a pasted number too large for a Short,
+            ' which reads as 0.
             If iSiteID < 1 Or iSiteID > 9999 Then
                 ShowMsgBox(My.Resources.InvalidSiteID, MsgBoxStyle.Exclamation)
             Else

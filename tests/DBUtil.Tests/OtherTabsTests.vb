@@ -106,6 +106,8 @@ Public Class OtherTabsTests
         Using oMain As frmMain = OpenTab(2)
             oMain.txtSiteID.Text = "0"
             Assert.Equal({R.InvalidSiteID}, Click(oMain.btnChangeSiteID))
+            oMain.txtSiteID.Text = "40000"   ' pasted: Mono's text box lets a paste past MaxLength
+            Assert.Equal({R.InvalidSiteID}, Click(oMain.btnChangeSiteID))
             SeedBatch("")
             oMain.txtSiteID.Text = "9999"
             Assert.Equal({R.BatchInProgress}, Click(oMain.btnChangeSiteID))
