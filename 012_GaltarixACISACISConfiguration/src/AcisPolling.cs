@@ -170,6 +170,11 @@ namespace Galtarix.ACIS.ACISConfiguration
                 return false;
             }
 
+            if (m_nInteractivePollingInterval != oPolling.InteractivePollingInterval)
+            {
+                return false;
+            }
+
             return true;
         }
 

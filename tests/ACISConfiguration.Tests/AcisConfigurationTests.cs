@@ -77,6 +77,8 @@ namespace ACISConfiguration.Tests
                 Assert.False(loaded.RetainImages);
                 Assert.Equal(ACIProcessLocationEnum.CentralSite, loaded.RescanLocation);
                 Assert.True(profile.PollingSetting.CompareTo(loaded.PollingSetting));
+                var changed = new AcisPolling(loaded.PollingSetting) { InteractivePollingInterval = loaded.PollingSetting.InteractivePollingInterval + 1 };
+                Assert.False(loaded.PollingSetting.CompareTo(changed));
                 Assert.Equal(site.ToString("B"), loaded.GetModuleByID("scan.exe").SiteGUID);
                 Assert.True(loaded.IsBatchRoutingOverridden(12));
                 Assert.Equal(ACIProcessLocationEnum.CentralSite, loaded.GetBatchClass(12).GetOverriddenModuleByID("qc.exe").Location);
